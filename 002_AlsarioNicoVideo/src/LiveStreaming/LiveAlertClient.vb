@@ -1,0 +1,376 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Text
+Imports Alsario.NicoVideo.LiveStreaming
+
+Namespace LiveStreaming
+''' <summary>
+''' Listens on the alert server on a background thread. For each broadcast-start message it raises
+''' LiveProgramPreviewStart, then looks up the stream details and raises LiveProgramStarted, unless
+''' a preview handler set Handled.
+''' </summary>
+Public Class LiveAlertClient
+    Inherits ClientBase
+    Implements IDisposable
+
+#Region "Constants"
+
+    ''' <summary>
+    ''' The trailing null character ends the request, and replies read back are split on the same
+    ''' null byte.
+    ''' </summary>
+    Private Const ThreadFormat As String = "<thread thread=""{0}"" version=""20061206"" res_from=""{1}"" />" & vbNullChar
+
+#End Region
+
+#Region "Fields"
+
+    Private Client As TcpClient
+    Private NetworkStream As NetworkStream
+    Private InitialReadCount As Integer
+    Private AlertInfo As AlertIfo
+    Private _Connected As Boolean
+
+#End Region
+
+#Region "Constructors"
+
+
+#End Region
+
+#Region "Properties"
+
+    Public ReadOnly Property Connected As Boolean
+        Get
+            Return Me._Connected
+        End Get
+    End Property
+
+#End Region
+
+#Region "Events"
+
+    Public Event LiveProgramStarted As EventHandler(Of LiveProgramStartedEventArgs)
+
+    Protected Sub OnLiveProgramStarted(ByVal e As LiveProgramStartedEventArgs)
+
+        RaiseEvent LiveProgramStarted(Me, e)
+
+    End Sub
+
+    Public Event LiveProgramPreviewStart As EventHandler(Of PreviewLiveProgramStartEventArgs)
+
+    Protected Sub OnLiveProgramPreviewStart(ByVal e As PreviewLiveProgramStartEventArgs)
+
+        RaiseEvent LiveProgramPreviewStart(Me, e)
+
+    End Sub
+
+    Public Event ConnectedChanged As EventHandler(Of EventArgs)
+
+    Protected Sub OnConnectedChanged(ByVal e As EventArgs)
+
+        RaiseEvent ConnectedChanged(Me, e)
+
+    End Sub
+
+#End Region
+
+#Region "Methods"
+
+    'シークエンス
+    Public Sub Connect()
+
+        Me.Connect(1)
+
+    End Sub
+
+    Public Sub Connect(ByVal initialReadCount As Integer)
+
+        ' Accepts 0 to 200. The count is stored negated, so Connect(1) sends res_from="-1".
+        If (initialReadCount < 0) OrElse (initialReadCount > 200) Then
+
+            Throw New ArgumentOutOfRangeException("initialReadCount")
+
+        End If
+
+        Me.InitialReadCount = -initialReadCount
+
+        ' Fill runs on the caller's thread, so if it fails the exception leaves Connect before any
+        ' thread starts and Connected stays False.
+        Me.AlertInfo = New AlertIfo
+        Me.AlertInfo.Fill()
+        Dim communicationThread As New Threading.Thread(AddressOf Me.DoAlertProcedure)
+        communicationThread.Name = "NicoLiveCommentServer thread"
+        communicationThread.Start()
+        ' Raised only on a False to True change, so repeated Connect calls do not repeat the
+        ' event.
+        If Me._Connected = False Then
+
+            Me._Connected = True
+            Me.OnConnectedChanged(EventArgs.Empty)
+
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Can be called repeatedly: ConnectedChanged fires only when Connected was True, close errors
+    ''' are swallowed, and both fields always end as Nothing.
+    ''' </summary>
+    Public Sub Close()
+
+        If Me._Connected Then
+
+            Me._Connected = False
+            Me.OnConnectedChanged(EventArgs.Empty)
+
+        End If
+
+        Try
+
+            If Me.NetworkStream IsNot Nothing Then
+
+                Me.NetworkStream.Close()
+
+            End If
+
+        Catch ex As Exception
+
+        Finally
+
+            Me.NetworkStream = Nothing
+
+        End Try
+
+        Try
+
+            If Me.Client IsNot Nothing Then
+
+                Me.Client.Close()
+
+            End If
+
+        Catch ex As Exception
+
+        Finally
+
+            Me.Client = Nothing
+
+        End Try
+
+    End Sub
+
+    Private Sub DoAlertProcedure()
+
+        Try
+
+            Dim connectString As String = String.Format(ThreadFormat, Me.AlertInfo.MediaServer.Thread, Me.InitialReadCount)
+
+            Me.Client = New TcpClient(Me.AlertInfo.MediaServer.Address, Me.AlertInfo.MediaServer.Port)
+            Me.NetworkStream = Me.Client.GetStream()
+            Dim buffer As Byte() = Encoding.UTF8.GetBytes(connectString)
+            Me.NetworkStream.Write(buffer, 0, buffer.Length)
+            Me.NetworkStream.Flush()
+
+            ' Bytes collect until a zero byte and are then decoded as one UTF-8 message, so
+            ' multi-byte characters are never split.
+            Using data As New MemoryStream
+
+                Do
+
+                    Dim readByte As Integer = -1
+                    Try
+
+                        ' A read error or end of stream (-1) ends the thread, and Finally then
+                        ' calls Close.
+                        readByte = Me.NetworkStream.ReadByte()
+
+                    Catch ex As Exception
+
+                        Exit Sub
+
+                    End Try
+
+                    If readByte = 0 Then
+
+                        data.Position = 0
+                        Try
+
+                            Dim line As String = Encoding.UTF8.GetString(data.ToArray())
+                            ' Only chat messages are parsed. A message that fails to parse is
+                            ' dropped and reading continues.
+                            If line.StartsWith("<chat") Then
+
+                                Dim xml As XDocument = XDocument.Parse(line)
+                                Me.ParseComment(xml)
+
+                            End If
+                        Catch ex As Exception
+
+                        End Try
+                        ' Cleared after every terminator, including failed ones, so a bad message
+                        ' does not leak into the next.
+                        data.SetLength(0)
+
+                    ElseIf readByte = -1 Then
+
+                        Exit Sub
+
+                    Else
+
+                        data.WriteByte(Convert.ToByte(readByte))
+
+                    End If
+
+                Loop
+
+            End Using
+
+        Catch ex As Exception
+
+        Finally
+
+            ' Runs on every exit path, so Connected returns to False and ConnectedChanged fires
+            ' when the connection ends.
+            Me.Close()
+
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' The chat body is comma-separated as program id, station id, caster id, for example
+    ''' "12345,co678,910". Empty fields are dropped, and fewer than three fields are ignored without
+    ''' any event.
+    ''' </summary>
+    Private Sub ParseComment(ByVal document As XDocument)
+
+        Dim ns As XNamespace = XNamespace.Get("")
+
+        Dim posteventargs As PreviewLiveProgramStartEventArgs
+        Dim program As LiveProgram = Nothing
+        Dim programId As Id = Nothing
+        Try
+
+            Dim infoString As String = document.Elements(ns.GetName("chat")).Value
+            Dim info() As String = infoString.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+            If info.Length < 3 Then Exit Sub
+            programId = New Id(info(1))
+            ' An all-digit id gets the "lv" prefix, so "12345" becomes "lv12345". Any other id is
+            ' used as is.
+            program = New LiveProgram(If(Text.RegularExpressions.Regex.IsMatch(info(0), "^\d+$"), New Id("lv" & info(0)), New Id(info(0))), programId)
+            program.CasterId = Convert.ToInt32(info(2))
+
+            Select Case programId.Prefix
+                Case "co"
+                    Dim c As New Community(programId)
+                    program.Builder.Station = c
+                Case "ch"
+                    Dim c As New Channel(programId)
+                    program.Builder.Station = c
+            End Select
+            posteventargs = New PreviewLiveProgramStartEventArgs(program)
+            ' Preview handlers run before any network lookup, and setting Handled skips the
+            ' StreamInfo request.
+            Me.OnLiveProgramPreviewStart(posteventargs)
+
+        Catch ex As Exception
+
+            ' Parse failures still raise the preview event with the exception. Program may then be
+            ' Nothing or only partly filled.
+            posteventargs = New PreviewLiveProgramStartEventArgs(program, ex)
+            Me.OnLiveProgramPreviewStart(posteventargs)
+
+        End Try
+
+        If posteventargs.Handled Then
+
+            Exit Sub
+
+        End If
+
+        Try
+
+            Dim p As New StreamInfo(program.Id)
+            Try
+                p.Fill()
+            Catch ex As NicoVideoException
+                ' A "not_permitted" reply marks the program member-only and reports it without
+                ' title or description. Other errors go to the outer handler.
+                If ex.ErrorCode = "not_permitted" Then
+                    program.IsMemberOnly = True
+                    Me.OnLiveProgramStarted(New LiveProgramStartedEventArgs(program))
+                    Exit Sub
+                Else
+                    Throw ex
+                End If
+
+            End Try
+
+            program.Title = p.Title
+            program.Description = p.Description
+
+            ' The station was created from the same prefix, so each cast matches. Any other prefix
+            ' leaves the station unnamed.
+            Select Case programId.Prefix
+                Case "co"
+                    Dim c As Community = program.Station
+                    c.Name = p.StationName
+                    c.IconUri = p.StationIconUri
+                Case "ch"
+                    Dim c As Channel = program.Station
+                    c.Name = p.StationName
+                    c.IconUri = p.StationIconUri
+
+            End Select
+
+            Me.OnLiveProgramStarted(New LiveProgramStartedEventArgs(program))
+
+        Catch ex As Exception
+
+            ' Lookup failures are reported through the event with Error set, because this runs on
+            ' the reader thread and has no caller to throw to.
+            Me.OnLiveProgramStarted(New LiveProgramStartedEventArgs(program, ex))
+
+        End Try
+
+    End Sub
+
+#Region "IDisposable Support"
+    '重複する呼び出しを検出するには
+
+    Private disposedValue As Boolean ' 重複する呼び出しを検出するには
+
+    ' IDisposable
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+
+        If Not Me.disposedValue Then
+
+            If disposing Then
+
+                Me.Close()
+            End If
+
+        End If
+        ' Only the first call with disposing True closes the connection.
+        Me.disposedValue = True
+    End Sub
+
+    ' このコードは、破棄可能なパターンを正しく実装できるように Visual Basic によって追加されました。
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        '解放時に、このコードを変更しないでください。上の Dispose(ByVal disposing As Boolean) にクリーンアップ コードを記述します。
+
+        Me.Dispose(True)
+
+        GC.SuppressFinalize(Me)
+
+    End Sub
+
+#End Region
+
+#End Region
+
+End Class
+End Namespace

@@ -1,0 +1,8 @@
+Namespace NamaAlert
+''' <summary>
+''' Code-behind for AlertWindow.xaml, whose markup holds only an empty grid.
+''' </summary>
+Public Class AlertWindow
+
+End Class
+End Namespace

@@ -1,0 +1,8 @@
+Namespace NamaAlert
+''' <summary>
+''' Code-behind for DetailsPage.xaml, whose markup holds only an empty grid.
+''' </summary>
+Public Class DetailsPage
+
+End Class
+End Namespace

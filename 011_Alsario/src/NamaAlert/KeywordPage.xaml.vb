@@ -1,0 +1,8 @@
+Namespace NamaAlert
+''' <summary>
+''' Code-behind for KeywordPage.xaml, whose markup holds only an empty grid.
+''' </summary>
+Public Class KeywordPage
+
+End Class
+End Namespace
