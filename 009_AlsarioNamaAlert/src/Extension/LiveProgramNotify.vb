@@ -10,5 +10,7 @@ Namespace Extension
 		All
 		''' <summary>お気に入りの生主の新しい番組</summary>
 		FavoriteOnly
+		''' <summary>番組の開始と終了</summary>
+		LiveStartedAndClosed
 	End Enum
 End Namespace

@@ -6,6 +6,10 @@ Namespace Extension
 Public NotInheritable Class PluginAttribute
 	Inherits Attribute
 
+	Public Sub New(ByVal guid As String)
+		Me.Guid = New Guid(guid)
+	End Sub
+
 	Public ReadOnly Property Guid As Guid
 
 	Public Property RequireLiveProgramNotify As LiveProgramNotify
