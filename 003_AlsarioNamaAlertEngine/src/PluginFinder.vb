@@ -109,7 +109,7 @@ Public Class PluginFinder
                     result.Add(New PluginFileInfo(file, attr.Guid))
                 Next
             Catch ex As Exception
-                OnSendSystemMessage(New SystemMessageEventArgs(SystemMessageKind.Type1Error, "プラグイン探索: " & ex.Message))
+                OnSendSystemMessage(New SystemMessageEventArgs(SystemMessageKind.Error, "プラグイン探索: " & ex.Message))
             End Try
         Next
 

@@ -210,7 +210,7 @@ namespace Alsario.NamaAlert.Engine
                             OnAirDetector_.RequestReInitialize();
                             Parent_.InvokeSendSystemMessage(
                                 new SystemMessageEventArgs(
-                                    SystemMessageKind.SendDebug,
+                                    SystemMessageKind.Verbose,
                                     "Can't connect the Rss Server"
                             ));
                         }
@@ -231,7 +231,7 @@ namespace Alsario.NamaAlert.Engine
                                 Thread.Sleep(ErrorDelay);
                                 Parent_.InvokeSendSystemMessage(
                                     new SystemMessageEventArgs(
-                                        SystemMessageKind.SendDebug,
+                                        SystemMessageKind.Verbose,
                                         "Can't connect the Rss Server"
                                 ));
                                 continue;

@@ -32,7 +32,7 @@ Module ExtensionModule
                                      .Title = program.Title, _
                                      .ShortContent = program.Content, _
                                      .Content = program.Content, _
-                                     .Caster = program.Caster, _
+                                     .CasterName = program.Caster, _
                                      .CommentCount = program.CommentCount, _
                                      .VisitorCount = program.VisitorCount, _
                                      .StartDateTime = program.StartDateTime, _
@@ -86,7 +86,7 @@ Module ExtensionModule
     Dim ret As New LivePrograms With {.Id = program.Id, _
                                       .Title = program.Title, _
                                       .Content = program.Content, _
-                                      .Caster = If(program.Caster, ""), _
+                                      .Caster = If(program.CasterName, ""), _
                                       .CommentCount = program.CommentCount, _
                                       .VisitorCount = program.VisitorCount, _
                                       .StartDateTime = program.StartDateTime, _

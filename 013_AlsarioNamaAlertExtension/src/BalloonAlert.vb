@@ -79,12 +79,12 @@ Public Class BalloonAlert
             sb.Append(.Station.Name)
             ' Caster may be Nothing; then the line holds only the channel name, with no empty
             ' parentheses.
-            If (.Caster IsNot Nothing) Then sb.Append(" (" & .Caster & ")")
+            If (.CasterName IsNot Nothing) Then sb.Append(" (" & .CasterName & ")")
             sb.Append(vbCrLf)
 
-            ' Only SuperLive broadcasts get the reserved tag; community broadcasts never show it,
+            ' Only official broadcasts get the reserved tag; community broadcasts never show it,
             ' even when reserved.
-            If (.Station.Kind = StationKind.SuperLive AndAlso .IsReserved) Then
+            If (.Station.Kind = StationKind.Official AndAlso .IsReserved) Then
                 sb.Append("[予約]")
             ElseIf (.Station.Kind = StationKind.Community) Then
                 '特に表記しない

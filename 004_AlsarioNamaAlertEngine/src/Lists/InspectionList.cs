@@ -60,7 +60,7 @@ namespace Alsario.NamaAlert.Engine.Lists {
             // もし、追加するものがコミュニティ企画放送でかつその放送開始時刻が
             // 現在登録されている放送の開始時刻より新しければ上書きする
             // 検査の高速化のため。
-            if(item.Station.Kind == StationKind.CommunityLive && item.StartDateTime > CommunityLatestPubTime) {
+            if(item.Station.Kind == StationKind.Community && item.StartDateTime > CommunityLatestPubTime) {
                 // Only community-live programs advance the cutoff that Inspect compares against.
                 CommunityLatestPubTime = item.StartDateTime;
             }

@@ -63,7 +63,7 @@ Namespace NamaAlert.Grouping
                         Select Case (program.Station.Kind)
                             Case StationKind.Channel
                                 groupName = "チャンネル"
-                            Case StationKind.User
+                            Case StationKind.Community
                                 groupName = "ユーザー放送"
                         End Select
                         Exit Select

@@ -43,10 +43,10 @@ Public Class LiveProgramViewModel
     Public Property Caster() As String
         Get
             ' A missing caster is shown as an empty string, so bindings never receive Nothing.
-            Return If(Model.Caster, "")
+            Return If(Model.CasterName, "")
         End Get
         Set(ByVal value As String)
-            Model.Caster = value
+            Model.CasterName = value
             OnPropertyChanged("Caster")
         End Set
     End Property

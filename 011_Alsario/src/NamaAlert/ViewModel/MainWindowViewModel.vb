@@ -461,8 +461,8 @@ Namespace NamaAlert.ViewModel
                 If Not .IsReserved AndAlso program.IsReserved Then
                     .IsReserved = True
                 End If
-                If program.Caster <> "" Then
-                    .Caster = program.Caster
+                If program.CasterName <> "" Then
+                    .Caster = program.CasterName
                 End If
                 If program.Content <> "" Then
                     .Content = program.Content
