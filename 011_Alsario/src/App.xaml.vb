@@ -160,7 +160,7 @@ Friend Class Application
             ' Elements on the document matches only a root named "settings".
             If Doc.Elements(TagSettings).Count > 0 Then
                 ' 最上位要素から読み込む
-                Settings.Deserialize(Doc.Elements(TagSettings).First)
+                Settings.Deserialize(Doc.Elements(TagSettings).Elements.First)
 
                 ' UI 要素を取得する
                 If Doc.Elements(TagSettings).Elements(TagUI).Elements(TagMainWindow).Count > 0 Then

@@ -536,9 +536,9 @@ Partial Public Class Crawler
 
     ''' <summary>
     ''' Returns "" when the request fails with a WebException. Other exceptions propagate to the
-    ''' calling worker.
+    ''' calling worker. responseDate receives the response's date.
     ''' </summary>
-    Private Function GetContent(ByVal uri As Uri) As String
+    Private Function GetContent(ByVal uri As Uri, Optional ByRef responseDate As DateTime = Nothing) As String
         Dim result As String = ""
 
         Dim req = CType(WebRequest.Create(uri), HttpWebRequest)
@@ -551,6 +551,8 @@ Partial Public Class Crawler
         Try
             ' Get content and return.
             Dim resp = req.GetResponse()
+            ' The response's Date header, or the local clock where it has none.
+            If Not DateTime.TryParse(resp.Headers(HttpResponseHeader.Date), responseDate) Then responseDate = Now
             ' The body is always decoded as UTF-8, whatever charset the response declares.
             Using stream = resp.GetResponseStream(), _
                 sr = New StreamReader(stream, Encoding.UTF8)

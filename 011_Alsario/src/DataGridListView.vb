@@ -1,4 +1,3 @@
-Imports Microsoft.Windows.Controls
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Xml.Linq
@@ -66,5 +65,33 @@ Public Class DataGridListView
 
         Return topElement
     End Function
+
+    ''' <summary>
+    ''' Restores what Serialize wrote, matching Column elements to Columns by position. Display
+    ''' indexes are set in ascending order, so each column lands where it was saved.
+    ''' </summary>
+    Public Sub Deserialize(ByVal element As XElement)
+        Dim columnElements = element.Elements("Columns").Elements("Column").ToList()
+        Dim displayIndexes As New SortedList(Of Integer, DataGridColumn)
+
+        For index = 0 To Math.Min(columnElements.Count, Columns.Count) - 1
+            Dim column = Columns(index)
+            Dim columnElement = columnElements(index)
+
+            column.Width = CType(New DataGridLengthConverter().ConvertFromInvariantString(columnElement.Element("Width").Value), DataGridLength)
+            displayIndexes.Add(CInt(columnElement.Element("DisplayIndex").Value), column)
+            column.Visibility = CType([Enum].Parse(GetType(Visibility), columnElement.Element("Visibility").Value), Visibility)
+
+            Dim sortDirection As String = columnElement.Element("SortDirection").Value
+            If sortDirection <> "" Then
+                column.SortDirection = CType([Enum].Parse(GetType(ComponentModel.ListSortDirection), sortDirection), ComponentModel.ListSortDirection)
+                Items.SortDescriptions.Add(New ComponentModel.SortDescription(column.SortMemberPath, column.SortDirection.Value))
+            End If
+        Next
+
+        For Each pair In displayIndexes
+            pair.Value.DisplayIndex = pair.Key
+        Next
+    End Sub
 
 End Class

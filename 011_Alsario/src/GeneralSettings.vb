@@ -81,3 +81,10 @@ Public Class GeneralSettings
 	End Property
 
 End Class
+
+''' <summary>
+''' How often the live programs are crawled.
+''' </summary>
+Public Enum CrawlingInterval
+	Normal
+End Enum

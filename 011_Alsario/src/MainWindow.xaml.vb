@@ -89,7 +89,7 @@ Partial Public Class MainWindow
 
         Try
             If My.Settings.ReadConfig Then
-                ConfigClient = New ServiceReference.ConfigSoapClient
+                ConfigClient = New ServiceReference.ConfigSoapClient("ConfigSoap", My.Settings.ConfigSoapUri)
                 ConfigClient.GetSettingsAsync(My.Resources.Version)
             Else
                 InitializeNotification()
@@ -107,6 +107,16 @@ Partial Public Class MainWindow
         Catch ex As Exception
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the bounds of the normal state, which Save writes while the window is maximized or
+    ''' minimized.
+    ''' </summary>
+    Private Sub MainWindow_SizeChanged(sender As Object, e As SizeChangedEventArgs)
+        If WindowState = WindowState.Normal Then
+            WindowRect = New Rect(Left, Top, ActualWidth, ActualHeight)
+        End If
     End Sub
 
 #End Region
@@ -752,14 +762,14 @@ Partial Public Class MainWindow
 
         Dim o = DirectCast(e.OriginalSource, DependencyObject)
 
-        While Not o Is Nothing AndAlso Not (TypeOf (o) Is Microsoft.Windows.Controls.DataGridCell) AndAlso Not (TypeOf (o) Is Microsoft.Windows.Controls.Primitives.DataGridColumnHeader)
+        While Not o Is Nothing AndAlso Not (TypeOf (o) Is System.Windows.Controls.DataGridCell) AndAlso Not (TypeOf (o) Is System.Windows.Controls.Primitives.DataGridColumnHeader)
             o = VisualTreeHelper.GetParent(o)
         End While
 
         If o Is Nothing Then Exit Sub
 
-        If TypeOf o Is Microsoft.Windows.Controls.Primitives.DataGridColumnHeader Then
-        ElseIf TypeOf o Is Microsoft.Windows.Controls.DataGridCell Then
+        If TypeOf o Is System.Windows.Controls.Primitives.DataGridColumnHeader Then
+        ElseIf TypeOf o Is System.Windows.Controls.DataGridCell Then
             If e.ChangedButton <> MouseButton.Left Then Exit Sub
             If ProgramDataGrid.SelectedItems.Count <> 1 Then Exit Sub
             BrowserManager.OpenUri(DirectCast(ProgramDataGrid.SelectedItem, LiveProgram))
@@ -767,7 +777,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub ProgramDataGrid_RowDetailsVisibilityChanged(sender As Object, e As Microsoft.Windows.Controls.DataGridRowDetailsEventArgs)
+    Private Sub ProgramDataGrid_RowDetailsVisibilityChanged(sender As Object, e As System.Windows.Controls.DataGridRowDetailsEventArgs)
         Try
             If TypeOf e.Row.Item Is LiveProgram Then
                 DirectCast(e.Row.Item, LiveProgram).Station.NeedDisplay = True
@@ -779,14 +789,14 @@ Partial Public Class MainWindow
     Private Sub StationDataGird_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
 
         Dim o = TryCast(e.OriginalSource, DependencyObject)
-        While Not o Is Nothing AndAlso Not (TypeOf o Is Microsoft.Windows.Controls.DataGridCell) AndAlso Not (TypeOf o Is Microsoft.Windows.Controls.Primitives.DataGridColumnHeader)
+        While Not o Is Nothing AndAlso Not (TypeOf o Is System.Windows.Controls.DataGridCell) AndAlso Not (TypeOf o Is System.Windows.Controls.Primitives.DataGridColumnHeader)
             o = VisualTreeHelper.GetParent(o)
         End While
 
         If o Is Nothing Then Exit Sub
 
-        If TypeOf o Is Microsoft.Windows.Controls.Primitives.DataGridColumnHeader Then
-        ElseIf TypeOf o Is Microsoft.Windows.Controls.DataGridCell Then
+        If TypeOf o Is System.Windows.Controls.Primitives.DataGridColumnHeader Then
+        ElseIf TypeOf o Is System.Windows.Controls.DataGridCell Then
             If e.ChangedButton <> MouseButton.Left Then Exit Sub
             If StationDataGrid.SelectedItems.Count <> 1 Then Exit Sub
 
@@ -826,19 +836,19 @@ Partial Public Class MainWindow
     Private Sub DataGridCell_PreviewMouseLeftButtonDown(ByVal sender As Object, ByVal e As Input.MouseButtonEventArgs)
 
         ' Select all cells in the row when clicking from any cell in the row
-        Dim cell = TryCast(sender, Microsoft.Windows.Controls.DataGridCell)
+        Dim cell = TryCast(sender, System.Windows.Controls.DataGridCell)
         If cell IsNot Nothing AndAlso Not cell.IsEditing AndAlso Not cell.IsReadOnly Then
             If Not cell.IsFocused Then
                 cell.Focus()
             End If
-            Dim parentGrid = FindVisualParent(Of Microsoft.Windows.Controls.DataGrid)(cell)
+            Dim parentGrid = FindVisualParent(Of System.Windows.Controls.DataGrid)(cell)
             If parentGrid IsNot Nothing Then
-                If parentGrid.SelectionUnit <> Microsoft.Windows.Controls.DataGridSelectionUnit.FullRow Then
+                If parentGrid.SelectionUnit <> System.Windows.Controls.DataGridSelectionUnit.FullRow Then
                     If Not cell.IsSelected Then
                         cell.IsSelected = True
                     End If
                 Else
-                    Dim row = FindVisualParent(Of Microsoft.Windows.Controls.DataGridRow)(cell)
+                    Dim row = FindVisualParent(Of System.Windows.Controls.DataGridRow)(cell)
                     If row IsNot Nothing AndAlso Not row.IsSelected Then
                         row.IsSelected = True
                     End If

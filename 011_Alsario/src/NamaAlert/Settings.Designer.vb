@@ -12,6 +12,246 @@ Namespace NamaAlert
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("NamaAlert")>  _
+        Public Property UserAgent() As String
+            Get
+                Return CType(Me("UserAgent"),String)
+            End Get
+            Set
+                Me("UserAgent") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://live.nicovideo.jp/recent/rss?tab=&sort=&p={0}")>  _
+        Public Property LiveProgramsFeedUriFormat() As String
+            Get
+                Return CType(Me("LiveProgramsFeedUriFormat"),String)
+            End Get
+            Set
+                Me("LiveProgramsFeedUriFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://live.nicovideo.jp/watch/{0}")>  _
+        Public Property LiveProgramUriFormat() As String
+            Get
+                Return CType(Me("LiveProgramUriFormat"),String)
+            End Get
+            Set
+                Me("LiveProgramUriFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://com.nicovideo.jp/community/{0}")>  _
+        Public Property CommunityUriFormat() As String
+            Get
+                Return CType(Me("CommunityUriFormat"),String)
+            End Get
+            Set
+                Me("CommunityUriFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://ch.nicovideo.jp/channel/{0}")>  _
+        Public Property ChannelUriFormat() As String
+            Get
+                Return CType(Me("ChannelUriFormat"),String)
+            End Get
+            Set
+                Me("ChannelUriFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://com.nicovideo.jp/community/{0}")>  _
+        Public Property CommunityUriFormatForRetrieving() As String
+            Get
+                Return CType(Me("CommunityUriFormatForRetrieving"),String)
+            End Get
+            Set
+                Me("CommunityUriFormatForRetrieving") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://ch.nicovideo.jp/channel/{0}")>  _
+        Public Property ChannelUriFormatForRetrieving() As String
+            Get
+                Return CType(Me("ChannelUriFormatForRetrieving"),String)
+            End Get
+            Set
+                Me("ChannelUriFormatForRetrieving") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://icon.nicovideo.jp/community/{0}.jpg")>  _
+        Public Property CommunityIconUriFormat() As String
+            Get
+                Return CType(Me("CommunityIconUriFormat"),String)
+            End Get
+            Set
+                Me("CommunityIconUriFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://icon.nicovideo.jp/channel/{0}.jpg")>  _
+        Public Property ChannelIconUriFormat() As String
+            Get
+                Return CType(Me("ChannelIconUriFormat"),String)
+            End Get
+            Set
+                Me("ChannelIconUriFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<title>\s*(?<name>.*?)\s*-[^-<]*</title>")>  _
+        Public Property CommunityPageRegEx() As String
+            Get
+                Return CType(Me("CommunityPageRegEx"),String)
+            End Get
+            Set
+                Me("CommunityPageRegEx") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<title>\s*(?<name>.*?)\s*-[^-<]*</title>")>  _
+        Public Property ChannelPageRegEx() As String
+            Get
+                Return CType(Me("ChannelPageRegEx"),String)
+            End Get
+            Set
+                Me("ChannelPageRegEx") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property LiveProgramPage_ProgramRegEx() As String
+            Get
+                Return CType(Me("LiveProgramPage_ProgramRegEx"),String)
+            End Get
+            Set
+                Me("LiveProgramPage_ProgramRegEx") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<meta property=""og:title"" content=""(?<title>[^""]*)""")>  _
+        Public Property LiveProgramPage_TitleRegEx() As String
+            Get
+                Return CType(Me("LiveProgramPage_TitleRegEx"),String)
+            End Get
+            Set
+                Me("LiveProgramPage_TitleRegEx") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<meta property=""og:description"" content=""(?<content>[^""]*)""")>  _
+        Public Property LiveProgramPage_ContentRegEx() As String
+            Get
+                Return CType(Me("LiveProgramPage_ContentRegEx"),String)
+            End Get
+            Set
+                Me("LiveProgramPage_ContentRegEx") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<meta name=""author"" content=""(?<caster>[^""]*)""")>  _
+        Public Property LiveProgramPage_CasterRegEx() As String
+            Get
+                Return CType(Me("LiveProgramPage_CasterRegEx"),String)
+            End Get
+            Set
+                Me("LiveProgramPage_CasterRegEx") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property ProxyUserName() As String
+            Get
+                Return CType(Me("ProxyUserName"),String)
+            End Get
+            Set
+                Me("ProxyUserName") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property ProxyPassword() As String
+            Get
+                Return CType(Me("ProxyPassword"),String)
+            End Get
+            Set
+                Me("ProxyPassword") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("30")>  _
+        Public Property AirMinutes() As Integer
+            Get
+                Return CType(Me("AirMinutes"),Integer)
+            End Get
+            Set
+                Me("AirMinutes") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property ReadConfig() As Boolean
+            Get
+                Return CType(Me("ReadConfig"),Boolean)
+            End Get
+            Set
+                Me("ReadConfig") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://namaalert.example/config.asmx")>  _
+        Public Property ConfigSoapUri() As String
+            Get
+                Return CType(Me("ConfigSoapUri"),String)
+            End Get
+            Set
+                Me("ConfigSoapUri") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

@@ -189,6 +189,23 @@ Namespace ServiceReference
         End Property
     End Class
     
+    ''' <summary>
+    ''' The config service's contract. Its endpoint, named ConfigSoap, is in app.config; the program
+    ''' gives the address from My.Settings.ConfigSoapUri.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0"),  _
+     System.ServiceModel.ServiceContractAttribute([Namespace]:="http://namaalert.example/", ConfigurationName:="ServiceReference.ConfigSoap")>  _
+    Public Interface ConfigSoap
+        
+        <System.ServiceModel.OperationContractAttribute(Action:="http://namaalert.example/GetSettings", ReplyAction:="*")>  _
+        Function GetSettings(ByVal request As GetSettingsRequest) As GetSettingsResponse
+        
+        <System.ServiceModel.OperationContractAttribute(AsyncPattern:=true, Action:="http://namaalert.example/GetSettings", ReplyAction:="*")>  _
+        Function BeginGetSettings(ByVal request As GetSettingsRequest, ByVal callback As System.AsyncCallback, ByVal asyncState As Object) As System.IAsyncResult
+        
+        Function EndGetSettings(ByVal result As System.IAsyncResult) As GetSettingsResponse
+    End Interface
+    
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")>  _
     Partial Public Class ConfigSoapClient

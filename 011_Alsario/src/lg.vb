@@ -1,0 +1,11 @@
+''' <summary>
+''' The program's error log. Entries go to My.Log, whose file log lies under the user's
+''' application data folder.
+''' </summary>
+Friend Module lg
+
+    Public Sub E(ByVal ex As Exception)
+        My.Log.WriteException(ex)
+    End Sub
+
+End Module
