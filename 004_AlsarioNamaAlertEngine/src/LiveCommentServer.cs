@@ -385,7 +385,7 @@ namespace Alsario.NamaAlert.Engine
                         else
                         {
                             string ticket = LiveCommentServer.GetTicket(MailAdddress, Password, this.UserAgent);
-                            if (ticket != null) remoteParams = GetServerData(ticket);
+                            if (ticket != null) remoteParams = GetServerData(ticket, this.UserAgentForGettingAlertStatus);
                         }
 
                         // A null result means the login or the status request was rejected. The

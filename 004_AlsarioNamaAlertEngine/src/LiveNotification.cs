@@ -252,8 +252,9 @@ namespace Alsario.NamaAlert.Engine
         /// </summary>
         public void Dispose()
         {
-            // This stops only the crawler. The semaphore is not disposed.
+            // This stops the crawler and the reserve follower. The semaphore is not disposed.
             LiveProgram_.Dispose();
+            if (ReserveProgram_ != null) ReserveProgram_.Dispose();
         }
         internal void InvokeSendSystemMessage(SystemMessageEventArgs e)
         {

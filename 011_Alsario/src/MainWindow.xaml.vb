@@ -1175,9 +1175,9 @@ Partial Public Class MainWindow
         NotificationTimer.Stop()
         Try
             If Context.Keywords.Count = 0 Then
-                LiveNotification.ChangeCrawlingMode(CrawlingMode.Light)
+                LiveNotification.ChangeCrawlingMode(CrawlingMode.Sleep)
             Else
-                LiveNotification.ChangeCrawlingMode(CrawlingMode.Middle)
+                LiveNotification.ChangeCrawlingMode(CrawlingMode.NormalWithoutClosedNotification)
             End If
 
             SleepingTimer.Interval = New TimeSpan(0, 0, 30)

@@ -5,6 +5,7 @@ using System.Net;
 using System.Threading;
 using System.Xml;
 using Alsario.NamaAlert.Engine.Feeder.Util;
+using Alsario.NamaAlert.Model;
 
 namespace Alsario.NamaAlert.Engine.Feeder {
     static class ReserveDataFeeder {

@@ -5,10 +5,10 @@ namespace Alsario.NamaAlert.Engine.Feeder.Util
     internal static class Util
     {
         /// <summary>
-        /// Seconds, not ticks: 1970-01-01 09:00 on the local clock divided by 10,000,000 ticks per
-        /// second.
+        /// Seconds, not ticks: the Unix epoch on the local clock (09:00 in Japan) divided by
+        /// 10,000,000 ticks per second.
         /// </summary>
-        static readonly long TheEpoch = new DateTime(1970, 1, 1, 9, 0, 0, DateTimeKind.Local).Ticks / 10000000L;
+        static readonly long TheEpoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToLocalTime().Ticks / 10000000L;
         private const long ConversionParameter = 10000000L;
         /// <summary>
         /// 18,000,000,000 ticks is 30 minutes at 100 ns per tick.
