@@ -1,7 +1,5 @@
 Imports System.Text
 Imports Alsario.NamaAlert.Model
-Imports Alsario.NamaAlert.Util
-Imports Alsario.NamaAlert.Util.Extension
 
 ''' <summary>
 ''' バルーン通知プラグインを提供します。

@@ -212,6 +212,11 @@ Public Class PluginWrapper
 		RaiseEvent SendSystemMessage(Me, e)
 	End Sub
 
+	Public Event RequestSaveSettings As EventHandler(Of SaveSettingsEventArgs)
+	Protected Overridable Sub OnRequestSaveSettings(e As SaveSettingsEventArgs)
+		RaiseEvent RequestSaveSettings(Me, e)
+	End Sub
+
 	''' <summary>
 	''' These handlers raise the events again with this wrapper as sender, so the host can tell
 	''' which plugin made the request.
@@ -230,6 +235,10 @@ Public Class PluginWrapper
 
 	Private Sub Instance_SendSystemMessage(sender As Object, e As Model.SystemMessageEventArgs) Handles Instance.SendSystemMessage
 		OnSendSystemMessage(e)
+	End Sub
+
+	Private Sub Instance_RequestSaveSettings(sender As Object, e As SaveSettingsEventArgs) Handles Instance.RequestSaveSettings
+		OnRequestSaveSettings(e)
 	End Sub
 End Class
 End Namespace
