@@ -54,6 +54,7 @@ namespace Alsario.NamaAlert.Extension.Model
             {
                 this.smtpPassword.AppendChar(c);
             }
+            this.smtpUseSsl = setting.GetBoolean("SmtpUseSsl", false);
         }
 
         public IPluginSettings PluginSettings { get { return this.setting; } }
