@@ -1,4 +1,4 @@
-Imports Alsario.Engine.LiveNotification
+Imports Alsario.NamaAlert.Engine.LiveNotification
 
 Public Class AlertManager
     Private _settings As UserSettings

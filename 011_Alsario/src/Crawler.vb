@@ -11,7 +11,7 @@ Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Xml
 Imports System.Xml.Linq
-Imports Engine.LiveNotification
+Imports Alsario.NamaAlert.Engine.LiveNotification
 Imports <xmlns:nicolive="http://live.nicovideo.jp/">
 
 #End Region

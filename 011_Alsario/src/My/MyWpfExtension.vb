@@ -72,22 +72,6 @@ Namespace My
         <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1812:AvoidUninstantiatedInternalClasses")> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
-            Public m_AlertWindow As AlertWindow
-            ''' <summary>
-            ''' Reading creates the window when the field is Nothing; the setter accepts only
-            ''' Nothing or the current instance and throws ArgumentException for any other window.
-            ''' </summary>
-            Public Property AlertWindow() As AlertWindow
-                Get
-                    m_AlertWindow = Create__Instance__(m_AlertWindow)
-                    Return m_AlertWindow
-                End Get
-                Set(ByVal value As AlertWindow)
-                    If value Is m_AlertWindow Then Return
-                    If Not value Is Nothing Then Throw New System.ArgumentException("Property can only be set to Nothing")
-                    Dispose__Instance__(m_AlertWindow)
-                End Set
-            End Property
             ''' <summary>
             ''' Returns the given instance unchanged when it is set; otherwise constructs a new
             ''' window of type T.

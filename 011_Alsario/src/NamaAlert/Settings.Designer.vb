@@ -75,7 +75,7 @@ Namespace NamaAlert
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("http://com.nicovideo.jp/community/{0}")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://ext.nicovideo.jp/thumb_community/{0}")>  _
         Public Property CommunityUriFormatForRetrieving() As String
             Get
                 Return CType(Me("CommunityUriFormatForRetrieving"),String)
@@ -87,7 +87,7 @@ Namespace NamaAlert
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("http://ch.nicovideo.jp/channel/{0}")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://ext.nicovideo.jp/thumb_channel/{0}")>  _
         Public Property ChannelUriFormatForRetrieving() As String
             Get
                 Return CType(Me("ChannelUriFormatForRetrieving"),String)
@@ -123,7 +123,7 @@ Namespace NamaAlert
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("<title>\s*(?<name>.*?)\s*-[^-<]*</title>")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("class=""community_name""[^>]*>\s*<a [^>]*>(?<name>[^<]*)</a>")>  _
         Public Property CommunityPageRegEx() As String
             Get
                 Return CType(Me("CommunityPageRegEx"),String)
@@ -135,7 +135,7 @@ Namespace NamaAlert
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("<title>\s*(?<name>.*?)\s*-[^-<]*</title>")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("class=""channel_name""[^>]*>\s*<a [^>]*>(?<name>[^<]*)</a>")>  _
         Public Property ChannelPageRegEx() As String
             Get
                 Return CType(Me("ChannelPageRegEx"),String)
