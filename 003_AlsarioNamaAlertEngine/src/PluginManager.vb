@@ -6,7 +6,7 @@ Public Class PluginManager : Implements ISystemMessageSender
         RaiseEvent PluginFound(Me, e)
     End Sub
     Public Event SendSystemMessage As EventHandler(Of SystemMessageEventArgs) Implements ISystemMessageSender.SendSystemMessage
-    Protected Overridable Sub OnSendSystemMessage(ByVal e As SystemMessageEventArgs) Implements ISystemMessageSender.OnSendSystemMessage
+    Protected Overridable Sub OnSendSystemMessage(ByVal e As SystemMessageEventArgs)
         RaiseEvent SendSystemMessage(Me, e)
     End Sub
 #End Region

@@ -164,7 +164,7 @@ Public Class UserData
   Public Sub SaveStations(stations As IList(Of Model.Station))
     Dim db As New DatabaseContext(Connection)
     Try
-      For Each ms In stations
+      For Each ms As Model.Station In stations
         Dim stationId = ms.Id
         Dim s = From ss In db.Stations Where ss.Id = stationId
         If Not s.Count = 0 Then
