@@ -44,7 +44,7 @@ Public Class LiveSiteTests
     <Fact>
     Public Async Function GetStationAsyncRaisesStationRetrievedFromTheStationPage() As Task
         Dim site As New LiveSite(Folder)
-        Dim retrieved As New TaskCompletionSource(Of Station)
+        Dim retrieved As New TaskCompletionSource(Of NamaAlert.Model.Station)
         AddHandler site.StationRetrieved, Sub(sender, e) retrieved.TrySetResult(e.Station)
         site.GetStationAsync("CO1234")
         Dim station = Await Within(retrieved.Task)
