@@ -156,7 +156,8 @@ Partial Public Class Crawler
             e.Result = New Station() With _
             {
                 .Id = station_id,
-                .Name = HttpUtility.UrlDecode(m.Groups("name").Value)
+                .Name = HttpUtility.UrlDecode(m.Groups("name").Value),
+                .IconUri = iconUri
             }
         Else
             ' Completed with null value.

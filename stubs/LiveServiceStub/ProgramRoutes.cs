@@ -1,7 +1,11 @@
-// Stand-in for the program's config service (the SOAP 1.1 service at ConfigSoapUri, by default
-// http://namaalert.example/config.asmx) that 011 asks at start for its latest version and for new
-// values of its settings. It answers GetSettings with the pairs of the server's own Config list.
+// Stand-in for what the program (011) reads beside the live service: its config service (the SOAP
+// 1.1 service at ConfigSoapUri, by default http://namaalert.example/config.asmx), asked at start
+// for the latest version and new values of its settings, which answers GetSettings with the pairs
+// of the server's own Config list; and the station icons (icon.nicovideo.jp, icon.nimg.jp), a
+// blank image for each station of the list.
 using System.Collections.Generic;
+using System.IO;
+using System.Linq;
 using System.Xml.Linq;
 
 namespace Stubs.LiveService
@@ -10,6 +14,14 @@ namespace Stubs.LiveService
     {
         private static readonly XNamespace Soap = "http://schemas.xmlsoap.org/soap/envelope/";
         private static readonly XNamespace ConfigService = "http://namaalert.example/";
+
+        /// <summary>A blank 1x1 GIF, the placeholder for every station's icon.</summary>
+        private static readonly byte[] BlankIcon =
+        {
+            0x47, 0x49, 0x46, 0x38, 0x39, 0x61, 0x01, 0x00, 0x01, 0x00, 0x80, 0x00, 0x00, 0xFF, 0xFF, 0xFF,
+            0x00, 0x00, 0x00, 0x2C, 0x00, 0x00, 0x00, 0x00, 0x01, 0x00, 0x01, 0x00, 0x00, 0x02, 0x02, 0x44,
+            0x01, 0x00, 0x3B
+        };
 
         private readonly Dictionary<string, string> Config_ = new Dictionary<string, string>();
 
@@ -33,6 +45,20 @@ namespace Stubs.LiveService
                         new XElement(ConfigService + "Value", pair.Value)));
             return StubResponse.Xml(new XElement(Soap + "Envelope",
                 new XElement(Soap + "Body", new XElement(ConfigService + "GetSettingsResponse", result))).ToString());
+        }
+
+        /// <summary>A station's icon, named after its id (co1234.jpg): the blank image for a station of the list.</summary>
+        [Route("icon.nicovideo.jp", "/community/")]
+        [Route("icon.nicovideo.jp", "/channel/")]
+        [Route("icon.nimg.jp", "/community/")]
+        [Route("icon.nimg.jp", "/channel/")]
+        private StubResponse StationIcon(StubRequest request)
+        {
+            var id = Path.GetFileNameWithoutExtension(request.Url.AbsolutePath);
+            bool known;
+            lock (SyncRoot) known = Stations.Any(s => s.Id == id);
+            if (!known) return StubResponse.Text("no icon", "text/plain", 404);
+            return new StubResponse { StatusCode = 200, ContentType = "image/gif", Body = BlankIcon };
         }
     }
 }
