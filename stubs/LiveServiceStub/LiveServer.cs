@@ -1,7 +1,8 @@
 // Stand-in for the video site's live service (live.nicovideo.jp and its TCP alert stream), which
 // can't be reached from here. It listens on 127.0.0.1 and answers as an HTTP proxy would, so the
 // code keeps its URLs: a test sets WebRequest.DefaultWebProxy to Proxy, a run sets http_proxy.
-// Routes are methods marked [Route(host, path)] in any file of this partial class.
+// Routes are methods marked [Route(host, path)] in any file of this partial class; a request
+// sent to 127.0.0.1 itself (a setting that names the stand-in) is routed by its path alone.
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -22,10 +23,17 @@ namespace Stubs.LiveService
     {
         public RouteAttribute(string host, string path)
         {
-            Key = host + path;
+            Host = host;
+            Path = path;
         }
 
-        public string Key { get; private set; }
+        public string Host { get; private set; }
+        public string Path { get; private set; }
+
+        public bool Matches(Uri url)
+        {
+            return (url.IsLoopback || url.Host == Host) && (url.AbsolutePath == Path || Path.EndsWith("/") && url.AbsolutePath.StartsWith(Path));
+        }
     }
 
     public class StubRequest
@@ -78,7 +86,7 @@ namespace Stubs.LiveService
     {
         private static readonly DateTime Epoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc);
 
-        private readonly Dictionary<string, MethodInfo> Routes_ = new Dictionary<string, MethodInfo>();
+        private readonly List<KeyValuePair<RouteAttribute, MethodInfo>> Routes_ = new List<KeyValuePair<RouteAttribute, MethodInfo>>();
         private readonly List<string> Chats_ = new List<string>();
         private readonly List<Stream> AlertClients_ = new List<Stream>();
         private readonly HashSet<int> Announced_ = new HashSet<int>();
@@ -94,7 +102,7 @@ namespace Stubs.LiveService
             PageSize = 18;
             foreach (var method in GetType().GetMethods(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic))
                 foreach (RouteAttribute route in method.GetCustomAttributes(typeof(RouteAttribute), false))
-                    Routes_[route.Key] = method;
+                    Routes_.Add(new KeyValuePair<RouteAttribute, MethodInfo>(route, method));
         }
 
         /// <summary>Lock this while changing the lists from outside.</summary>
@@ -238,11 +246,8 @@ namespace Stubs.LiveService
 
         private StubResponse Dispatch(StubRequest request)
         {
-            string key = request.Url.Host + request.Url.AbsolutePath;
-            MethodInfo route;
-            if (!Routes_.TryGetValue(key, out route))
-                route = Routes_.Where(r => r.Key.EndsWith("/") && key.StartsWith(r.Key)).OrderByDescending(r => r.Key.Length).Select(r => r.Value).FirstOrDefault();
-            if (route == null) return StubResponse.Text("not found: " + key, "text/plain", 404);
+            var route = Routes_.Where(r => r.Key.Matches(request.Url)).OrderByDescending(r => r.Key.Path.Length).Select(r => r.Value).FirstOrDefault();
+            if (route == null) return StubResponse.Text("not found: " + request.Url, "text/plain", 404);
             try
             {
                 return (StubResponse)route.Invoke(this, new object[] { request });

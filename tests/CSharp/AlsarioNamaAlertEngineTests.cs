@@ -88,7 +88,7 @@ namespace Alsario.Tests.AlsarioNamaAlertEngine
                 leaving.Closed = true;
                 Assert.True(closed.TryTake(out program, Timeout));
                 Assert.Equal(1101, program.Id);
-                Assert.Equal(0, closed.Count);
+                Assert.Empty(closed);
             }
         }
 
@@ -111,7 +111,7 @@ namespace Alsario.Tests.AlsarioNamaAlertEngine
                 SystemMessageEventArgs message;
                 Assert.True(messages.TryTake(out message, Timeout));
                 Assert.Equal(SystemMessageKind.Verbose, message.Kind);
-                Assert.Equal(0, started.Count);
+                Assert.Empty(started);
 
                 WebRequest.DefaultWebProxy = Server.Proxy;
                 LiveProgram program;

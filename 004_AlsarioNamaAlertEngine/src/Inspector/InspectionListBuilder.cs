@@ -1,4 +1,3 @@
-using System;
 using System.Threading;
 using Alsario.NamaAlert.Engine.Feeder;
 using Alsario.NamaAlert.Engine.Lists;
