@@ -14,7 +14,7 @@ Public Class DefaultAlert
     Dim Helper As IHelper
 
 
-    Property PostMessage As PostMessageCallback Implements IAddIn.PostMessage
+    Property PostMessage As PostMessageCallback Implements IDestinationAddIn.PostMessage
     Event Deactivated As EventHandler(Of EventArgs) Implements IAddIn.Deactivated
 
     Protected Sub OnDeactivated(e As EventArgs)

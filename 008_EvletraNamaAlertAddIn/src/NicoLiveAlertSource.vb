@@ -19,7 +19,7 @@ Public Class NicoLiveAlertSource
         RaiseEvent Deactivated(Me, e)
     End Sub
 
-    Property PostMessage As PostMessageCallback Implements IAddIn.PostMessage
+    Property PostMessage As PostMessageCallback Implements ISourceAddIn.PostMessage
     Property WriteLog As WriteLogCallback Implements ISourceAddIn.WriteLog
 
 
@@ -93,7 +93,7 @@ Public Class NicoLiveAlertSource
     Private Sub AlertClient_ConnectedChanged(sender As Object, e As System.EventArgs) Handles AlertClient.ConnectedChanged
         Dim log As New Log
 
-        log.Type = LogType.Info
+        log.Type = LogType.Information
         ' The host must set WriteLog before the connection state changes, or Invoke throws
         ' NullReferenceException.
         If AlertClient.Connected Then

@@ -19,6 +19,10 @@ Public Class NicoVideoException : Inherits Exception
         MyBase.New(message, innerException)
     End Sub
 
+    Public Sub New(ByVal status As String, ByVal errorCode As String, ByVal errorDescription As String)
+        Me.New(status, errorCode, errorDescription, Nothing, Nothing)
+    End Sub
+
     Public Sub New(ByVal status As String, ByVal errorCode As String, ByVal errorDescription As String, ByVal innerException As Exception)
         ' A Nothing message makes the base Exception use its default message.
         Me.New(status, errorCode, errorDescription, Nothing, innerException)

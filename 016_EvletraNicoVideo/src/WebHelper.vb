@@ -1,4 +1,4 @@
-Imports System.Windows.Browser
+Imports System.Net
 
 ''' <summary>
 ''' Webを扱う操作を提供します。
@@ -11,8 +11,8 @@ Public NotInheritable Class WebHelper
     ''' <param name="value">デコードする HTML 文字列。</param>
     ''' <returns>デコードされた文字列。</returns>
     Public Shared Function HtmlDecode(ByVal value As String) As String
-        ' Delegates directly to HttpUtility in System.Windows.Browser.
-        Return HttpUtility.HtmlDecode(value)
+        ' Delegates directly to WebUtility in System.Net.
+        Return WebUtility.HtmlDecode(value)
     End Function
 
     ''' <summary>
@@ -21,9 +21,8 @@ Public NotInheritable Class WebHelper
     ''' <param name="value">エンコードする文字列。</param>
     ''' <returns>エンコードされた値。</returns>
     Public Shared Function HtmlEncode(ByVal value As String) As String
-        ' Delegates directly to HttpUtility in System.Windows.Browser, with no extra handling
-        ' here.
-        Return HttpUtility.HtmlEncode(value)
+        ' Delegates directly to WebUtility in System.Net, with no extra handling here.
+        Return WebUtility.HtmlEncode(value)
     End Function
 
 End Class

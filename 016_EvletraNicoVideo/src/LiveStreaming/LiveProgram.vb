@@ -21,10 +21,12 @@ Namespace LiveStreaming
 
 		Public Sub New(ByVal liveId As Id)
 			MyBase.New(liveId)
+			Uri = New Uri(String.Format(LiveProgramUrlFormat, Id))
 		End Sub
 
 		Public Sub New(ByVal liveId As String)
 			MyBase.New(liveId)
+			Uri = New Uri(String.Format(LiveProgramUrlFormat, Id))
 		End Sub
 
 		<DataMember()> _

@@ -41,9 +41,6 @@ Public Class SimpleSocketClient
         Dim waitReceiveData As New List(Of Byte)
 
         Dim connectArg As New SocketAsyncEventArgs
-        ' Silverlight checks a socket access policy before it connects. This setting makes it
-        ' fetch that policy over TCP instead of HTTP.
-        connectArg.SocketClientAccessPolicyProtocol = SocketClientAccessPolicyProtocol.Tcp
         connectArg.RemoteEndPoint = New DnsEndPoint(uri.Host, uri.Port)
         ' The socket, target, cookie and response accumulator travel together in UserToken through
         ' every stage. Each stage casts it back to exactly this Tuple type, so the type must match
@@ -71,7 +68,6 @@ Public Class SimpleSocketClient
         Dim waitReceiveData As New List(Of Byte)
 
         Dim connectArg As New SocketAsyncEventArgs
-        connectArg.SocketClientAccessPolicyProtocol = SocketClientAccessPolicyProtocol.Tcp
         connectArg.RemoteEndPoint = New DnsEndPoint(uri.Host, uri.Port)
         connectArg.UserToken = New Tuple(Of Socket, Uri, Cookie, List(Of Byte))(socket, uri, cookie, waitReceiveData)
 

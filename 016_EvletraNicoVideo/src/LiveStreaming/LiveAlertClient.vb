@@ -1,7 +1,8 @@
+Imports System.ComponentModel
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Text
-Imports Alsario.NicoVideo.LiveStreaming
+Imports Evletra.NicoVideo.LiveStreaming
 
 Namespace LiveStreaming
 ''' <summary>
@@ -10,7 +11,6 @@ Namespace LiveStreaming
 ''' a preview handler set Handled.
 ''' </summary>
 Public Class LiveAlertClient
-    Inherits ClientBase
     Implements IDisposable
 
 #Region "Constants"
@@ -74,6 +74,14 @@ Public Class LiveAlertClient
 
     End Sub
 
+    Public Event ConnectCompleted As EventHandler(Of AsyncCompletedEventArgs)
+
+    Protected Sub OnConnectCompleted(ByVal e As AsyncCompletedEventArgs)
+
+        RaiseEvent ConnectCompleted(Me, e)
+
+    End Sub
+
 #End Region
 
 #Region "Methods"
@@ -111,6 +119,26 @@ Public Class LiveAlertClient
             Me.OnConnectedChanged(EventArgs.Empty)
 
         End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Runs Connect on a worker thread, then raises ConnectCompleted there, with the exception
+    ''' that Connect threw, if any, as Error.
+    ''' </summary>
+    Public Sub ConnectAsync(ByVal initialReadCount As Integer)
+
+        Dim connectThread As New Threading.Thread(
+            Sub()
+                Dim [error] As Exception = Nothing
+                Try
+                    Me.Connect(initialReadCount)
+                Catch ex As Exception
+                    [error] = ex
+                End Try
+                Me.OnConnectCompleted(New AsyncCompletedEventArgs([error], False, Nothing))
+            End Sub)
+        connectThread.Start()
 
     End Sub
 
@@ -259,16 +287,16 @@ Public Class LiveAlertClient
             programId = New Id(info(1))
             ' An all-digit id gets the "lv" prefix, so "12345" becomes "lv12345". Any other id is
             ' used as is.
-            program = New LiveProgram(If(Text.RegularExpressions.Regex.IsMatch(info(0), "^\d+$"), New Id("lv" & info(0)), New Id(info(0))), programId)
-            program.CasterId = Convert.ToInt32(info(2))
+            program = New LiveProgram(If(Text.RegularExpressions.Regex.IsMatch(info(0), "^\d+$"), New Id("lv" & info(0)), New Id(info(0))))
+            program.Caster = New User(New Id(info(2)))
 
             Select Case programId.Prefix
                 Case "co"
-                    Dim c As New Community(programId)
-                    program.Builder.Station = c
+                    Dim c As New ChannelCommunity(programId)
+                    program.ChannelCommunity = c
                 Case "ch"
-                    Dim c As New Channel(programId)
-                    program.Builder.Station = c
+                    Dim c As New ChannelCommunity(programId)
+                    program.ChannelCommunity = c
             End Select
             posteventargs = New PreviewLiveProgramStartEventArgs(program)
             ' Preview handlers run before any network lookup, and setting Handled skips the
@@ -292,9 +320,9 @@ Public Class LiveAlertClient
 
         Try
 
-            Dim p As New StreamInfo(program.Id)
+            Dim p As StreamInfo = Nothing
             Try
-                p.Fill()
+                p = New StreamInfo(program.Id)
             Catch ex As NicoVideoException
                 ' A "not_permitted" reply marks the program member-only and reports it without
                 ' title or description. Other errors go to the outer handler.
@@ -315,11 +343,11 @@ Public Class LiveAlertClient
             ' leaves the station unnamed.
             Select Case programId.Prefix
                 Case "co"
-                    Dim c As Community = program.Station
+                    Dim c As ChannelCommunity = program.ChannelCommunity
                     c.Name = p.StationName
                     c.IconUri = p.StationIconUri
                 Case "ch"
-                    Dim c As Channel = program.Station
+                    Dim c As ChannelCommunity = program.ChannelCommunity
                     c.Name = p.StationName
                     c.IconUri = p.StationIconUri
 
