@@ -9,7 +9,7 @@ Imports Stubs.LiveService
 ''' 016's LiveAlertClient, as NicoLiveAlertSource (008) drives it, against the stand-in for the
 ''' live service. WebRequest.DefaultWebProxy is process-wide, so these run in one collection.
 ''' </summary>
-<Collection("WebRequest.DefaultWebProxy")>
+<Collection("DefaultWebProxy")>
 Public Class LiveAlertClientTests
 
     Private Shared ReadOnly Timeout As TimeSpan = TimeSpan.FromSeconds(20)
