@@ -37,6 +37,7 @@ Namespace NamaAlert
         ''' </summary>
         ''' <param name="text">文字列</param>
         ''' <param name="searchsOption">正規化オプション</param>
+        <System.Runtime.CompilerServices.Extension()>
         Public Function ToNormalize(text As String, searchsOption As SearchOptionsViewModel) As String
             ' Regex patterns are returned unchanged so normalization cannot alter their meaning.
             If (searchsOption.UseRegEx)
@@ -56,6 +57,7 @@ Namespace NamaAlert
             Return text
         End Function
 
+        <System.Runtime.CompilerServices.Extension()>
         Public Sub MoveToCenter(dialog As Window)
             Dim parentWindow As Window = dialog.Owner
             If (parentWindow Is Nothing)

@@ -207,7 +207,7 @@ Partial Public Class MainWindow
         If Me.NotifyIcon.Tag IsNot Nothing Then
             Dim uri As Uri = Me.NotifyIcon.Tag
 
-            BrowserManager.OpenUri(uri, Me.ViewModel.UISettings.BrowserOptions)
+            Manager.BrowserManager.OpenUri(uri, Me.ViewModel.UISettings.BrowserOptions)
         End If
     End Sub
 #End Region

@@ -6,6 +6,24 @@ Namespace NamaAlert
 Public Class OptionsWindow
 
   ''' <summary>
+  ''' The designer file declares PageList and ContentFrame, so the markup names neither; they are
+  ''' taken from the window's panel here.
+  ''' </summary>
+  Public Sub New()
+    InitializeComponent()
+    Dim panel As DockPanel = CType(Me.Content, DockPanel)
+    Me.PageList = CType(panel.Children(1), ListView)
+    Me.ContentFrame = CType(panel.Children(2), Frame)
+  End Sub
+
+  ''' <summary>
+  ''' Each item's Tag is the address of its page.
+  ''' </summary>
+  Private Sub PageList_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles PageList.SelectionChanged
+    Me.ContentFrame.Navigate(New Uri(CStr(Me.PageList.SelectedValue), UriKind.Relative))
+  End Sub
+
+  ''' <summary>
   ''' Runs on every navigation. PluginPage binds to the plugins view source and every other page
   ''' binds to UISettings.
   ''' </summary>
@@ -48,7 +66,7 @@ Public Class OptionsWindow
   End Sub
 
   Private Sub OptionsWindow_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-    Engine.Extension.ExtensionModule.MoveToCenter(Me)
+    Me.MoveToCenter()
   End Sub
 End Class
 End Namespace

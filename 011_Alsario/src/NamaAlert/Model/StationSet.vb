@@ -1,6 +1,5 @@
 Option Strict On
 
-Imports Engine.LiveSite
 
 Namespace NamaAlert.Model
 Partial Public Class StationSet

@@ -1,6 +1,5 @@
 Option Strict On
 
-Imports Engine.LiveSite
 Imports System
 Imports System.ComponentModel
 Imports System.Windows.Media

@@ -54,7 +54,7 @@ Namespace NamaAlert.ViewModel
 
             ' Plugin loading, database access and the server start run on this worker thread. They
             ' reach the UI thread only through the dispatcher.
-            Dim thread As New Threading.Thread(AddressOf Me.Initialize)
+            Dim thread As New System.Threading.Thread(AddressOf Me.Initialize)
             thread.Start()
         End Sub
         Private Sub Initialize()

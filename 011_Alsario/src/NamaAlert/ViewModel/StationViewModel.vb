@@ -240,7 +240,7 @@ Namespace NamaAlert.ViewModel
                 Try
                     ' Creating an existing directory is a no-op. An IOException is ignored and the
                     ' path is still stored.
-                    My.Computer.FileSystem.CreateDirectory(value)
+                    Global.Alsario.My.Computer.FileSystem.CreateDirectory(value)
                 Catch ex As IO.IOException
                 End Try
 
