@@ -12,9 +12,6 @@ namespace Stubs.LiveService
 {
     public partial class LiveServer
     {
-        private static readonly XNamespace Soap = "http://schemas.xmlsoap.org/soap/envelope/";
-        private static readonly XNamespace ConfigService = "http://namaalert.example/";
-
         /// <summary>A blank 1x1 GIF, the placeholder for every station's icon.</summary>
         private static readonly byte[] BlankIcon =
         {
@@ -35,16 +32,17 @@ namespace Stubs.LiveService
         [Route("namaalert.example", "/config.asmx")]
         private StubResponse ConfigSoap(StubRequest request)
         {
-            var call = XDocument.Parse(request.Body).Root.Element(Soap + "Body").Element(ConfigService + "GetSettings");
+            XNamespace soap = "http://schemas.xmlsoap.org/soap/envelope/", service = "http://namaalert.example/";
+            var call = XDocument.Parse(request.Body).Root.Element(soap + "Body").Element(service + "GetSettings");
             if (call == null) return StubResponse.Text("no such operation", "text/plain", 500);
-            var result = new XElement(ConfigService + "GetSettingsResult");
+            var result = new XElement(service + "GetSettingsResult");
             lock (SyncRoot)
                 foreach (var pair in Config_)
-                    result.Add(new XElement(ConfigService + "KeyValuePair",
-                        new XElement(ConfigService + "Key", pair.Key),
-                        new XElement(ConfigService + "Value", pair.Value)));
-            return StubResponse.Xml(new XElement(Soap + "Envelope",
-                new XElement(Soap + "Body", new XElement(ConfigService + "GetSettingsResponse", result))).ToString());
+                    result.Add(new XElement(service + "KeyValuePair",
+                        new XElement(service + "Key", pair.Key),
+                        new XElement(service + "Value", pair.Value)));
+            return StubResponse.Xml(new XElement(soap + "Envelope",
+                new XElement(soap + "Body", new XElement(service + "GetSettingsResponse", result))).ToString());
         }
 
         /// <summary>A station's icon, named after its id (co1234.jpg): the blank image for a station of the list.</summary>
