@@ -170,13 +170,6 @@ Partial Public Class MainWindow
         For Each favorite In Context.Stations
             LiveCommentServer.RegisterNotifiedStation(favorite.Id)
         Next
-        ' Favourites added later (look-up, program list, API) are watched from then on.
-        AddHandler Context.Stations.CollectionChanged, Sub(sender, e)
-                                                           If e.NewItems Is Nothing Then Exit Sub
-                                                           For Each added As Station In e.NewItems
-                                                               LiveCommentServer.RegisterNotifiedStation(added.Id)
-                                                           Next
-                                                       End Sub
         LiveCommentServer.Start()
         LiveNotification.Start(CrawlingMode.Normal)
 
