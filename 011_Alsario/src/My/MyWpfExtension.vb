@@ -68,10 +68,70 @@ Namespace My
         ''' <summary>
         ''' Exposes one lazily created instance per project window through My.Windows.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1812:AvoidUninstantiatedInternalClasses")> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
+            Public m_AlertWindow As NamaAlert.AlertWindow
+            ''' <summary>
+            ''' Reading creates the window when the field is Nothing; the setter accepts only
+            ''' Nothing or the current instance and throws ArgumentException for any other window.
+            ''' </summary>
+            Public Property AlertWindow() As NamaAlert.AlertWindow
+                Get
+                    m_AlertWindow = Create__Instance__(m_AlertWindow)
+                    Return m_AlertWindow
+                End Get
+                Set(ByVal value As NamaAlert.AlertWindow)
+                    If value Is m_AlertWindow Then Return
+                    If Not value Is Nothing Then Throw New System.ArgumentException("Property can only be set to Nothing")
+                    Dispose__Instance__(m_AlertWindow)
+                End Set
+            End Property
+            Public m_ImportWindow As ImportWindow
+            ''' <summary>
+            ''' Same create-on-read and reset-to-Nothing rules as AlertWindow.
+            ''' </summary>
+            Public Property ImportWindow() As ImportWindow
+                Get
+                    m_ImportWindow = Create__Instance__(m_ImportWindow)
+                    Return m_ImportWindow
+                End Get
+                Set(ByVal value As ImportWindow)
+                    If value Is m_ImportWindow Then Return
+                    If Not value Is Nothing Then Throw New System.ArgumentException("Property can only be set to Nothing")
+                    Dispose__Instance__(m_ImportWindow)
+                End Set
+            End Property
+            Public m_MainWindow As MainWindow
+            ''' <summary>
+            ''' Same create-on-read and reset-to-Nothing rules as AlertWindow.
+            ''' </summary>
+            Public Property MainWindow() As MainWindow
+                Get
+                    m_MainWindow = Create__Instance__(m_MainWindow)
+                    Return m_MainWindow
+                End Get
+                Set(ByVal value As MainWindow)
+                    If value Is m_MainWindow Then Return
+                    If Not value Is Nothing Then Throw New System.ArgumentException("Property can only be set to Nothing")
+                    Dispose__Instance__(m_MainWindow)
+                End Set
+            End Property
+            Public m_OptionsWindow As OptionsWindow
+            ''' <summary>
+            ''' Same create-on-read and reset-to-Nothing rules as AlertWindow.
+            ''' </summary>
+            Public Property OptionsWindow() As OptionsWindow
+                Get
+                    m_OptionsWindow = Create__Instance__(m_OptionsWindow)
+                    Return m_OptionsWindow
+                End Get
+                Set(ByVal value As OptionsWindow)
+                    If value Is m_OptionsWindow Then Return
+                    If Not value Is Nothing Then Throw New System.ArgumentException("Property can only be set to Nothing")
+                    Dispose__Instance__(m_OptionsWindow)
+                End Set
+            End Property
             ''' <summary>
             ''' Returns the given instance unchanged when it is set; otherwise constructs a new
             ''' window of type T.
