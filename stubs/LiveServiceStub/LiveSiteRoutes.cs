@@ -3,9 +3,9 @@
 // archive of every community's level and member count.
 using System;
 using System.IO;
-using System.IO.Compression;
 using System.Linq;
 using System.Security;
+using Ionic.Zlib;
 
 namespace Stubs.LiveService
 {
@@ -53,26 +53,7 @@ namespace Stubs.LiveService
                         writer.Write(station.Level << 24 | station.MemberCount & 0xFFFFFF);
                     }
             }
-            return new StubResponse { StatusCode = 200, ContentType = "application/octet-stream", Body = Zlib(records.ToArray()) };
-        }
-
-        /// <summary>A zlib stream (RFC 1950): header, deflate data, Adler-32 of the data.</summary>
-        private static byte[] Zlib(byte[] data)
-        {
-            var output = new MemoryStream();
-            output.WriteByte(0x78);
-            output.WriteByte(0x9C);
-            using (var deflate = new DeflateStream(output, CompressionMode.Compress, true))
-                deflate.Write(data, 0, data.Length);
-            uint a = 1, b = 0;
-            foreach (var value in data)
-            {
-                a = (a + value) % 65521;
-                b = (b + a) % 65521;
-            }
-            uint adler = b << 16 | a;
-            output.Write(new[] { (byte)(adler >> 24), (byte)(adler >> 16), (byte)(adler >> 8), (byte)adler }, 0, 4);
-            return output.ToArray();
+            return new StubResponse { StatusCode = 200, ContentType = "application/octet-stream", Body = ZlibStream.CompressBuffer(records.ToArray()) };
         }
     }
 }
