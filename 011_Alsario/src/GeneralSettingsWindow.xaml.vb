@@ -38,6 +38,9 @@ Partial Public Class GeneralSettingsWindow
     End Sub
 
     Private Sub DeleteCurrentVersionRun()
+        Using key = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+            If key IsNot Nothing Then key.DeleteValue(My.Application.Info.ProductName, False)
+        End Using
     End Sub
 
 #End Region

@@ -203,7 +203,7 @@ Partial Public Class MainWindow
         With added_cand
             .Id = programId
             .Title = If(program.Title <> "", program.Title, .Title)
-            .Content = If(program.Content <> "", program.Content, .Content)
+            .Content = If(program.Content <> "", program.Content, If(program.ShortContent <> "", program.ShortContent, .Content))
             .Caster = If(program.CasterName IsNot Nothing, program.CasterName, .Caster)
             .CommentCount = If(program.CommentCount > .CommentCount, program.CommentCount, .CommentCount)
             .VisitorCount = If(program.VisitorCount > .VisitorCount, program.VisitorCount, .VisitorCount)
@@ -1343,16 +1343,20 @@ Partial Public Class MainWindow
     End Function
 
     Public Function GetAlertedLivePrograms() As System.Collections.Generic.IList(Of Model.LiveProgram) Implements IApplicationService.GetAlertedLivePrograms
+        Return GetLivePrograms(Function(item) item.IsAlerted)
+    End Function
+
+    Private Function GetLivePrograms(filter As Func(Of LiveProgram, Boolean)) As IList(Of Model.LiveProgram)
         'inter thread
         If Not Dispatcher.CheckAccess Then
-            Return DirectCast(Dispatcher.Invoke(New Func(Of IList(Of Model.LiveProgram))(AddressOf GetAlertedLivePrograms), DispatcherPriority.Normal, Nothing), IList(Of Model.LiveProgram))
+            Return DirectCast(Dispatcher.Invoke(New Func(Of Func(Of LiveProgram, Boolean), IList(Of Model.LiveProgram))(AddressOf GetLivePrograms), DispatcherPriority.Normal, filter), IList(Of Model.LiveProgram))
         End If
 
         Dim ret As New List(Of Model.LiveProgram)
         Dim programs As IEnumerable(Of LiveProgram)
         Dim p As Model.LiveProgram
         Try
-            programs = Context.LivePrograms.Where(Function(item) item.IsAlerted)
+            programs = Context.LivePrograms.Where(filter)
             For Each program In programs
                 p = New Model.LiveProgram
                 p.CasterName = program.Caster
@@ -1375,7 +1379,7 @@ Partial Public Class MainWindow
     End Function
 
     Public Function GetAllLivePrograms() As System.Collections.Generic.IList(Of Model.LiveProgram) Implements IApplicationService.GetAllLivePrograms
-        Return Nothing
+        Return GetLivePrograms(Function(item) True)
     End Function
 
     Public Function GetFavoriteStations() As System.Collections.Generic.IList(Of Model.Station) Implements IApplicationService.GetFavoriteStations
@@ -1476,9 +1480,27 @@ Partial Public Class MainWindow
     End Sub
 
     Public Sub StartTimer(id As String, time As System.TimeSpan) Implements IApplicationService.StartTimer
+        'inter thread
+        If Not Dispatcher.CheckAccess Then
+            Dispatcher.Invoke(New Action(Of String, TimeSpan)(AddressOf StartTimer), DispatcherPriority.Normal, id, time)
+            Exit Sub
+        End If
+
+        RamenTimer.Stop()
+        RamenTimer.Interval = time
+        Context.RunningTimer = True
+        RamenTimer.Start()
     End Sub
 
     Public Sub StopTimer(id As String) Implements IApplicationService.StopTimer
+        'inter thread
+        If Not Dispatcher.CheckAccess Then
+            Dispatcher.Invoke(New Action(Of String)(AddressOf StopTimer), DispatcherPriority.Normal, id)
+            Exit Sub
+        End If
+
+        RamenTimer.Stop()
+        Context.RunningTimer = False
     End Sub
 
     Private Sub OpenNiconamaCommentViewerCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)

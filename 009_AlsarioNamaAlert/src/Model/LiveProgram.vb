@@ -35,6 +35,11 @@ Public Class LiveProgram
 		End Get
 	End Property
 
+	''' <summary>The program's station name, the last line of an alert mail.</summary>
+	Public Overrides Function ToString() As String
+		Return Station.Name
+	End Function
+
 	''' <summary>A copy whose Station is a copy too.</summary>
 	Public Function Clone() As Object Implements ICloneable.Clone
 		Dim ret = DirectCast(MemberwiseClone(), LiveProgram)
