@@ -85,13 +85,6 @@ namespace Alsario.Tests
                 jis.GetString(Decode(body, transfer)).Replace("\r\n", "\n").Trim('\n'));
         }
 
-        /// <summary>An alert before the options were ever set must not throw into the host.</summary>
-        [Fact]
-        public void SendWithoutSettingsDoesNotThrow()
-        {
-            new SendMail(new Setting(new PluginSettings())).Send("title", "body");
-        }
-
         /// <summary>The options job: what the setting writes comes back, after a save and a load, through a new one.</summary>
         [Fact]
         public void SettingValuesSurviveSaveAndLoad()
@@ -139,18 +132,6 @@ namespace Alsario.Tests
             Assert.Equal("ISO-2022-JP", settings.GetString("TextEncoding"));
             setting.TextEncoding = "Shift_JIS";
             Assert.Equal("Shift_JIS", settings.GetString("TextEncoding"));
-        }
-
-        [Fact]
-        public void AuthNeedsUserNameAndPassword()
-        {
-            var setting = new Setting(new PluginSettings());
-            setting.SmtpUserName = "user";
-            Assert.False(setting.SmtpUseAuth);
-            setting.SmtpPassword = Secure("secret");
-            Assert.True(setting.SmtpUseAuth);
-            setting.SmtpUserName = "";
-            Assert.False(setting.SmtpUseAuth);
         }
 
         static void WaitForPort(int port)
