@@ -1077,14 +1077,11 @@ Partial Public Class MainWindow
 #Region "Ramen"
 
     Private Sub SetTimerCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        RamenTimer.Stop()
         Dim minutes As Integer = CInt(e.Parameter)
         If minutes = 0 Then
-            Context.RunningTimer = False
+            StopTimer(Nothing)
         Else
-            Context.RunningTimer = True
-            RamenTimer.Interval = New TimeSpan(0, minutes, 0)
-            RamenTimer.Start()
+            StartTimer(Nothing, New TimeSpan(0, minutes, 0))
         End If
     End Sub
 
