@@ -154,10 +154,10 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
                     // being turned into parameters.
                     EachProcess(item.Key, item.Value, Ret);
                 }
-            }
 
-            //リストを空にする
-            Dict.Clear();
+                //リストを空にする
+                Dict.Clear();
+            }
 
             return Ret;
         }
