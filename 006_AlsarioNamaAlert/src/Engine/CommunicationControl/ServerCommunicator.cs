@@ -191,7 +191,8 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
             {
                 // A new client is made after each run, because a closed or faulted client cannot
                 // be opened again.
-                this.InteractiveClient.Close();
+                if (this.InteractiveClient.State == System.ServiceModel.CommunicationState.Faulted) this.InteractiveClient.Abort();
+                else this.InteractiveClient.Close();
                 this.InteractiveClient = new TagServerClient();
             }
         }
@@ -253,7 +254,8 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
             }
             finally
             {
-                this.OneWayClient.Close();
+                if (this.OneWayClient.State == System.ServiceModel.CommunicationState.Faulted) this.OneWayClient.Abort();
+                else this.OneWayClient.Close();
                 // Every run gets a fresh client, for the same reason as in the interactive worker.
                 this.OneWayClient = new TagServerClient();
             }
