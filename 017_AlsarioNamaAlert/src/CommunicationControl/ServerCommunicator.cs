@@ -299,7 +299,8 @@ namespace Alsario.NamaAlert.CommunicationControl
             {
                 // A fresh client is made after every call because a failed channel cannot be
                 // opened again.
-                InteractiveClient.Close();
+                if (InteractiveClient.State == CommunicationState.Faulted) InteractiveClient.Abort();
+                else InteractiveClient.Close();
                 InteractiveClient = new TagServerSoapClient();
             }//Final
         }
@@ -368,8 +369,9 @@ namespace Alsario.NamaAlert.CommunicationControl
             }
             finally
             {
-                OneWayClient.Close();
-                // A new client replaces the closed one so the next run can open it.
+                if (OneWayClient.State == CommunicationState.Faulted) OneWayClient.Abort();
+                else OneWayClient.Close();
+                // A new client replaces the closed or aborted one so the next run can open it.
                 OneWayClient = new TagServerSoapClient();
             }//Final
         }
