@@ -329,11 +329,10 @@ namespace Alsario.NamaAlert.Model{
             // A null or empty list gives an empty list, so callers check only Count.
             if (Tags == null || Tags.Count == 0) {return new List<TagKind>(); }
 
-            // Strictly shorter than TagMaxLength, so a 20-character tag is refused here but
-            // accepted by GetTags(string).
+            // At most TagMaxLength characters, the same limit as GetTags(string).
             return (from tmp in Tags
                     where (tmp.Value != null)
-                    && (tmp.Value.Length < TagMaxLength)
+                    && (tmp.Value.Length <= TagMaxLength)
                     && (tmp.Value.Trim().Length != 0)
                      select tmp).ToList<TagKind>();
         }
