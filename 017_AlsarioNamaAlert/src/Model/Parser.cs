@@ -99,7 +99,9 @@ namespace Alsario.NamaAlert.Model{
             //string build
             StringBuilder str = new StringBuilder();
             
-            //get first token value
+            //get first token value; on a line break (a bracket ending the line) the text is
+            //empty and the line break is left for the next call
+            if (lex.Current.Type == TokenType.LineBreak) return str.ToString();
             str.Append(lex.Current.Value);
 
             //has next

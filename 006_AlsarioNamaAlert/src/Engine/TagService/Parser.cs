@@ -69,7 +69,9 @@ namespace Alsario.NamaAlert.Engine.TagService
         {
             StringBuilder sb = new StringBuilder();
             // Starts with the current token so the offending text is kept, then stops before a
-            // LineBreak token without consuming it.
+            // LineBreak token without consuming it; on a LineBreak (a bracket ending the line)
+            // it gives an empty text at once.
+            if (lex.Current.Type == TokenType.LineBreak) return sb.ToString();
             sb.Append(lex.Current.Value);
             while (lex.Next())
             {
