@@ -63,11 +63,11 @@ namespace Alsario.NamaAlert
 		public static Int64 GetTime()
 		{
 			Int64 retval;
-			var now = DateTime.Now;
+			var now = DateTime.UtcNow;
 			retval = now.Ticks;
 			retval -= TheEpoch.Ticks;
-			// Returns whole seconds since 1970. DateTime.Now is local time while the epoch is UTC,
-			// so the result is shifted by the machine's UTC offset; 10,000,000 ticks make one
+			// Returns whole seconds since 1970. DateTime.UtcNow is UTC like the epoch, so the
+			// result does not depend on the machine's time zone; 10,000,000 ticks make one
 			// second.
 			return retval / ConversionParameter;
 		}
