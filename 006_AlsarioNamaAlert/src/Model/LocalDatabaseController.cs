@@ -313,64 +313,65 @@ namespace Alsario.NamaAlert.Model
 		{
 			ConnectionConsistencyCheck(Con);
 
-			var cmd = Con.CreateCommand();
-
-			//tagsテーブル内の不必要な行検索
-			//非必須タグを含めれば、不必要な行が溜まらないのでなし
-
-			//関係の浅い掃除
-			DateTime deepShrinked = info.RecentDeepShrink;
-			DateTime shallowShrinked = info.RecentShallowShrink;
-
-			// Every 30 days, removes tags no Bind row uses and stations with no bound tags.
-			if (shallowShrinked < DateTime.Now.Subtract(new TimeSpan(30, 0, 0, 0)))
+			using (var cmd = Con.CreateCommand())
 			{
-				//残骸の削除
-				cmd.CommandText = "DELETE Tags WHERE NOT EXISTS(SELECT * FROM Bind WHERE Bind.TagsID=Tags.ID);";
-				cmd.ExecuteNonQuery();
+				//tagsテーブル内の不必要な行検索
+				//非必須タグを含めれば、不必要な行が溜まらないのでなし
 
-				//孤立した局の削除
-				cmd.CommandText = "DELETE LiveInfo WHERE NOT EXISTS (SELECT * FROM Bind WHERE LiveInfo.ID=Bind.LiveInfoID)";
-				cmd.ExecuteNonQuery();
+				//関係の浅い掃除
+				DateTime deepShrinked = info.RecentDeepShrink;
+				DateTime shallowShrinked = info.RecentShallowShrink;
 
-				info.RecentShallowShrink = DateTime.Now;
-			}
-
-			//関係の深い掃除
-			if (deepShrinked < DateTime.Now.Subtract(new TimeSpan(150, 0, 0, 0)))
-			{
-				cmd.Parameters.Add("@Time", DateTime.Now.Subtract(new TimeSpan(100, 0, 0, 0)));
-
-				//不要な局情報を削除
-				cmd.CommandText = "DELETE LiveInfo WHERE RefTime<@Time;";
-				cmd.ExecuteNonQuery();
-
-				//100日間参照されなかったタグを削除
-				cmd.CommandText = "DELETE Tags WHERE RefTime<@Time;";
-				cmd.ExecuteNonQuery();
-
-				//データベースを縮小
-				SqlCeEngine engine = null;
-				try
+				// Every 30 days, removes tags no Bind row uses and stations with no bound tags.
+				if (shallowShrinked < DateTime.Now.Subtract(new TimeSpan(30, 0, 0, 0)))
 				{
-					// The connection is closed before SqlCeEngine.Shrink, and reopened in finally
-					// so later calls still find it open.
-					Con.Close();
+					//残骸の削除
+					cmd.CommandText = "DELETE Tags WHERE NOT EXISTS(SELECT * FROM Bind WHERE Bind.TagsID=Tags.ID);";
+					cmd.ExecuteNonQuery();
 
-					engine = new SqlCeEngine(Con.ConnectionString);
-					engine.Shrink();
+					//孤立した局の削除
+					cmd.CommandText = "DELETE LiveInfo WHERE NOT EXISTS (SELECT * FROM Bind WHERE LiveInfo.ID=Bind.LiveInfoID)";
+					cmd.ExecuteNonQuery();
+
+					info.RecentShallowShrink = DateTime.Now;
 				}
-				finally
+
+				//関係の深い掃除
+				if (deepShrinked < DateTime.Now.Subtract(new TimeSpan(150, 0, 0, 0)))
 				{
-					if (engine != null)
+					cmd.Parameters.Add("@Time", DateTime.Now.Subtract(new TimeSpan(100, 0, 0, 0)));
+
+					//不要な局情報を削除
+					cmd.CommandText = "DELETE LiveInfo WHERE RefTime<@Time;";
+					cmd.ExecuteNonQuery();
+
+					//100日間参照されなかったタグを削除
+					cmd.CommandText = "DELETE Tags WHERE RefTime<@Time;";
+					cmd.ExecuteNonQuery();
+
+					//データベースを縮小
+					SqlCeEngine engine = null;
+					try
 					{
-						engine.Dispose();
+						// The connection is closed before SqlCeEngine.Shrink, and reopened in finally
+						// so later calls still find it open.
+						Con.Close();
+
+						engine = new SqlCeEngine(Con.ConnectionString);
+						engine.Shrink();
+					}
+					finally
+					{
+						if (engine != null)
+						{
+							engine.Dispose();
+						}
+
+						Con.Open();
 					}
 
-					Con.Open();
+					info.RecentDeepShrink = DateTime.Now;
 				}
-
-				info.RecentDeepShrink = DateTime.Now;
 			}
 		}
 

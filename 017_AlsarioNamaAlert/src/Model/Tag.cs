@@ -305,54 +305,55 @@ namespace Alsario.NamaAlert.Model
             ConnectionConsistencyCheck( Con );
 
             // データベース圧縮ルーチン
-            SqlCeCommand cmd = Con.CreateCommand();
-
-            DateTime RecentDeepShrink = info.RecentDeepShrink;
-            DateTime RecentShallowShrink = info.RecentShallowShrink;
-
-            // 浅い圧縮かけてみる
-            if ( RecentShallowShrink < DateTime.Now.Subtract( new TimeSpan( 30 , 0 , 0 , 0 ) ) )
+            using ( SqlCeCommand cmd = Con.CreateCommand() )
             {
-                // 削除された配信系にかかっているタグを片付ける
-                cmd.CommandText = "DELETE Tags WHERE NOT EXISTS(SELECT * FROM Bind WHERE Bind.TagsID=Tags.ID);";
-                cmd.ExecuteNonQuery();
+                DateTime RecentDeepShrink = info.RecentDeepShrink;
+                DateTime RecentShallowShrink = info.RecentShallowShrink;
 
-                // もう使われていない配信をけす
-                cmd.CommandText = "DELETE LiveInfo WHERE NOT EXISTS (SELECT * FROM Bind WHERE LiveInfo.ID=Bind.LiveInfoID)";
-                cmd.ExecuteNonQuery();
-
-                // 情報を更新
-                info.RecentShallowShrink = DateTime.Now;
-            }
-
-            // 深い圧縮(コネクション先断)
-            if ( RecentDeepShrink < DateTime.Now.Subtract( new TimeSpan( 150 , 0 , 0 , 0 ) ) )
-            {
-                //  古い情報を削除する
-                cmd.Parameters.Add( "@Time" , DateTime.Now.Subtract( new TimeSpan( 100 , 0 , 0 , 0 ) ) );
-                cmd.CommandText = "DELETE LiveInfo WHERE RefTime<@Time;";
-                cmd.ExecuteNonQuery();
-
-                cmd.CommandText = "DELETE Tags WHERE RefTime<@Time;";
-                cmd.ExecuteNonQuery();
-
-                SqlCeEngine Engine = null;
-                try
+                // 浅い圧縮かけてみる
+                if ( RecentShallowShrink < DateTime.Now.Subtract( new TimeSpan( 30 , 0 , 0 , 0 ) ) )
                 {
-                    // Engine.Shrink needs the connection closed; the finally block reopens it even
-                    // when the shrink throws, so later calls find it open.
-                    Con.Close();
-                    Engine = new SqlCeEngine( Con.ConnectionString );
-                    Engine.Shrink();
-                }
-                finally
-                {
-                    if ( Engine != null ) { Engine.Dispose(); }
-                    Con.Open();
+                    // 削除された配信系にかかっているタグを片付ける
+                    cmd.CommandText = "DELETE Tags WHERE NOT EXISTS(SELECT * FROM Bind WHERE Bind.TagsID=Tags.ID);";
+                    cmd.ExecuteNonQuery();
+
+                    // もう使われていない配信をけす
+                    cmd.CommandText = "DELETE LiveInfo WHERE NOT EXISTS (SELECT * FROM Bind WHERE LiveInfo.ID=Bind.LiveInfoID)";
+                    cmd.ExecuteNonQuery();
+
+                    // 情報を更新
+                    info.RecentShallowShrink = DateTime.Now;
                 }
 
-                //  情報を更新
-                info.RecentDeepShrink = DateTime.Now;
+                // 深い圧縮(コネクション先断)
+                if ( RecentDeepShrink < DateTime.Now.Subtract( new TimeSpan( 150 , 0 , 0 , 0 ) ) )
+                {
+                    //  古い情報を削除する
+                    cmd.Parameters.Add( "@Time" , DateTime.Now.Subtract( new TimeSpan( 100 , 0 , 0 , 0 ) ) );
+                    cmd.CommandText = "DELETE LiveInfo WHERE RefTime<@Time;";
+                    cmd.ExecuteNonQuery();
+
+                    cmd.CommandText = "DELETE Tags WHERE RefTime<@Time;";
+                    cmd.ExecuteNonQuery();
+
+                    SqlCeEngine Engine = null;
+                    try
+                    {
+                        // Engine.Shrink needs the connection closed; the finally block reopens it even
+                        // when the shrink throws, so later calls find it open.
+                        Con.Close();
+                        Engine = new SqlCeEngine( Con.ConnectionString );
+                        Engine.Shrink();
+                    }
+                    finally
+                    {
+                        if ( Engine != null ) { Engine.Dispose(); }
+                        Con.Open();
+                    }
+
+                    //  情報を更新
+                    info.RecentDeepShrink = DateTime.Now;
+                }
             }
         }
 
