@@ -80,8 +80,8 @@ Public Class NicoLiveService
 
     Private Sub CrawlingTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles CrawlingTimer.Tick
         ' Stopping first keeps ticks from piling up during a crawl. Each branch that starts a list
-        ' crawl returns without restarting, and the crawl's completion handler starts the timer
-        ' again.
+        ' or program crawl returns without restarting, and the crawl's completion handler starts
+        ' the timer again.
         CrawlingTimer.Stop()
         If Scheduling = CrawlScheduling.NoPages Then Return
         ' Checks go from the widest crawl to the narrowest, and the first one that is due wins.
@@ -114,7 +114,7 @@ Public Class NicoLiveService
                 Return
             End If
         End If
-        If Scheduling = CrawlScheduling.AllPages OrElse Scheduling = CrawlScheduling.FirstAndLastPageOnly Then
+        If Scheduling = CrawlScheduling.AllPages OrElse Scheduling = CrawlScheduling.FirstAndLastPageOnly OrElse Scheduling = CrawlScheduling.FirstPageOnly Then
             Dim seconds As Integer
             Select Case Interval
                 Case CrawlInterval.Normal : seconds = 30
@@ -135,11 +135,13 @@ Public Class NicoLiveService
                 AndAlso p.Id = HighPriorityId
             If q.Count > 0 Then
                 CrawlLiveProgram(q.First.Id)
+                Return
             Else
                 Dim q2 = From p In LivePrograms Where p.Caster Is Nothing _
                     Order By p.StartDateTime Descending
                 If q2.Count > 0 Then
                     CrawlLiveProgram(q2.First.Id)
+                    Return
                 End If
             End If
         End If
@@ -184,7 +186,7 @@ Public Class NicoLiveService
     End Function
 
     Private Sub CrawlingLiveProgramWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles CrawlingLiveProgramWorker.RunWorkerCompleted
-        If Not e.Cancelled AndAlso e.Result IsNot Nothing Then
+        If Not e.Cancelled AndAlso e.Error Is Nothing AndAlso e.Result IsNot Nothing Then
             Dim liveProgram As LiveProgramModel = e.Result
             Dim q = From p In LivePrograms Where p.Id = liveProgram.Id
             If q.Count > 0 Then
@@ -408,7 +410,8 @@ Public Class NicoLiveService
     End Sub
 
     Private Sub CrawlWorker_Completed(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles CrawlingLiveProgramsWorker.RunWorkerCompleted
-        Dim result As LiveProgramsCrawlingResult = CType(e.Result, LiveProgramsCrawlingResult)
+        ' A crawl that threw counts as a failed crawl of the set schedule that found nothing.
+        Dim result As LiveProgramsCrawlingResult = If(e.Error Is Nothing, CType(e.Result, LiveProgramsCrawlingResult), New LiveProgramsCrawlingResult() With {.HasError = True, .Scheduling = Scheduling})
         If Not e.Cancelled Then
             Select Case result.Scheduling
                 ' A full crawl also resets the first- and last-page clocks, so the shorter crawls
@@ -425,11 +428,10 @@ Public Class NicoLiveService
             End Select
         End If
         ' An empty id list would make the sweep below end every tracked program, so a crawl that
-        ' found nothing ends nothing.
-        If result.Ids.Count = 0 Then Return
+        ' found nothing skips it; the timer is restarted either way.
         ' Only an error-free crawl of every page gives a complete list. Any tracked program
         ' missing from it is treated as ended.
-        If Not result.HasError AndAlso result.Scheduling = CrawlScheduling.AllPages Then
+        If Not result.HasError AndAlso result.Scheduling = CrawlScheduling.AllPages AndAlso result.Ids.Count > 0 Then
             For i As Integer = LivePrograms.Count - 1 To 0 Step -1
                 If Not result.Ids.Contains(LivePrograms(i).Id) Then
                     Dim p As LiveProgramModel = LivePrograms(i)
