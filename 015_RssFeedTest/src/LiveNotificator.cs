@@ -25,6 +25,7 @@ namespace RssFeedTest
         Queue<FeedData> OnAirQueue_;
         Queue<FeedData> OffAirQueue_;
 
+        volatile bool IsDisposed_;
 
 
         public LiveNotificator(int OnAirLookAhead, int OffAirLookBehind, float OnAirOverlapRatio, TimeSpan Interval)
@@ -55,17 +56,17 @@ namespace RssFeedTest
 
         void OnAir__DetecteOnAir(object sender, StateChangedEventArgs e)
         {
-            OnAirQueue_.Enqueue(e.ChangedData);
+            lock (OnAirQueue_) OnAirQueue_.Enqueue(e.ChangedData);
         }
 
         /// <summary>
-        /// Runs forever on the background thread; nothing in this loop ever exits it, and Dispose
-        /// does not stop it.
+        /// Runs on the background thread until Dispose sets IsDisposed_ and the gate, which ends
+        /// the loop after the current wait or pass.
         /// </summary>
         void ThredMain()
         {
 
-            while (true)
+            while (!IsDisposed_)
             {
 
                 // Mode, the initialize flag and the interval are copied under their locks once per
@@ -94,13 +95,14 @@ namespace RssFeedTest
                     case ProcessMode.OnAirDetectOnly:
                         goto case ProcessMode.Normal;
                     case ProcessMode.Suspend:
-                        // Suspend blocks with no timeout; nothing shown here sets the gate, so
-                        // this wait ends only if the gate is already signalled.
+                        // Suspend blocks with no timeout; leaving Suspend (or Dispose) sets the
+                        // gate, which ends this wait.
                         Gate_.WaitOne();
                         IsSuspended = true;
                         break;
                     default: throw new Exception();
                 }
+                if (IsDisposed_) break;
 
                 if (!IsSuspended)
                 {
@@ -169,7 +171,7 @@ namespace RssFeedTest
                 switch (lst.Inspect(CurrentData))
                 {
                     case InspectionResult.Deleted:
-                        OffAirQueue_.Enqueue(CurrentData);
+                        lock (OffAirQueue_) OffAirQueue_.Enqueue(CurrentData);
                         OnAir_.DeleteCurrent();
                         c++;
                         break;
@@ -273,15 +275,15 @@ namespace RssFeedTest
                     OnAir_.Mode = DeleteMode.AutoDelete;
 
                     IsRequestInitialize_ = true;
-                    // Reset clears any pending signal so the resumed thread waits a full interval
-                    // before its first run instead of firing immediately.
-                    Gate_.Reset();
+                    // Set wakes the thread blocked in the suspend wait; that wait takes the signal,
+                    // so the resumed thread then waits a full interval before its first run.
+                    Gate_.Set();
 
                     break;
                 case ProcessMode.Normal:
                     OnAir_.Mode = DeleteMode.InspectedDelete;
                     IsRequestInitialize_ = true;
-                    Gate_.Reset();
+                    Gate_.Set();
 
                     break;
                 case ProcessMode.Suspend:
@@ -327,29 +329,36 @@ namespace RssFeedTest
 
 
         /// <summary>
-        /// Returns null when empty. The queues are filled by the runner thread without a lock.
+        /// Returns null when empty. The queues are filled by the runner thread, and each is
+        /// locked on itself on both sides.
         /// </summary>
         public FeedData ReadOnAir()
         {
-            if (OnAirQueue_.Count == 0)
+            lock (OnAirQueue_)
             {
-                return null;
-            }
-            else
-            {
-                return OnAirQueue_.Dequeue();
+                if (OnAirQueue_.Count == 0)
+                {
+                    return null;
+                }
+                else
+                {
+                    return OnAirQueue_.Dequeue();
+                }
             }
         }
 
         public FeedData ReadOffAir()
         {
-            if (OffAirQueue_.Count == 0)
+            lock (OffAirQueue_)
             {
-                return null;
-            }
-            else
-            {
-                return OffAirQueue_.Dequeue();
+                if (OffAirQueue_.Count == 0)
+                {
+                    return null;
+                }
+                else
+                {
+                    return OffAirQueue_.Dequeue();
+                }
             }
         }
 
@@ -357,6 +366,10 @@ namespace RssFeedTest
 
         public void Dispose()
         {
+            IsDisposed_ = true;
+            Gate_.Set();
+            Runner_.Join();
+            Gate_.Close();
         }
 
         #endregion
