@@ -26,6 +26,8 @@ Friend Class Application
         Dim DateString As String = Now.ToString("HH:mm")
         ' Each error line is prefixed with the local time as HH:mm, e.g. "14:05 内部エラー: ...".
         Window.AddStatusBarText(DateString + " 内部エラー: " & e.Exception.Message)
+        ' Shown in the status bar, the error ends no more than the action that raised it.
+        e.Handled = True
     End Sub
 
     ' アプリケーション終了時にミューテックスを解放する
@@ -149,9 +151,9 @@ Friend Class Application
             ' 設定ファイルのフルパス
             File = IO.Path.Combine(Folder, FileName)
             If Not IO.File.Exists(File) Then
-                ' With no settings file this returns Nothing, and OnStartup then does not call
-                ' Show.
-                Return Nothing
+                ' With no settings file this returns the defaults, which keep the window out of
+                ' the tray.
+                Return Settings
             End If
 
             ' A malformed file throws here and is caught below. The defaults are still returned.
@@ -226,7 +228,7 @@ Public Class IntegerToStringConverter
                             ByVal culture As System.Globalization.CultureInfo _
                             ) As Object Implements System.Windows.Data.IValueConverter.Convert
 
-        Return CInt(value)
+        Return CInt(value).ToString
 
     End Function
 
