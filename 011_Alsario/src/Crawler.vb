@@ -25,7 +25,8 @@ Partial Public Class Crawler
     ''' </summary>
     Public Sub New()
         ' Each lookup kind has its own worker, so a station, a programme and a feed crawl can
-        ' run at the same time. Calls of the same kind share one worker.
+        ' run at the same time. Calls of the same kind share one worker, but for a station or
+        ' programme lookup that comes while the last one still runs.
         Me.StationWorker = New BackgroundWorker()
         Me.StationWorker.WorkerSupportsCancellation = True
         Me.ProgramWorker = New BackgroundWorker()
@@ -84,8 +85,8 @@ Partial Public Class Crawler
 #Region " Public Event "
 
     ''' <summary>
-    ''' e.Station is Nothing when the id has neither prefix or the page text does not match the
-    ''' pattern.
+    ''' e.Station is Nothing when the id has neither prefix, the page text does not match the
+    ''' pattern or the lookup threw.
     ''' </summary>
     Public Event StationGettingCompleted(ByVal sender As Object, ByVal e As StationCrawlingEventAges)
 
@@ -101,6 +102,12 @@ Partial Public Class Crawler
 
         ' Cancel pre async method.
         Me.StationWorker.CancelAsync()
+
+        ' DoWork does not stop on the cancel, so a worker still busy is left to finish unheard and
+        ' a new one takes the id.
+        If Me.StationWorker.IsBusy Then
+            Me.StationWorker = New BackgroundWorker() With {.WorkerSupportsCancellation = True}
+        End If
 
         ' Run async method.
         Me.StationWorker.RunWorkerAsync(id)
@@ -179,8 +186,8 @@ Partial Public Class Crawler
             Return
         End If
 
-        ' Raise StationGettingCompleted event.
-        RaiseEvent StationGettingCompleted(Me, New StationCrawlingEventAges(e.Result))
+        ' Raise StationGettingCompleted event. A lookup that threw gives no station.
+        RaiseEvent StationGettingCompleted(Me, New StationCrawlingEventAges(If(e.Error Is Nothing, e.Result, Nothing)))
     End Sub
 
 #End Region
@@ -208,6 +215,10 @@ Partial Public Class Crawler
     ''' <param name="id">The program's id.</param>
     Public Sub GetProgramAsync(ByVal id As String)
         Me.ProgramWorker.CancelAsync()
+        ' As in GetStationAsync, a worker still busy is left to finish unheard.
+        If Me.ProgramWorker.IsBusy Then
+            Me.ProgramWorker = New BackgroundWorker() With {.WorkerSupportsCancellation = True}
+        End If
         Me.ProgramWorker.RunWorkerAsync(id)
     End Sub
 
@@ -275,7 +286,7 @@ Partial Public Class Crawler
             End If
 
             ' Raise ProgramGettingCompleted event.
-            RaiseEvent ProgramGettingCompleted(Me, New ProgramCrawlingEventAges(e.Result))
+            RaiseEvent ProgramGettingCompleted(Me, New ProgramCrawlingEventAges(If(e.Error Is Nothing, e.Result, Nothing)))
         Catch ex As Exception
 
         End Try
@@ -310,8 +321,11 @@ Partial Public Class Crawler
         ' Cancel pre async method.
         Me.CrawlWorker.CancelAsync()
 
-        ' Run async method.
-        Me.CrawlWorker.RunWorkerAsync(preWaitSeconds)
+        ' Run async method. A crawl still running (DoWork does not stop on the cancel) serves this
+        ' call too.
+        If Not Me.CrawlWorker.IsBusy Then
+            Me.CrawlWorker.RunWorkerAsync(preWaitSeconds)
+        End If
     End Sub
 
 #End Region
@@ -545,8 +559,8 @@ Partial Public Class Crawler
         Dim req = CType(WebRequest.Create(uri), HttpWebRequest)
 
         ' Apply proxy information (if available)
-        If My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "" Then
-            req.Credentials = New NetworkCredential( _
+        If req.Proxy IsNot Nothing AndAlso (My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "") Then
+            req.Proxy.Credentials = New NetworkCredential( _
             My.Settings.ProxyUserName, My.Settings.ProxyPassword)
         End If
         Try
@@ -606,7 +620,7 @@ End Class
 
 ''' <summary>
 ''' Event data for ProgramGettingCompleted. Program is Nothing when the programme page yielded
-''' neither title nor description.
+''' neither title nor description, or the lookup threw.
 ''' </summary>
 Public Class ProgramCrawlingEventAges
     Inherits EventArgs
