@@ -96,6 +96,8 @@ Partial Public Class MainWindow
             End If
 
         Catch ex As Exception
+            ' No config call runs whose completion would start the notification.
+            If My.Settings.ReadConfig Then InitializeNotification()
         End Try
 
         If Context.Settings.General.IsInTray Then
@@ -665,7 +667,8 @@ Partial Public Class MainWindow
             End If
         Next
         If positiveKeywords.Count = 0 Then
-            Return False
+            ' Without "|" keywords, a program that no "-" keyword excluded stays.
+            Return negativeKeywords.Count = 0
         Else
             For Each k As String In positiveKeywords
                 If Not (programTitle.Contains(k) OrElse stationName.Contains(k) OrElse programContent.Contains(k) OrElse programCaster.Contains(k)) Then
@@ -1322,8 +1325,8 @@ Partial Public Class MainWindow
 
     Private Function GetContent(uri As Uri) As String
         Dim htmlRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(uri), HttpWebRequest)
-        If My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "" Then
-            htmlRequest.Credentials = New NetworkCredential(My.Settings.ProxyUserName, My.Settings.ProxyPassword)
+        If htmlRequest.Proxy IsNot Nothing AndAlso (My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "") Then
+            htmlRequest.Proxy.Credentials = New NetworkCredential(My.Settings.ProxyUserName, My.Settings.ProxyPassword)
         End If
 
         Dim html As String = ""
