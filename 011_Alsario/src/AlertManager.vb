@@ -35,10 +35,10 @@ Public Class AlertManager
             Dim remainTime As Integer
             Dim remainMinites As String
 
-            ' Minutes is only the minutes part of the span (-59..59), not the total. Past the end,
-            ' whole AirMinutes blocks are added; with 30, ended 10 minutes ago gives -10+30=20.
+            ' The span's whole minutes, rounded toward zero. Past the end, whole AirMinutes blocks
+            ' are added; with 30, ended 10 minutes ago gives -10+30=20.
             ' AirMinutes must be positive or the loop never ends.
-            remainTime = (program.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes
+            remainTime = CInt(Fix((program.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).TotalMinutes))
             If remainTime < 0 Then
                 While remainTime < 0
                     remainTime += My.Settings.AirMinutes
@@ -51,7 +51,7 @@ Public Class AlertManager
                     remainMinites = "(延長 残り" + remainTime.ToString + "分)"
                 End If
             Else
-                remainMinites = "(残り" + (program.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes.ToString + "分)"
+                remainMinites = "(残り" + remainTime.ToString + "分)"
             End If
 
             program.Station.NeedDisplay = True

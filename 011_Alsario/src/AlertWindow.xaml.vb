@@ -90,13 +90,16 @@ Partial Public Class AlertWindow
     End Sub
 
     ''' <summary>
-    ''' The 8-second countdown only begins after the fade-in finishes.
+    ''' The 8-second countdown only begins after the fade-in finishes, and while the pointer is
+    ''' over the alert only once it leaves.
     ''' </summary>
     Private Sub FadeInCompleted(ByVal sender As Object, ByVal e As EventArgs)
         ActiveTimer = New DispatcherTimer()
         ActiveTimer.Interval = TimeSpan.Parse("0:0:8")
         AddHandler ActiveTimer.Tick, AddressOf FadeOut
-        ActiveTimer.Start()
+        If IsMouseOver = False Then
+            ActiveTimer.Start()
+        End If
     End Sub
 
     Private Sub FadeOutCompleted(ByVal sender As Object, ByVal e As EventArgs)

@@ -16,6 +16,10 @@ Public NotInheritable Class CenterMessageBox
     ''' </summary>
     Private Shared _hookHandle As IntPtr = IntPtr.Zero
     Private Shared _ownerHandle As IntPtr = IntPtr.Zero
+    ''' <summary>
+    ''' Held here so the collector keeps the delegate that the native hook calls.
+    ''' </summary>
+    Private Shared _hookProc As New NativeMethods.HOOKPROC(AddressOf CenterMessageBox.HookProc)
 
     Public Shared Function Show(ByVal owner As Window, ByVal messageboxText As String, Optional ByVal caption As String = "", Optional ByVal button As MessageBoxButton = MessageBoxButton.OK, Optional ByVal icon As MessageBoxImage = MessageBoxImage.None, Optional ByVal defaultResult As MessageBoxResult = MessageBoxResult.None, Optional ByVal options As MessageBoxOptions = MessageBoxOptions.None) As MessageBoxResult
         Dim helper As WindowInteropHelper = New WindowInteropHelper(owner)
@@ -27,7 +31,7 @@ Public NotInheritable Class CenterMessageBox
         Dim threadId As IntPtr = NativeMethods.GetCurrentThreadId()
 
         ' Set a hook 
-        _hookHandle = NativeMethods.SetWindowsHookEx(NativeMethods.WH_CBT, New NativeMethods.HOOKPROC(AddressOf CenterMessageBox.HookProc), hInstance, threadId)
+        _hookHandle = NativeMethods.SetWindowsHookEx(NativeMethods.WH_CBT, _hookProc, hInstance, threadId)
 
         Return MessageBox.Show(messageboxText, caption, button, icon, defaultResult, options)
     End Function

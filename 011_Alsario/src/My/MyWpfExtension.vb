@@ -152,8 +152,13 @@ Namespace My
                     End If
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
                     ' The calling getter stores the result only after New T() returns, so the
-                    ' field stays Nothing while the constructor runs.
-                    Return New T()
+                    ' field stays Nothing while the constructor runs. The type leaves the table
+                    ' once the constructor has ended, so a window set to Nothing can be made again.
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
