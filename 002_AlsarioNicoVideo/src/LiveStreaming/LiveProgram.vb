@@ -264,8 +264,8 @@ Public Class LiveProgram
         If (Me.AvailableProperties And LiveProgramProperties.Uri) = LiveProgramProperties.Uri Then p.Uri = Me.Uri
 
         ' A new Community or Channel with the same name and icon is created, so the clone does not
-        ' share the station object.
-        Select Case Me.Station.Id.Prefix
+        ' share the station object. A program without a station gives a clone without one.
+        Select Case Me.Station?.Id.Prefix
             Case "co"
                 Dim s As New Community(Me.Station.Id)
                 Dim c As Community = Me.Station
