@@ -34,8 +34,8 @@ Public Class PublishStatus
         Throw New NotSupportedException()
     End Sub
 
-    Public Overloads Shared Function Parse(ByVal xmlDocumentText As String) As PlayerStatus
-        Return New PlayerStatus(xmlDocumentText)
+    Public Overloads Shared Function Parse(ByVal xmlDocumentText As String) As PublishStatus
+        Return New PublishStatus(xmlDocumentText)
     End Function
 
 
@@ -47,7 +47,7 @@ Public Class PublishStatus
 
         Dim statusDocument As XDocument = Nothing
         Dim namespc As XNamespace = XNamespace.Get("")
-        Dim getStatusElementName As XName = namespc.GetName("getplayerstatus")
+        Dim getStatusElementName As XName = namespc.GetName("getpublishstatus")
         Dim statusAttributeName As XName = namespc.GetName("status")
         Dim errorElementName As XName = namespc.GetName("error")
         Dim codeElementName As XName = namespc.GetName("code")
