@@ -43,8 +43,8 @@ Public Class WordConfiguration
         Throw New NotSupportedException()
     End Sub
 
-    Public Overloads Shared Function Parse(ByVal xmlDocumentText As String) As PlayerStatus
-        Return New PlayerStatus(xmlDocumentText)
+    Public Overloads Shared Function Parse(ByVal xmlDocumentText As String) As WordConfiguration
+        Return New WordConfiguration(xmlDocumentText)
     End Function
 
     ''' <summary>
@@ -193,8 +193,9 @@ Public Class WordConfiguration
         ' += 1 skips the mark.
         builder = New StringBuilder()
         ' Stops one short so text(i + 1) stays in range. The last character is appended after the
-        ' loop.
-        For i As Integer = 0 To text.Length - 2
+        ' loop, unless a pair at the end consumed it as its mark and so left i past it.
+        Dim i As Integer
+        For i = 0 To text.Length - 2
             Dim current As Char = text(i)
             Dim following As Char = text(i + 1)
             If VoicedSoundMarkKatakanaTable.ContainsKey(current) Then
@@ -214,8 +215,8 @@ Public Class WordConfiguration
             builder.Append(current)
         Next
         ' Empty text skips both the loop and this append, so an empty string is returned.
-        If text.Length > 0 Then
-            builder.Append(text(text.Length - 1))
+        If i = text.Length - 1 Then
+            builder.Append(text(i))
         End If
         Return builder.ToString()
     End Function
