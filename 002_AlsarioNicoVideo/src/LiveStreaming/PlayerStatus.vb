@@ -126,13 +126,13 @@ Public Class PlayerStatus
             .Elements(portElementName) _
             .Value)
         Catch ex As FormatException
-            Dim portError As New NicoVideoException( _
+            Throw New NicoVideoException( _
             playerStatusDocument.Elements(getPlayerStatusElementName).AttributeValue(statusAttributeName) _
             , playerStatusDocument.Elements(getPlayerStatusElementName).Elements(errorElementName).Elements(codeElementName).Value _
             , playerStatusDocument.Elements(getPlayerStatusElementName).Elements(errorElementName).Elements(descriptionElementName).Value _
             , ex)
         Catch ex As OverflowException
-            Dim portError As New NicoVideoException( _
+            Throw New NicoVideoException( _
             playerStatusDocument.Elements(getPlayerStatusElementName).AttributeValue(statusAttributeName) _
             , playerStatusDocument.Elements(getPlayerStatusElementName).Elements(errorElementName).Elements(codeElementName).Value _
             , playerStatusDocument.Elements(getPlayerStatusElementName).Elements(errorElementName).Elements(descriptionElementName).Value _
