@@ -67,7 +67,8 @@ Public Class LiveCommentClient
 
     ''' <summary>
     ''' Turning this on while connected delivers every queued comment through ReceiveCompleted at
-    ''' once, on the caller's thread.
+    ''' once, on the caller's thread. While it is on, the reader thread delivers each later comment
+    ''' as it arrives.
     ''' </summary>
     Public Property AutoReceiving As Boolean
         Get
@@ -95,14 +96,14 @@ Public Class LiveCommentClient
 
     Public Event GetPlayerStatusCompleted As EventHandler(Of GetPlayerStatusCompletedEventArgs)
 
-    Protected Sub OnGetPlayerStatusCompleted(ByVal e As EventArgs)
-        RaiseEvent ConnectedChanged(Me, e)
+    Protected Sub OnGetPlayerStatusCompleted(ByVal e As GetPlayerStatusCompletedEventArgs)
+        RaiseEvent GetPlayerStatusCompleted(Me, e)
     End Sub
 
     Public Event GetPublishStatusCompleted As EventHandler(Of GetPublishStatusCompletedEventArgs)
 
-    Protected Sub OnGetPublishStatusCompleted(ByVal e As EventArgs)
-        RaiseEvent ConnectedChanged(Me, e)
+    Protected Sub OnGetPublishStatusCompleted(ByVal e As GetPublishStatusCompletedEventArgs)
+        RaiseEvent GetPublishStatusCompleted(Me, e)
     End Sub
 
     Public Event ReceiveCompleted As EventHandler(Of ReceiveCompletedEventArgs)
@@ -218,8 +219,9 @@ Public Class LiveCommentClient
 
             Me.CommentsLock.EnterWriteLock()
             ' The handler runs while the write lock is held, so it must not call Receive or
-            ' ReceiveNext, which take the lock again.
-            Me.OnReceiveCompleted(New ReceiveCompletedEventArgs(Me.Comments.Dequeue(), Nothing, False, Nothing))
+            ' ReceiveNext, which take the lock again. The reader thread and the AutoReceiving
+            ' setter may both drain, so the count is read again under the lock.
+            If Me.Comments.Count > 0 Then Me.OnReceiveCompleted(New ReceiveCompletedEventArgs(Me.Comments.Dequeue(), Nothing, False, Nothing))
             Me.CommentsLock.ExitWriteLock()
 
         Loop
@@ -229,7 +231,14 @@ Public Class LiveCommentClient
 
     Private Sub ReceiveComments()
 
-        Me.Client = New TcpClient(Me.PlayerStatus.MediaServer.Address, Me.PlayerStatus.MediaServer.Port)
+        Try
+            Me.Client = New TcpClient(Me.PlayerStatus.MediaServer.Address, Me.PlayerStatus.MediaServer.Port)
+        Catch ex As SocketException
+            ' An unreachable comment server ends the reader as a closed stream does below.
+            Me.Close()
+            Me.WaitHandle.Set()
+            Return
+        End Try
         Me.NetworkStream = Me.Client.GetStream()
 
         Dim connectString As String
@@ -251,7 +260,13 @@ Public Class LiveCommentClient
             ' A message can span several 4096-byte reads, so bytes are carried over in
             ' EndlessStream until the zero byte.
             receivedBytes = New Byte(4095) {}
-            readByteCount = Me.NetworkStream.Read(receivedBytes, 0, receivedBytes.Length)
+            Try
+                readByteCount = Me.NetworkStream.Read(receivedBytes, 0, receivedBytes.Length)
+            Catch ex As Exception
+                ' Close or Dispose closed the stream (or cleared it), or the server dropped the
+                ' connection: reading ends as at the end of the stream.
+                readByteCount = 0
+            End Try
             If readByteCount <= 0 Then
 
                 Exit Do
@@ -289,6 +304,7 @@ Public Class LiveCommentClient
                         Me.CommentsLock.ExitWriteLock()
                         ' Set after every terminated message, even ones that are not chat.
                         WaitHandle.Set()
+                        If Me._AutoReceiving Then Me.RaiseReceiveCompleted()
 
                     End Try
 
@@ -298,8 +314,14 @@ Public Class LiveCommentClient
 
         Loop
 
-        ' Reached at end of stream or after a disconnect chat.
+        ' Reached at end of stream, after a disconnect chat, or when the read fails.
         Me.Close()
+        Try
+            ' Wakes a Receive that waits for a comment that will not come, so it returns Nothing.
+            Me.WaitHandle.Set()
+        Catch ex As ObjectDisposedException
+            ' Dispose has already closed the handle.
+        End Try
 
     End Sub
 
