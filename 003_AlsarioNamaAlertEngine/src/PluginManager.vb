@@ -50,6 +50,11 @@ Public Class PluginManager : Implements ISystemMessageSender
 
     Private Sub FindWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles FindWorker.RunWorkerCompleted
         If e.Cancelled Then Exit Sub
+        ' A folder that can't be listed ends the scan with an error message.
+        If e.Error IsNot Nothing Then
+            OnSendSystemMessage(New SystemMessageEventArgs(SystemMessageKind.Error, "FindWorker: " & e.Error.Message))
+            Exit Sub
+        End If
         If e.Result Is Nothing Then Exit Sub
         FindWorker.Dispose()
     End Sub
