@@ -41,6 +41,11 @@ Public Class LiveSite
   ''' or a community is fetched.
   ''' </summary>
   Private CommunitiesTable As Dictionary(Of Integer, LevelAndMemberCount)
+  ''' <summary>
+  ''' Held while CommunitiesTable is made, read or written: the station and archive workers and
+  ''' the caller's thread all reach it.
+  ''' </summary>
+  Private ReadOnly CommunitiesTableLock As New Object
 
   Private _UserDataFolder As String
   Private ReadOnly Property UserDataFolder() As String
@@ -92,8 +97,8 @@ Public Class LiveSite
     Dim m As Match
     Dim n As Model.Station = New Model.Station With {.Id = id}
 
-    ' Only channels and communities are fetched; any other kind returns Nothing, so no
-    ' StationRetrieved is raised.
+    ' Only channels and communities are fetched; any other kind, and a page that can't be
+    ' fetched, returns Nothing, so no StationRetrieved is raised and the cache keeps its entry.
     Select Case n.Kind
       Case Model.StationKind.Channel
       Case Model.StationKind.Community
@@ -105,6 +110,7 @@ Public Class LiveSite
     htmlText = GetContent(New Uri(String.Format(CultureInfo.InvariantCulture, _
         If(n.Kind = Model.StationKind.Channel, My.Resources.ChannelUriFormatForRetrieving, _
         My.Resources.CommunityUriFormatForRetrieving), n.Id)))
+    If htmlText.Length = 0 Then Return Nothing
     m = Regex.Match(htmlText, If(n.Kind = Model.StationKind.Channel, My.Resources.ChannelNameRegEx, _
         My.Resources.CommunityNameRegExOnThumbPage), RegexOptions.Singleline)
     If (m.Success) Then
@@ -127,23 +133,25 @@ Public Class LiveSite
 
     ' When disabled, fetched values are not written to the cache, but lookups still read it.
     If IsCommunitiesTableEnabled Then
-      If CommunitiesTable Is Nothing Then
-        CommunitiesTable = New Dictionary(Of Integer, LevelAndMemberCount)
-      End If
-      Dim key As Integer
-      Try
-        ' The key is the id without its first two characters, so "xx12345" gives 12345. A short
-        ' or non-numeric id throws, and the cache update is skipped.
-        key = CInt(id.Substring(2))
-        Dim val As LevelAndMemberCount = New LevelAndMemberCount With {.Level = n.Level, .MemberCount = n.MemberCount}
-        If CommunitiesTable.ContainsKey(key) Then
-          CommunitiesTable(key) = val
-        Else
-          CommunitiesTable.Add(key, val)
+      SyncLock CommunitiesTableLock
+        If CommunitiesTable Is Nothing Then
+          CommunitiesTable = New Dictionary(Of Integer, LevelAndMemberCount)
         End If
-      Catch ex As Exception
+        Dim key As Integer
+        Try
+          ' The key is the id without its first two characters, so "xx12345" gives 12345. A short
+          ' or non-numeric id throws, and the cache update is skipped.
+          key = CInt(id.Substring(2))
+          Dim val As LevelAndMemberCount = New LevelAndMemberCount With {.Level = n.Level, .MemberCount = n.MemberCount}
+          If CommunitiesTable.ContainsKey(key) Then
+            CommunitiesTable(key) = val
+          Else
+            CommunitiesTable.Add(key, val)
+          End If
+        Catch ex As Exception
 
-      End Try
+        End Try
+      End SyncLock
 
     End If
 
@@ -159,6 +167,13 @@ Public Class LiveSite
 
   Private Sub StationWorker_Completed(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles StationWorker.RunWorkerCompleted
     If e.Cancelled Then Return
+
+    ' A look-up that threw is reported as an error message, as a failed archive download is.
+    If e.Error IsNot Nothing Then
+      OnSendSystemMessage(New Model.SystemMessageEventArgs(Model.SystemMessageKind.Error, _
+      "放送局情報の取得に失敗しました。詳細: " & e.Error.Message))
+      Return
+    End If
 
     ' A Nothing result, such as an unsupported kind, ends here without an event.
     If e.Result Is Nothing Then Return
@@ -218,9 +233,11 @@ Public Class LiveSite
   Private Sub DecomposeArchive()
     Dim archivePath = Path.Combine(UserDataFolder, My.Resources.StationArchiveOfflineFileName)
 
-    If CommunitiesTable Is Nothing Then
-      CommunitiesTable = New Dictionary(Of Integer, LevelAndMemberCount)
-    End If
+    SyncLock CommunitiesTableLock
+      If CommunitiesTable Is Nothing Then
+        CommunitiesTable = New Dictionary(Of Integer, LevelAndMemberCount)
+      End If
+    End SyncLock
 
     Try
       Using fs As New FileStream(archivePath, FileMode.Open, FileAccess.Read), _
@@ -256,11 +273,13 @@ Public Class LiveSite
 
           ' A later record for the same id overwrites an earlier one or an entry cached by
           ' GetStation.
-          If CommunitiesTable.ContainsKey(id) Then
-            CommunitiesTable(id) = levelAndMemberCountStruct
-          Else
-            CommunitiesTable.Add(id, levelAndMemberCountStruct)
-          End If
+          SyncLock CommunitiesTableLock
+            If CommunitiesTable.ContainsKey(id) Then
+              CommunitiesTable(id) = levelAndMemberCountStruct
+            Else
+              CommunitiesTable.Add(id, levelAndMemberCountStruct)
+            End If
+          End SyncLock
 
         Next
 
@@ -283,16 +302,18 @@ Public Class LiveSite
     Dim n As New Model.Station With {.Id = id}
     If n.Kind <> Model.StationKind.Community Then Return Nothing
 
-    Try
-      Dim key As Integer = CInt(id.Substring(2))
-      If CommunitiesTable.ContainsKey(key) Then
-        n.Level = CommunitiesTable(key).Level
-        n.MemberCount = CommunitiesTable(key).MemberCount
-        Return n
-      End If
-    Catch ex As Exception
+    SyncLock CommunitiesTableLock
+      Try
+        Dim key As Integer = CInt(id.Substring(2))
+        If CommunitiesTable.ContainsKey(key) Then
+          n.Level = CommunitiesTable(key).Level
+          n.MemberCount = CommunitiesTable(key).MemberCount
+          Return n
+        End If
+      Catch ex As Exception
 
-    End Try
+      End Try
+    End SyncLock
 
     Return Nothing
   End Function
@@ -301,8 +322,7 @@ Public Class LiveSite
 
 #Region "Utility functions"
   ''' <summary>
-  ''' Returns an empty string on a WebException, so every regex match fails and the station keeps
-  ''' its default fields.
+  ''' Returns an empty string on a WebException, so GetStation returns Nothing.
   ''' </summary>
   Private Shared Function GetContent(ByVal uri As Uri) As String
     Dim req = DirectCast(HttpWebRequest.Create(uri), HttpWebRequest)

@@ -65,17 +65,20 @@ Public Class LiveSiteTests
     End Sub
 
     ''' <summary>
-    ''' A community the site doesn't know keeps only its id; an id of no known kind is not looked up.
+    ''' A station whose page can't be fetched (one the site doesn't know, or any while the site is
+    ''' down) is not retrieved, and the counts cached for it stay; an id of no known kind is not
+    ''' looked up.
     ''' </summary>
     <Fact>
-    Public Sub AStationTheSiteDoesNotKnowGetsNoNameOrCounts()
+    Public Sub AStationWhosePageCannotBeFetchedIsNotRetrieved()
         Dim site As New LiveSite(Folder)
-        Dim station = site.GetStation("co999")
-        Assert.Equal("co999", station.Id)
-        Assert.Null(station.Name)
-        Assert.Equal(0, station.Level)
-        Assert.Equal(0, station.MemberCount)
+        Assert.Null(site.GetStation("co999"))
+        Assert.Null(site.GetCommunityLevelAndMemberCount("co999"))
         Assert.Null(site.GetStation("lv100"))
+        Assert.Equal(1500, site.GetStation("co1234").MemberCount)
+        Server.Stop()
+        Assert.Null(site.GetStation("co1234"))
+        Assert.Equal(1500, site.GetCommunityLevelAndMemberCount("co1234").MemberCount)
     End Sub
 
     ''' <summary>
