@@ -156,6 +156,7 @@ Public Class UserData
       ' the end.
       db.SubmitChanges(Data.Linq.ConflictMode.ContinueOnConflict)
     Catch ex As Exception
+      OnSendSystemMessage(New SystemMessageEventArgs(SystemMessageKind.Error, "放送の保存に失敗しました。" & ex.Message))
     Finally
       db.Dispose()
     End Try
@@ -191,6 +192,7 @@ Public Class UserData
       Next
       db.SubmitChanges(Data.Linq.ConflictMode.ContinueOnConflict)
     Catch ex As Exception
+      OnSendSystemMessage(New SystemMessageEventArgs(SystemMessageKind.Error, "放送局の保存に失敗しました。" & ex.Message))
     Finally
       db.Dispose()
     End Try
