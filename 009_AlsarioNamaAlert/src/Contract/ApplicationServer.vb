@@ -13,7 +13,7 @@ Public Class ApplicationServer
 			host.Open()
 
 		Catch ex As Exception
-			Debugger.Break()
+			Throw
 		End Try
 	End Sub
 End Class

@@ -42,6 +42,8 @@ Public Class PluginWrapper
 				End If
 			End If
 		Next
+		' A library without such a class is left like a missing file: Attribute stays Nothing.
+		If ptype Is Nothing Then Return
 		Attribute = CType(ptype.GetCustomAttributes(GetType(PluginAttribute), True).First(), PluginAttribute)
 
 		ConstructProperties()

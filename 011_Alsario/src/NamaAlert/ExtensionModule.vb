@@ -77,12 +77,12 @@ Namespace NamaAlert
             If (dialog.Left < screen.WorkingArea.Left)
                 dialog.Left = screen.WorkingArea.Left
             ElseIf (dialog.Left + dialog.ActualWidth > screen.WorkingArea.Left + screen.WorkingArea.Width)
-                dialog.Left = (screen.WorkingArea.Left + screen.WorkingArea.Width) - dialog.Width
+                dialog.Left = (screen.WorkingArea.Left + screen.WorkingArea.Width) - dialog.ActualWidth
             End If
             If (dialog.Top < screen.WorkingArea.Top)
                 dialog.Top = screen.WorkingArea.Top
             ElseIf (dialog.Top + dialog.ActualHeight > screen.WorkingArea.Top + screen.WorkingArea.Height)
-                dialog.Top = (screen.WorkingArea.Top + screen.WorkingArea.Height) - dialog.Height
+                dialog.Top = (screen.WorkingArea.Top + screen.WorkingArea.Height) - dialog.ActualHeight
             End If
         End Sub
 

@@ -5,8 +5,8 @@ Namespace NamaAlert
 Public Class ImportWindow
 
     ''' <summary>
-    ''' Each read builds a new list of new Station objects holding only Id and Name, so changing the
-    ''' result leaves the grid rows untouched.
+    ''' Each read builds a new list of new Station objects holding only Id and Name of the selected
+    ''' rows, so changing the result leaves the grid rows untouched.
     ''' </summary>
     Public ReadOnly Property ResultStations As IList(Of Model.Station)
         Get
@@ -14,7 +14,7 @@ Public Class ImportWindow
             Dim results = New List(Of Model.Station)
 
             For Each s In Me.ViewModel.ImportedStations
-                results.Add(New Model.Station With {.Id = s.Id, .Name = s.Name})
+                If s.IsSelected Then results.Add(New Model.Station With {.Id = s.Id, .Name = s.Name})
             Next
 
             Return results

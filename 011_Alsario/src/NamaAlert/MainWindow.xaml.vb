@@ -64,7 +64,7 @@ Partial Public Class MainWindow
                 'Alt + F4 キー
                 If sysCommand = SC_CLOSE AndAlso Me.IsClosed = False Then
                     Me.Hide()
-                    handled = False
+                    handled = True
                 End If
 
         End Select
@@ -146,7 +146,8 @@ Partial Public Class MainWindow
         If BalloonTimer Is Nothing Then
             BalloonTimer = New DispatcherTimer
         End If
-        BalloonTimer.Stop()
+        ' A timer still pending for the head of the queue keeps running.
+        If Me.BalloonContexts.Count = 0 Then BalloonTimer.Stop()
 
         Me.BalloonContexts.Enqueue(context)
         ' Only the first item starts the timer; later ones wait until BalloonTipClosed moves on to

@@ -848,7 +848,8 @@ Namespace NamaAlert.ViewModel
             End Get
         End Property
         Private Sub CopyUri(ByVal obj As Object)
-            Dim uri As Uri = DirectCast(obj, Uri)
+            ' HasText lets both strings and Uri values through; either is copied as its text.
+            Dim uri As String = Convert.ToString(obj, System.Globalization.CultureInfo.InvariantCulture)
             Try
                 ' Clipboard access can fail while another process holds the clipboard; any failure
                 ' here is ignored.
