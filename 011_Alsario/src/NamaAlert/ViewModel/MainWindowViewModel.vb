@@ -665,9 +665,10 @@ Namespace NamaAlert.ViewModel
                     Return True
                 End If
             Next
-            ' When there are only optional keywords and none of them matches, the row is hidden.
+            ' When there are only optional keywords and none of them matches, the row is hidden;
+            ' with exclusions alone, a row that none of them hides is shown.
             If ls_must_have.Count = 0 Then
-                Return False
+                Return ls_or_mode.Count = 0
             End If
             For Each keyword In ls_must_have
                 If Not text.Contains(keyword) Then
