@@ -665,9 +665,10 @@ Namespace NamaAlert.ViewModel
                     Return True
                 End If
             Next
-            ' When there are only optional keywords and none of them matches, the row is hidden.
+            ' When there are only optional keywords and none of them matches, the row is hidden;
+            ' with exclusions alone, a row that none of them hides is shown.
             If ls_must_have.Count = 0 Then
-                Return False
+                Return ls_or_mode.Count = 0
             End If
             For Each keyword In ls_must_have
                 If Not text.Contains(keyword) Then
@@ -848,7 +849,8 @@ Namespace NamaAlert.ViewModel
             End Get
         End Property
         Private Sub CopyUri(ByVal obj As Object)
-            Dim uri As Uri = DirectCast(obj, Uri)
+            ' HasText lets both strings and Uri values through; either is copied as its text.
+            Dim uri As String = Convert.ToString(obj, System.Globalization.CultureInfo.InvariantCulture)
             Try
                 ' Clipboard access can fail while another process holds the clipboard; any failure
                 ' here is ignored.
