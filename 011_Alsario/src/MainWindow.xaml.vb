@@ -107,6 +107,8 @@ Partial Public Class MainWindow
         Try
             ApplicationServer.Open(Me)
         Catch ex As Exception
+            ' The API could not be opened: the status bar says so.
+            AddStatusBarText(Now.ToString("HH:mm") & " API: " & ex.Message)
         End Try
 
     End Sub
