@@ -90,9 +90,10 @@ Public Class LiveAlertClientTests
         End Try
     End Sub
 
-    Private Shared Function Take(Of T)(items As BlockingCollection(Of T)) As T
+    ''' <summary>The next event, waited for at most wait (default Timeout).</summary>
+    Friend Shared Function Take(Of T)(items As BlockingCollection(Of T), Optional wait As TimeSpan? = Nothing) As T
         Dim item As T = Nothing
-        Assert.True(items.TryTake(item, Timeout), "no event within the timeout")
+        Assert.True(items.TryTake(item, If(wait, Timeout)), "no event within the timeout")
         Return item
     End Function
 

@@ -85,6 +85,7 @@ Public Class SimpleSocketClient
     Private Sub GetSocket_ConnectCompleted(ByVal sender As Object, ByVal e As SocketAsyncEventArgs)
 
         If e.SocketError <> SocketError.Success Then
+            OnDownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, New SocketException(e.SocketError), False, Nothing))
             Return
         End If
 
@@ -100,15 +101,16 @@ Public Class SimpleSocketClient
         Try
             Dim sendRequest As String
 
-            ' The request line carries the full absolute URI, not only the path.
-            sendRequest = "GET " & uri.ToString() & " HTTP/1.1" & vbCrLf
+            ' The request line carries the full absolute URI, not only the path. HTTP/1.0 and
+            ' Connection: close keep the body unchunked and let the server's close end the response.
+            sendRequest = "GET " & uri.ToString() & " HTTP/1.0" & vbCrLf
             sendRequest &= "Accept: application/x-ms-application, image/jpeg, application/xaml+xml, image/gif, image/pjpeg, application/x-ms-xbap, application/x-shockwave-flash, application/vnd.ms-excel, application/vnd.ms-powerpoint, application/msword, */*" & vbCrLf
             sendRequest &= "Accept-Language: ja-JP,en-US;q=0.5" & vbCrLf
             If UserAgent <> "" Then
                 sendRequest &= "User-Agent: " & UserAgent & vbCrLf
             End If
-            sendRequest &= "Accept-Encoding: gzip, deflate" & vbCrLf
-            sendRequest &= "Connection: Keep-Alive" & vbCrLf
+            sendRequest &= "Accept-Encoding: identity" & vbCrLf
+            sendRequest &= "Connection: close" & vbCrLf
             sendRequest &= "Host: " & uri.Host & vbCrLf
             If cookie IsNot Nothing Then
                 sendRequest &= "Cookie: " & cookie.ToString() & ";" & vbCrLf
@@ -143,6 +145,7 @@ Public Class SimpleSocketClient
     Private Sub PostSocket_ConnectCompleted(ByVal sender As Object, ByVal e As SocketAsyncEventArgs)
 
         If e.SocketError <> SocketError.Success Then
+            OnUploadStringCompleted(New UploadStringCompletedEventArgs(Nothing, New SocketException(e.SocketError), False, Nothing))
             Return
         End If
 
@@ -156,21 +159,21 @@ Public Class SimpleSocketClient
         Try
             Dim sendRequest As String
 
-            sendRequest = "POST " & uri.ToString() & " HTTP/1.1" & vbCrLf
+            sendRequest = "POST " & uri.ToString() & " HTTP/1.0" & vbCrLf
             sendRequest &= "Accept: application/x-ms-application, image/jpeg, application/xaml+xml, image/gif, image/pjpeg, application/x-ms-xbap, application/x-shockwave-flash, application/vnd.ms-excel, application/vnd.ms-powerpoint, application/msword, */*" & vbCrLf
             sendRequest &= "Accept-Language: ja-JP,en-US;q=0.5" & vbCrLf
             If UserAgent <> "" Then
                 sendRequest &= "User-Agent: " & UserAgent & vbCrLf
             End If
-            sendRequest &= "Accept-Encoding: gzip, deflate" & vbCrLf
-            sendRequest &= "Connection: Keep-Alive" & vbCrLf
+            sendRequest &= "Accept-Encoding: identity" & vbCrLf
+            sendRequest &= "Connection: close" & vbCrLf
             sendRequest &= "Host: " & uri.Host & vbCrLf
             If cookie IsNot Nothing Then
                 sendRequest &= "Cookie: " & cookie.ToString() & ";" & vbCrLf
             End If
 
-            sendRequest &= "Accept-Encoding: gzip, deflate" & vbCrLf
-            sendRequest &= "Connection: Keep-Alive" & vbCrLf
+            sendRequest &= "Accept-Encoding: identity" & vbCrLf
+            sendRequest &= "Connection: close" & vbCrLf
             sendRequest &= "Content-Type: application/x-www-form-urlencoded" & vbCrLf
             sendRequest &= "Content-Length: 0" & vbCrLf
 
@@ -259,12 +262,13 @@ Public Class SimpleSocketClient
                 End If
             Next
 
-            ' Everything after the headers is decoded as UTF-8 exactly as received. The status
-            ' line and headers are not examined.
+            ' Everything after the headers is decoded as UTF-8 exactly as received. Of the status
+            ' line and headers, only the status code is examined.
             Dim status As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
 
-            ' Zero means no header terminator was found, and this is reported as a WebException.
-            If lastDataIndex > 0 Then
+            ' Zero means no header terminator was found. This, and a status other than 2xx, is
+            ' reported as a WebException.
+            If lastDataIndex > 0 AndAlso Encoding.ASCII.GetString(waitReceiveData.ToArray(), 0, lastDataIndex) Like "HTTP/#.# 2*" Then
                 Dim ev As New DownloadStringCompletedEventArgs(status, Nothing, False, Nothing)
                 OnDownloadStringCompleted(ev)
             Else
@@ -302,7 +306,7 @@ Public Class SimpleSocketClient
 
             Dim status As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
 
-            If lastDataIndex > 0 Then
+            If lastDataIndex > 0 AndAlso Encoding.ASCII.GetString(waitReceiveData.ToArray(), 0, lastDataIndex) Like "HTTP/#.# 2*" Then
                 Dim ev As New UploadStringCompletedEventArgs(status, Nothing, False, Nothing)
                 OnUploadStringCompleted(ev)
             Else
