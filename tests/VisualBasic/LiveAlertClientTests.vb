@@ -64,6 +64,33 @@ Public Class LiveAlertClientTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A second Connect before Close is refused and the first connection reads on, on a
+    ''' background thread, which doesn't keep the process alive.
+    ''' </summary>
+    <Fact>
+    Public Sub ConnectWhileConnectedIsRefusedAndTheStreamIsReadInTheBackground()
+        Using server As New LiveServer()
+            server.Start()
+            Dim previousProxy As IWebProxy = WebRequest.DefaultWebProxy
+            WebRequest.DefaultWebProxy = server.Proxy
+            Try
+                Dim client As New LiveAlertClient
+                Dim readInTheBackground As New BlockingCollection(Of Boolean)
+                AddHandler client.LiveProgramStarted, Sub(sender, e) readInTheBackground.Add(Threading.Thread.CurrentThread.IsBackground)
+
+                client.Connect(10)
+                Assert.Throws(Of InvalidOperationException)(Sub() client.Connect(10))
+                server.AddProgram(New StubProgram With {.Id = 1002, .Title = "Once", .StationId = "co123", .CasterId = 7, .Start = DateTime.Now.AddMinutes(-1)})
+
+                Assert.True(Take(readInTheBackground))
+                client.Close()
+            Finally
+                WebRequest.DefaultWebProxy = previousProxy
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ConnectCompletedCarriesTheErrorWhenTheAlertServerCannotBeReached()
         ' A port that was free a moment ago: nothing answers there.

@@ -102,6 +102,14 @@ Public Class LiveAlertClient
 
         End If
 
+        ' A second reader would take over the fields of the first, so a connection is closed
+        ' before the next one.
+        If Me._Connected Then
+
+            Throw New InvalidOperationException()
+
+        End If
+
         Me.InitialReadCount = -initialReadCount
 
         ' Fill runs on the caller's thread, so if it fails the exception leaves Connect before any
@@ -110,15 +118,16 @@ Public Class LiveAlertClient
         Me.AlertInfo.Fill()
         Dim communicationThread As New Threading.Thread(AddressOf Me.DoAlertProcedure)
         communicationThread.Name = "NicoLiveCommentServer thread"
-        communicationThread.Start()
-        ' Raised only on a False to True change, so repeated Connect calls do not repeat the
-        ' event.
+        communicationThread.IsBackground = True
+        ' Set before the reader starts, so a reader that ends at once finds it True and its Close
+        ' sets it back to False.
         If Me._Connected = False Then
 
             Me._Connected = True
             Me.OnConnectedChanged(EventArgs.Empty)
 
         End If
+        communicationThread.Start()
 
     End Sub
 
