@@ -14,7 +14,10 @@ Public Class LiveAlertClientTests
 
     Private Shared ReadOnly Timeout As TimeSpan = TimeSpan.FromSeconds(20)
 
-    ''' <summary>The alert job: connect, hear of a program as it starts, look it up, close.</summary>
+    ''' <summary>
+    ''' The alert job: connect (a second Connect before Close is refused), hear of a program as it
+    ''' starts on a background thread, which doesn't keep the process alive, look it up, close.
+    ''' </summary>
     <Fact>
     Public Sub ConnectsRaisesStartedProgramsFilledFromStreamInfoAndCloses()
         Using server As New LiveServer()
@@ -29,15 +32,19 @@ Public Class LiveAlertClientTests
                 Dim completed As New BlockingCollection(Of AsyncCompletedEventArgs)
                 Dim connectedStates As New BlockingCollection(Of Boolean)
                 Dim started As New BlockingCollection(Of LiveProgramStartedEventArgs)
+                Dim readInTheBackground As New BlockingCollection(Of Boolean)
                 AddHandler client.ConnectCompleted, Sub(sender, e) completed.Add(e)
                 AddHandler client.ConnectedChanged, Sub(sender, e) connectedStates.Add(client.Connected)
+                AddHandler client.LiveProgramStarted, Sub(sender, e) readInTheBackground.Add(Threading.Thread.CurrentThread.IsBackground)
                 AddHandler client.LiveProgramStarted, Sub(sender, e) started.Add(e)
 
                 client.ConnectAsync(10)
 
                 Assert.Null(Take(completed).Error)
                 Assert.True(Take(connectedStates))
+                Assert.Throws(Of InvalidOperationException)(Sub() client.Connect(10))
                 Assert.Equal("lv1000", Take(started).LiveProgram.Id.ToString())
+                Assert.True(Take(readInTheBackground))
 
                 server.AddProgram(New StubProgram With {.Id = 1001, .Title = "Now on air", .Description = "A test broadcast", .StationId = "co123", .CasterId = 42, .Start = DateTime.Now.AddMinutes(-1)})
 
@@ -58,33 +65,6 @@ Public Class LiveAlertClientTests
 
                 Assert.False(Take(connectedStates))
                 Assert.False(client.Connected)
-            Finally
-                WebRequest.DefaultWebProxy = previousProxy
-            End Try
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' A second Connect before Close is refused and the first connection reads on, on a
-    ''' background thread, which doesn't keep the process alive.
-    ''' </summary>
-    <Fact>
-    Public Sub ConnectWhileConnectedIsRefusedAndTheStreamIsReadInTheBackground()
-        Using server As New LiveServer()
-            server.Start()
-            Dim previousProxy As IWebProxy = WebRequest.DefaultWebProxy
-            WebRequest.DefaultWebProxy = server.Proxy
-            Try
-                Dim client As New LiveAlertClient
-                Dim readInTheBackground As New BlockingCollection(Of Boolean)
-                AddHandler client.LiveProgramStarted, Sub(sender, e) readInTheBackground.Add(Threading.Thread.CurrentThread.IsBackground)
-
-                client.Connect(10)
-                Assert.Throws(Of InvalidOperationException)(Sub() client.Connect(10))
-                server.AddProgram(New StubProgram With {.Id = 1002, .Title = "Once", .StationId = "co123", .CasterId = 7, .Start = DateTime.Now.AddMinutes(-1)})
-
-                Assert.True(Take(readInTheBackground))
-                client.Close()
             Finally
                 WebRequest.DefaultWebProxy = previousProxy
             End Try
