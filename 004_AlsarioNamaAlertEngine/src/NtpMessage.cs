@@ -87,9 +87,8 @@ namespace Alsario.NamaAlert.Engine {
         }
 
         /// <summary>
-        /// Reads four big-endian bytes: the first two are whole seconds and the last two become the
-        /// fractional part. The digit count of the low half sets its scale, so 0x0005 (5, one
-        /// digit) becomes 5 * 10^6 ticks.
+        /// Reads four big-endian bytes: the first two are whole seconds and the last two a binary
+        /// fraction of a second, so 0x8000 is half a second (5,000,000 ticks).
         /// </summary>
         private static long GetTicks(byte[] Datas, int StartIndex) {
             long Result = Datas[StartIndex];
@@ -100,9 +99,7 @@ namespace Alsario.NamaAlert.Engine {
             Result = Datas[StartIndex + 2];
             Result <<= 8;
             Result |= Datas[StartIndex + 3];
-            int Exponent = 7 - Result.ToString("d").Length;
-            Exponent = (int)Math.Pow(10, Exponent);
-            Result *= Exponent;
+            Result = Result * TickToSecondMedia / 0x10000;
             IntegerParts += Result;
             return IntegerParts;
         }
@@ -123,19 +120,18 @@ namespace Alsario.NamaAlert.Engine {
         }
 
         private void SetMode(byte Data) {
-            byte Mode = (byte)(Data & 0xE0);
-            Mode >>= 3;
+            byte Mode = (byte)(Data & 0x07);
             this.Mode = (ModeKind)Mode;
         }
 
         private void SetVN(byte Data) {
-            byte Version = (byte)(Data & 0x70);
+            byte Version = (byte)(Data & 0x38);
             Version >>= 3;
             this.Version = Version;
         }
 
         private void SetLi(byte Data) {
-            byte TmpLi = (byte)(Data & 0x3);
+            byte TmpLi = (byte)(Data >> 6);
             LI = (LeapIndicator)TmpLi;
         }
 

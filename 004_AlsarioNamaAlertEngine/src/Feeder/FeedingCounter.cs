@@ -26,14 +26,14 @@ namespace Alsario.NamaAlert.Engine.Feeder {
         /// 今回の解析で登録された企画放送の数を１増やします。
         /// </summary>
         public void InclimentCount() {
-            // The first call only starts the clock, and it does so without taking the lock.
-            if(Pivot_ == DateTime.MinValue) {
-                Pivot_ = DateTime.Now;
-                Buffer_++;
-                return;
-            }
             Lock_.AcquireWriterLock(-1);
             try {
+                // The first call only starts the clock.
+                if(Pivot_ == DateTime.MinValue) {
+                    Pivot_ = DateTime.Now;
+                    Buffer_++;
+                    return;
+                }
                 var CurrentTime = DateTime.Now;
                 var Gap = CurrentTime.Ticks - Pivot_.Ticks;
                 // Gap counts how many whole minutes have passed since the pivot. A gap of 3 pushes

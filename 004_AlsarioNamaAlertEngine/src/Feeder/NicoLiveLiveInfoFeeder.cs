@@ -300,12 +300,12 @@ namespace Alsario.NamaAlert.Engine.Feeder
             try
             {
                 CurrentProgramCount = int.Parse(NodeList[0].InnerText);
-                Result = new FeedingLivePrograms(CurrentPageCount);
+                Result = new FeedingLivePrograms(CurrentProgramCount);
             }
             catch (FormatException)
             {
-                CurrentPageCount = -1;
-                Result = new FeedingLivePrograms(CurrentPageCount);
+                CurrentProgramCount = -1;
+                Result = new FeedingLivePrograms(CurrentProgramCount);
             }
             NodeList = doc.SelectNodes("/rss/channel/item");
 
