@@ -64,7 +64,7 @@ namespace Alsario.NamaAlert.Engine
             return new LiveCommentServer(userAgent,userAgentForGettingAlertStatus);
         }
         /// <summary>
-        /// ニコニコ生放送のチケットを取得します。失敗した場合はnullを返却します。
+        /// ニコニコ生放送のチケットを取得します。ログインが拒否された場合はnullを返却し、通信の失敗は例外になります。
         /// </summary>
         /// <param name="mailAddress"></param>
         /// <param name="password"></param>
@@ -96,7 +96,7 @@ namespace Alsario.NamaAlert.Engine
                     document.Load(stream);
                 }
             }
-            catch (System.Exception)
+            catch (XmlException)
             {
                 return null;
             }
@@ -208,13 +208,13 @@ namespace Alsario.NamaAlert.Engine
         {
             System.Collections.Generic.List<string> communities = new System.Collections.Generic.List<string>();
             // Both a failed login and a failed status request produce an empty list, never null.
-            string ticket = GetTicket(mailAddress, password, UserAgent1);
-            if (ticket == null)
-            {
-                return communities;
-            }
             try
             {
+                string ticket = GetTicket(mailAddress, password, UserAgent1);
+                if (ticket == null)
+                {
+                    return communities;
+                }
                 ServDatas servDataAuth = GetServerData(ticket, UserAgent2);
                 return servDataAuth.Communities;
             }
@@ -405,7 +405,16 @@ namespace Alsario.NamaAlert.Engine
                     }
 
 
-                    client_ = new TcpClient(remoteParams.Address, remoteParams.Port);
+                    try
+                    {
+                        client_ = new TcpClient(remoteParams.Address, remoteParams.Port);
+                    }
+                    catch (SocketException)
+                    {
+                        // An unreachable message server is tried again after the same delay.
+                        Thread.Sleep(DefaultDelay_);
+                        continue;
+                    }
                     // A read that exceeds the 60-second timeout throws. That is caught below, the
                     // connection is closed, and the worker reconnects.
                     client_.ReceiveTimeout = (int)(DefaultTimeOut_.TotalMilliseconds);

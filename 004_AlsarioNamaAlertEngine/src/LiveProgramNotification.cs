@@ -43,6 +43,7 @@ namespace Alsario.NamaAlert.Engine
         private TimeSpan Interval_;
 
         private bool IsStarted_;
+        private volatile bool IsDisposed_;
         private string BaseUriFormat_;
 
         public event EventHandler FirstCrawlingComplted
@@ -177,7 +178,7 @@ namespace Alsario.NamaAlert.Engine
         {
             try
             {
-                while (true)
+                while (!IsDisposed_)
                 {
                     CrawlingMode CrawlingMode;
                     TimeSpan Interval;
@@ -206,6 +207,8 @@ namespace Alsario.NamaAlert.Engine
                         {
                             // Backs off for one minute before retrying. The builder is asked to
                             // reinitialize because its state may be incomplete after the failure.
+                            // A failure caused by Dispose's interrupt ends the worker instead.
+                            if (IsDisposed_) return;
                             Thread.Sleep(ErrorDelay);
                             OnAirDetector_.RequestReInitialize();
                             Parent_.InvokeSendSystemMessage(
@@ -215,9 +218,16 @@ namespace Alsario.NamaAlert.Engine
                             ));
                         }
                     }
+                    // The feeder may have absorbed Dispose's interrupt and finished the crawl.
+                    if (IsDisposed_) return;
                     // Two waits per cycle split the 20-second interval between the feed crawl and
-                    // the inspection, so each step runs about every 40 seconds.
-                    Gate_.WaitOne(Interval, false);
+                    // the inspection, so each step runs about every 40 seconds. In Sleep mode the
+                    // first wait ends when the mode changes, so the second is skipped and the next
+                    // cycle reads the new mode.
+                    if (CrawlingMode != CrawlingMode.Sleep)
+                    {
+                        Gate_.WaitOne(Interval, false);
+                    }
                     switch (CrawlingMode)
                     {
                         case CrawlingMode.Normal:
@@ -228,6 +238,7 @@ namespace Alsario.NamaAlert.Engine
                             }
                             catch (Exception)
                             {
+                                if (IsDisposed_) return;
                                 Thread.Sleep(ErrorDelay);
                                 Parent_.InvokeSendSystemMessage(
                                     new SystemMessageEventArgs(
@@ -324,7 +335,9 @@ namespace Alsario.NamaAlert.Engine
         public void Dispose()
         {
             // This only interrupts the worker and does not wait for it. An interrupt before Start
-            // takes effect when the thread first blocks.
+            // takes effect when the thread first blocks. Where a catch absorbs the interrupt, the
+            // flag ends the worker at its next check.
+            IsDisposed_ = true;
             Worker_.Interrupt();
         }
     }

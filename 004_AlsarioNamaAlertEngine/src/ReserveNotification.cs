@@ -24,6 +24,7 @@ namespace Alsario.NamaAlert.Engine
         private HashSet<int> Raised_;
         private AutoResetEvent Gate_;
         private Thread Worker_;
+        private volatile bool IsDisposed_;
 
         public ReserveNotification(TimeSpan alertBefore, LiveNotification parent)
         {
@@ -64,7 +65,7 @@ namespace Alsario.NamaAlert.Engine
         {
             try
             {
-                while (true)
+                while (!IsDisposed_)
                 {
                     var Waiting = new List<LiveProgram>();
                     try
@@ -85,7 +86,7 @@ namespace Alsario.NamaAlert.Engine
                         continue;
                     }
                     DateTime Reload = DateTime.Now + ReloadInterval;
-                    while (true)
+                    while (!IsDisposed_)
                     {
                         TimeSpan Before = AlertBefore;
                         DateTime Now = DateTime.Now;
@@ -119,6 +120,8 @@ namespace Alsario.NamaAlert.Engine
 
         public void Dispose()
         {
+            // The flag ends the worker where a catch has absorbed the interrupt.
+            IsDisposed_ = true;
             Worker_.Interrupt();
         }
     }

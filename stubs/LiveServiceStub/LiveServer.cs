@@ -112,7 +112,8 @@ namespace Stubs.LiveService
         public string AlertThread { get; set; }
         public int PageSize { get; set; }
         public int Port { get; private set; }
-        public int AlertPort { get; private set; }
+        /// <summary>The alert stream's port, which the alert-server routes name; a test may name another.</summary>
+        public int AlertPort { get; set; }
 
         public IWebProxy Proxy
         {

@@ -14,13 +14,13 @@ namespace Alsario.NamaAlert.Engine.Feeder {
         /// 内部呼出用メソッド
         /// </summary>
         private static void GetDocument(string Uri, out DateTime GetTime, out XmlDocument Document) {
-            WebRequest Request = WebRequest.Create(Uri);
             GetTime = default(DateTime);
             Document = null;
             // Makes four attempts in total (i = 0 to 3), sleeping between them, and rethrows the
-            // last failure. The same request object is reused for every attempt.
+            // last failure. A request can be sent only once, so each attempt makes its own.
             for(int i = 0;; i++) {
                 try {
+                    WebRequest Request = WebRequest.Create(Uri);
                     using(var Response = Request.GetResponse()) {
                         GetTime = GetHeaderTime(Response);
                         using(Stream InputStream = Response.GetResponseStream()) {
