@@ -40,7 +40,7 @@ namespace Alsario.Tests.AlsarioNamaAlertEngine
         }
 
         /// <summary>A port on 127.0.0.1 that nothing listens on, so a connection to it is refused.</summary>
-        protected static int ClosedPort()
+        internal static int ClosedPort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();

@@ -25,10 +25,7 @@ namespace Alsario.Tests
         [Fact]
         public void SendMailDeliversTheAlertMail()
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
+            int port = AlsarioNamaAlertEngine.LiveServiceTest.ClosedPort();
 
             var received = new StringBuilder();
             var ended = new ManualResetEventSlim();

@@ -74,10 +74,7 @@ Public Class LiveAlertClientTests
     <Fact>
     Public Sub ConnectCompletedCarriesTheErrorWhenTheAlertServerCannotBeReached()
         ' A port that was free a moment ago: nothing answers there.
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        Dim port As Integer = FreePort()
         Dim previousProxy As IWebProxy = WebRequest.DefaultWebProxy
         WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", port)
         Try
@@ -102,6 +99,15 @@ Public Class LiveAlertClientTests
         Dim item As T = Nothing
         Assert.True(items.TryTake(item, If(wait, Timeout)), "no event within the timeout")
         Return item
+    End Function
+
+    ''' <summary>A port of 127.0.0.1 that was free a moment ago.</summary>
+    Friend Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return port
     End Function
 
 End Class

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 Imports System.Text.RegularExpressions
@@ -21,10 +19,7 @@ Public Class MailManagerTests
         Public ReadOnly Port As Integer
 
         Public Sub New(ByVal ParamArray options As String())
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-            listener.Stop()
+            Port = LiveAlertClientTests.FreePort()
             Dim info As New ProcessStartInfo("/usr/bin/python3", "-u -m aiosmtpd -n -d -l 127.0.0.1:" & Port & " " & String.Join(" ", options)) With {
                 .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
             Server = Process.Start(info)

@@ -10,7 +10,7 @@ Public Class SimpleSocketClientTests
 
     <Fact>
     Public Sub DownloadAndUploadCompleteWithTheErrorWhenTheConnectionIsRefused()
-        Dim uri As New Uri("http://127.0.0.1:" & FreePort() & "/api/getalertinfo")
+        Dim uri As New Uri("http://127.0.0.1:" & LiveAlertClientTests.FreePort() & "/api/getalertinfo")
         Dim client As New SimpleSocketClient
         Dim downloads As New BlockingCollection(Of DownloadStringCompletedEventArgs)
         Dim uploads As New BlockingCollection(Of UploadStringCompletedEventArgs)
@@ -31,7 +31,7 @@ Public Class SimpleSocketClientTests
     ''' </summary>
     <Fact>
     Public Sub DownloadAndUploadReadTheAnswersOfAnOrdinaryHttpServer()
-        Dim port As Integer = FreePort()
+        Dim port As Integer = LiveAlertClientTests.FreePort()
         Using listener As New Net.HttpListener
             listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
             listener.Start()
@@ -77,14 +77,5 @@ Public Class SimpleSocketClientTests
         Catch ex As ObjectDisposedException
         End Try
     End Sub
-
-    ''' <summary>A port that was free a moment ago.</summary>
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = DirectCast(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
-        Return port
-    End Function
 
 End Class
