@@ -27,9 +27,9 @@ Public Class PluginWrapper
 			Return
 		End If
 
-		Dim asm1 = Assembly.LoadFrom(path)
+		Dim asm = Assembly.LoadFrom(path)
 		Dim ptype As Type = Nothing
-		For Each candidateType In asm1.GetTypes()
+		For Each candidateType In asm.GetTypes()
 			If candidateType.IsClass AndAlso candidateType.IsPublic AndAlso Not candidateType.IsAbstract Then
 				' The interface is matched by its simple name. The first public, non-abstract
 				' class that also carries PluginAttribute is chosen.
@@ -101,10 +101,10 @@ Public Class PluginWrapper
 		End If
 
 		Try
-			Dim asm1 = Assembly.LoadFrom(Path)
+			Dim asm = Assembly.LoadFrom(Path)
 			' Assigning the WithEvents field attaches the forwarding handlers below. If creation
 			' fails, Instance stays Nothing and every call becomes a no-op.
-			Instance = CType(asm1.CreateInstance(FullName), IPlugin)
+			Instance = CType(asm.CreateInstance(FullName), IPlugin)
 		Catch ex As Exception
 		End Try
 	End Sub
