@@ -13,9 +13,7 @@ Public Class BooleanToVisibilityNegationConverter
 
 	Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
 		' CBool reads Nothing as False and throws on values it cannot convert.
-		Dim cv = CBool(value)
-		Dim b As Boolean = Not cv
-		Return If(b, Visibility.Visible, Visibility.Collapsed)
+		Return If(Not CBool(value), Visibility.Visible, Visibility.Collapsed)
 	End Function
 
 	Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
