@@ -370,7 +370,7 @@ Public Class LiveCommentClient
 
     End Function
 
-    Public Sub GetPlayerStausAsync()
+    Public Sub GetPlayerStatusAsync()
 
         Throw New NotSupportedException
 

@@ -4,7 +4,7 @@ Public Class ReceiveCompletedEventArgs
     Inherits AsyncCompletedEventArgs
 
     Private _LiveCommentContext As Comment
-    Public ReadOnly Property LiveComentContext As Comment
+    Public ReadOnly Property LiveCommentContext As Comment
         Get
             ' AsyncCompletedEventArgs throws here when the operation was cancelled or Error is
             ' set, wrapping Error in TargetInvocationException.
