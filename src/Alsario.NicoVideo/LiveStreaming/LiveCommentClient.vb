@@ -120,9 +120,9 @@ Public Class LiveCommentClient
 
         '放送情報取得
         Me.PlayerStatus = Me.GetPlayerStatus()
-        Dim communicterThread As New System.Threading.Thread(AddressOf Me.ReceiveComments)
-        communicterThread.Name = "CommentGettingProcedure"
-        communicterThread.Start()
+        Dim readerThread As New System.Threading.Thread(AddressOf Me.ReceiveComments)
+        readerThread.Name = "CommentGettingProcedure"
+        readerThread.Start()
         Me._Connected = True
         Me.OnConnectedChanged(EventArgs.Empty)
 
