@@ -262,9 +262,9 @@ Public Class NicoLiveService
                 Threading.Thread.Sleep(1500)
             Loop
         Next
-        Dim result2 As New LiveProgramsCrawlingResult() With {.HasError = result.HasError, .Scheduling = targetScheduling}
-        result2.Ids.AddRange(retrievedLiveProgramIds)
-        e.Result = result2
+        Dim completedResult As New LiveProgramsCrawlingResult() With {.HasError = result.HasError, .Scheduling = targetScheduling}
+        completedResult.Ids.AddRange(retrievedLiveProgramIds)
+        e.Result = completedResult
     End Sub
 
     ''' <summary>
@@ -275,16 +275,16 @@ Public Class NicoLiveService
         Dim total As Integer = 0
         For Each match As Match In System.Text.RegularExpressions.Regex.Matches(htmlBody, My.Settings.LiveProgramsPageLinkRegEx, RegexOptions.Singleline)
             If Not match.Success Then Continue For
-            Dim temp As Integer = CInt(match.Groups(1).Value)
-            If total < temp Then
-                total = temp
+            Dim pageNumber As Integer = CInt(match.Groups(1).Value)
+            If total < pageNumber Then
+                total = pageNumber
             End If
         Next
         For Each match As Match In System.Text.RegularExpressions.Regex.Matches(htmlBody, My.Settings.LiveProgramsSelectedPageLinkRegEx, RegexOptions.Singleline)
             If Not match.Success Then Continue For
-            Dim temp As Integer = CInt(match.Groups(1).Value)
-            If total < temp Then
-                total = temp
+            Dim pageNumber As Integer = CInt(match.Groups(1).Value)
+            If total < pageNumber Then
+                total = pageNumber
             End If
         Next
         Return total
