@@ -291,7 +291,7 @@ Public Class NicoLiveService
     End Function
 
     Private Shared Function RetrieveLivePrograms(htmlBody As String, responseDate As DateTime?) As IList(Of LiveProgramModel)
-        Dim liveProrams As New List(Of LiveProgramModel)
+        Dim retrievedLivePrograms As New List(Of LiveProgramModel)
         ' Line breaks are stripped so the setting can spread the pattern over several lines. A
         ' pattern that needs a literal newline cannot be written this way.
         Dim elementRegEx As String = My.Settings.LiveProgramElementRegEx.Replace(vbLf, "").Replace(vbCr, "").Trim
@@ -350,9 +350,9 @@ Public Class NicoLiveService
             liveProgram.Station = station
             ' Only entries with a positive id and a station id are kept, so the list never holds
             ' id 0.
-            If liveProgram.Id > 0 AndAlso station.Id <> "" Then liveProrams.Add(liveProgram)
+            If liveProgram.Id > 0 AndAlso station.Id <> "" Then retrievedLivePrograms.Add(liveProgram)
         Next
-        Return liveProrams
+        Return retrievedLivePrograms
     End Function
 
     Private Sub UpdateLivePrograms(result As LiveProgramsResult)
