@@ -161,10 +161,8 @@ Public Class NicoLiveService
     End Sub
     Private Sub CrawlingLiveProgramWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles CrawlingLiveProgramWorker.DoWork
         Dim id As Integer = CInt(e.Argument)
-        Dim liveProgram As LiveProgramModel
         Dim responseDate As DateTime
-        liveProgram = RetrieveLiveProgram(id, responseDate)
-        e.Result = liveProgram
+        e.Result = RetrieveLiveProgram(id, responseDate)
     End Sub
     Public Shared Function RetrieveLiveProgram(id As Integer, ByRef responseDate As DateTime) As LiveProgramModel
         Dim url As String = String.Format(CultureInfo.InvariantCulture, My.Settings.LiveProgramUriFormat _
