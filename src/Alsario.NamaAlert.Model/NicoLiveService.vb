@@ -137,10 +137,10 @@ Public Class NicoLiveService
                 CrawlLiveProgram(q.First.Id)
                 Return
             Else
-                Dim q2 = From p In LivePrograms Where p.Caster Is Nothing _
+                Dim programsWithoutCaster = From p In LivePrograms Where p.Caster Is Nothing _
                     Order By p.StartDateTime Descending
-                If q2.Count > 0 Then
-                    CrawlLiveProgram(q2.First.Id)
+                If programsWithoutCaster.Count > 0 Then
+                    CrawlLiveProgram(programsWithoutCaster.First.Id)
                     Return
                 End If
             End If
