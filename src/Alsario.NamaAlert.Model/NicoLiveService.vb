@@ -441,14 +441,14 @@ Public Class NicoLiveService
         ' Channel programs end by age rather than absence. For example, a program started at 20:00
         ' and last crawled at 21:31 with AirMinutes 90 gives 91 > 90 and ends. A program whose
         ' start time did not parse has StartDateTime MinValue and ends at the next check.
-        Dim m = From p In LivePrograms Where p.Station.Kind = StationKind.Channel _
+        Dim endedChannelPrograms = From p In LivePrograms Where p.Station.Kind = StationKind.Channel _
                                          AndAlso p.CrawlingDateTime.Subtract(p.StartDateTime).TotalMinutes > My.Settings.AirMinutes
-        If m.Count > 0 Then
-            ' m runs again on each m(i), so working from the end keeps the remaining indices
+        If endedChannelPrograms.Count > 0 Then
+            ' The query runs again on each lookup, so working from the end keeps the remaining indices
             ' stable while programs are removed.
-            For i As Integer = m.Count - 1 To 0 Step -1
-                OnLiveProgramEnded(New LiveProgramEventArgs(m(i)))
-                LivePrograms.Remove(m(i))
+            For i As Integer = endedChannelPrograms.Count - 1 To 0 Step -1
+                OnLiveProgramEnded(New LiveProgramEventArgs(endedChannelPrograms(i)))
+                LivePrograms.Remove(endedChannelPrograms(i))
             Next
         End If
         CrawlingLiveProgramsWorker.Dispose()
