@@ -137,10 +137,10 @@ Public Class NicoLiveService
                 CrawlLiveProgram(q.First.Id)
                 Return
             Else
-                Dim q2 = From p In LivePrograms Where p.Caster Is Nothing _
+                Dim programsWithoutCaster = From p In LivePrograms Where p.Caster Is Nothing _
                     Order By p.StartDateTime Descending
-                If q2.Count > 0 Then
-                    CrawlLiveProgram(q2.First.Id)
+                If programsWithoutCaster.Count > 0 Then
+                    CrawlLiveProgram(programsWithoutCaster.First.Id)
                     Return
                 End If
             End If
@@ -161,10 +161,8 @@ Public Class NicoLiveService
     End Sub
     Private Sub CrawlingLiveProgramWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles CrawlingLiveProgramWorker.DoWork
         Dim id As Integer = CInt(e.Argument)
-        Dim liveProgram As LiveProgramModel
         Dim responseDate As DateTime
-        liveProgram = RetrieveLiveProgram(id, responseDate)
-        e.Result = liveProgram
+        e.Result = RetrieveLiveProgram(id, responseDate)
     End Sub
     Public Shared Function RetrieveLiveProgram(id As Integer, ByRef responseDate As DateTime) As LiveProgramModel
         Dim url As String = String.Format(CultureInfo.InvariantCulture, My.Settings.LiveProgramUriFormat _
@@ -262,9 +260,9 @@ Public Class NicoLiveService
                 Threading.Thread.Sleep(1500)
             Loop
         Next
-        Dim result2 As New LiveProgramsCrawlingResult() With {.HasError = result.HasError, .Scheduling = targetScheduling}
-        result2.Ids.AddRange(retrievedLiveProgramIds)
-        e.Result = result2
+        Dim completedResult As New LiveProgramsCrawlingResult() With {.HasError = result.HasError, .Scheduling = targetScheduling}
+        completedResult.Ids.AddRange(retrievedLiveProgramIds)
+        e.Result = completedResult
     End Sub
 
     ''' <summary>
@@ -275,23 +273,23 @@ Public Class NicoLiveService
         Dim total As Integer = 0
         For Each match As Match In System.Text.RegularExpressions.Regex.Matches(htmlBody, My.Settings.LiveProgramsPageLinkRegEx, RegexOptions.Singleline)
             If Not match.Success Then Continue For
-            Dim temp As Integer = CInt(match.Groups(1).Value)
-            If total < temp Then
-                total = temp
+            Dim pageNumber As Integer = CInt(match.Groups(1).Value)
+            If total < pageNumber Then
+                total = pageNumber
             End If
         Next
         For Each match As Match In System.Text.RegularExpressions.Regex.Matches(htmlBody, My.Settings.LiveProgramsSelectedPageLinkRegEx, RegexOptions.Singleline)
             If Not match.Success Then Continue For
-            Dim temp As Integer = CInt(match.Groups(1).Value)
-            If total < temp Then
-                total = temp
+            Dim pageNumber As Integer = CInt(match.Groups(1).Value)
+            If total < pageNumber Then
+                total = pageNumber
             End If
         Next
         Return total
     End Function
 
     Private Shared Function RetrieveLivePrograms(htmlBody As String, responseDate As DateTime?) As IList(Of LiveProgramModel)
-        Dim liveProrams As New List(Of LiveProgramModel)
+        Dim retrievedLivePrograms As New List(Of LiveProgramModel)
         ' Line breaks are stripped so the setting can spread the pattern over several lines. A
         ' pattern that needs a literal newline cannot be written this way.
         Dim elementRegEx As String = My.Settings.LiveProgramElementRegEx.Replace(vbLf, "").Replace(vbCr, "").Trim
@@ -350,9 +348,9 @@ Public Class NicoLiveService
             liveProgram.Station = station
             ' Only entries with a positive id and a station id are kept, so the list never holds
             ' id 0.
-            If liveProgram.Id > 0 AndAlso station.Id <> "" Then liveProrams.Add(liveProgram)
+            If liveProgram.Id > 0 AndAlso station.Id <> "" Then retrievedLivePrograms.Add(liveProgram)
         Next
-        Return liveProrams
+        Return retrievedLivePrograms
     End Function
 
     Private Sub UpdateLivePrograms(result As LiveProgramsResult)
@@ -443,14 +441,14 @@ Public Class NicoLiveService
         ' Channel programs end by age rather than absence. For example, a program started at 20:00
         ' and last crawled at 21:31 with AirMinutes 90 gives 91 > 90 and ends. A program whose
         ' start time did not parse has StartDateTime MinValue and ends at the next check.
-        Dim m = From p In LivePrograms Where p.Station.Kind = StationKind.Channel _
+        Dim endedChannelPrograms = From p In LivePrograms Where p.Station.Kind = StationKind.Channel _
                                          AndAlso p.CrawlingDateTime.Subtract(p.StartDateTime).TotalMinutes > My.Settings.AirMinutes
-        If m.Count > 0 Then
-            ' m runs again on each m(i), so working from the end keeps the remaining indices
+        If endedChannelPrograms.Count > 0 Then
+            ' The query runs again on each lookup, so working from the end keeps the remaining indices
             ' stable while programs are removed.
-            For i As Integer = m.Count - 1 To 0 Step -1
-                OnLiveProgramEnded(New LiveProgramEventArgs(m(i)))
-                LivePrograms.Remove(m(i))
+            For i As Integer = endedChannelPrograms.Count - 1 To 0 Step -1
+                OnLiveProgramEnded(New LiveProgramEventArgs(endedChannelPrograms(i)))
+                LivePrograms.Remove(endedChannelPrograms(i))
             Next
         End If
         CrawlingLiveProgramsWorker.Dispose()
