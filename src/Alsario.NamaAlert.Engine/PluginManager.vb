@@ -27,8 +27,8 @@ Public Class PluginManager : Implements ISystemMessageSender
             ' A library that fails to load or list its types is reported and skipped, and the scan
             ' goes on to the next file.
             Try
-                Dim f As Reflection.Assembly = Reflection.Assembly.LoadFrom(m)
-                For Each t As Type In f.GetTypes
+                Dim asm As Reflection.Assembly = Reflection.Assembly.LoadFrom(m)
+                For Each t As Type In asm.GetTypes
                     ' The interface is matched by simple name only, and each matching class raises
                     ' its own event.
                     If t.IsClass AndAlso _
