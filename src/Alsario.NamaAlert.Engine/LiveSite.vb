@@ -95,11 +95,11 @@ Public Class LiveSite
   Public Function GetStation(ByVal id As String) As Model.Station
     Dim htmlText As String
     Dim m As Match
-    Dim n As Model.Station = New Model.Station With {.Id = id}
+    Dim station As Model.Station = New Model.Station With {.Id = id}
 
     ' Only channels and communities are fetched; any other kind, and a page that can't be
     ' fetched, returns Nothing, so no StationRetrieved is raised and the cache keeps its entry.
-    Select Case n.Kind
+    Select Case station.Kind
       Case Model.StationKind.Channel
       Case Model.StationKind.Community
       Case Else
@@ -108,27 +108,27 @@ Public Class LiveSite
 
     '放送局名の取得
     htmlText = GetContent(New Uri(String.Format(CultureInfo.InvariantCulture, _
-        If(n.Kind = Model.StationKind.Channel, My.Resources.ChannelUriFormatForRetrieving, _
-        My.Resources.CommunityUriFormatForRetrieving), n.Id)))
+        If(station.Kind = Model.StationKind.Channel, My.Resources.ChannelUriFormatForRetrieving, _
+        My.Resources.CommunityUriFormatForRetrieving), station.Id)))
     If htmlText.Length = 0 Then Return Nothing
-    m = Regex.Match(htmlText, If(n.Kind = Model.StationKind.Channel, My.Resources.ChannelNameRegEx, _
+    m = Regex.Match(htmlText, If(station.Kind = Model.StationKind.Channel, My.Resources.ChannelNameRegEx, _
         My.Resources.CommunityNameRegExOnThumbPage), RegexOptions.Singleline)
     If (m.Success) Then
-      n.Name = HttpUtility.UrlDecode(m.Groups("name").Value)
+      station.Name = HttpUtility.UrlDecode(m.Groups("name").Value)
     End If
     ' Channel pages give only a name, so level and member count stay unset.
-    If n.Kind = Model.StationKind.Channel Then Return n
+    If station.Kind = Model.StationKind.Channel Then Return station
 
     'レベル、メンバー数の取得
     m = Regex.Match(htmlText, My.Resources.CommunityLevelRegExOnThumbPage, RegexOptions.Singleline)
     Dim level As Integer
     If m.Success AndAlso Integer.TryParse(m.Groups("level").Value, level) Then
-      n.Level = level
+      station.Level = level
     End If
     m = Regex.Match(htmlText, My.Resources.CommunityMemberCountRegExOnThumbPage, RegexOptions.Singleline)
     Dim memCount As Integer
     If m.Success AndAlso Integer.TryParse(m.Groups("member_count").Value, memCount) Then
-      n.MemberCount = memCount
+      station.MemberCount = memCount
     End If
 
     ' When disabled, fetched values are not written to the cache, but lookups still read it.
@@ -142,7 +142,7 @@ Public Class LiveSite
           ' The key is the id without its first two characters, so "xx12345" gives 12345. A short
           ' or non-numeric id throws, and the cache update is skipped.
           key = CInt(id.Substring(2))
-          Dim val As LevelAndMemberCount = New LevelAndMemberCount With {.Level = n.Level, .MemberCount = n.MemberCount}
+          Dim val As LevelAndMemberCount = New LevelAndMemberCount With {.Level = station.Level, .MemberCount = station.MemberCount}
           If CommunitiesTable.ContainsKey(key) Then
             CommunitiesTable(key) = val
           Else
@@ -155,7 +155,7 @@ Public Class LiveSite
 
     End If
 
-    Return n
+    Return station
   End Function
 
   Private Sub StationWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles StationWorker.DoWork
@@ -299,16 +299,16 @@ Public Class LiveSite
   ''' </summary>
   Public Function GetCommunityLevelAndMemberCount(ByVal id As String) As Model.Station
     If CommunitiesTable Is Nothing Then Return Nothing
-    Dim n As New Model.Station With {.Id = id}
-    If n.Kind <> Model.StationKind.Community Then Return Nothing
+    Dim station As New Model.Station With {.Id = id}
+    If station.Kind <> Model.StationKind.Community Then Return Nothing
 
     SyncLock CommunitiesTableLock
       Try
         Dim key As Integer = CInt(id.Substring(2))
         If CommunitiesTable.ContainsKey(key) Then
-          n.Level = CommunitiesTable(key).Level
-          n.MemberCount = CommunitiesTable(key).MemberCount
-          Return n
+          station.Level = CommunitiesTable(key).Level
+          station.MemberCount = CommunitiesTable(key).MemberCount
+          Return station
         End If
       Catch ex As Exception
 
