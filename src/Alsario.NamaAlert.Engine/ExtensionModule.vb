@@ -66,13 +66,12 @@ Module ExtensionModule
     ' Each call makes a new AlertSettingsGuid, so converting the same station twice gives two
     ' values. Level and MemberCount stay 0. CByte throws OverflowException for a Rating outside 0
     ' to 255.
-    Dim ret As New Stations With {.Id = station.Id, _
-                                  .IsAlertTarget = station.IsAlertTarget, _
-                                  .Name = station.Name, _
-                                  .Rating = CByte(station.Rating), _
-                                  .AlertSettingsGuid = Guid.NewGuid, _
-                                  .Note = station.Note}
-    Return ret
+    Return New Stations With {.Id = station.Id, _
+                              .IsAlertTarget = station.IsAlertTarget, _
+                              .Name = station.Name, _
+                              .Rating = CByte(station.Rating), _
+                              .AlertSettingsGuid = Guid.NewGuid, _
+                              .Note = station.Note}
   End Function
 
   ''' <summary>
@@ -83,19 +82,18 @@ Module ExtensionModule
     ' Only Caster turns Nothing into "" to suit its NOT NULL column. Title, Content and
     ' OfficialTag pass through unchanged. CasterId stays 0, and program.Station must not be
     ' Nothing.
-    Dim ret As New LivePrograms With {.Id = program.Id, _
-                                      .Title = program.Title, _
-                                      .Content = program.Content, _
-                                      .Caster = If(program.CasterName, ""), _
-                                      .CommentCount = program.CommentCount, _
-                                      .VisitorCount = program.VisitorCount, _
-                                      .StartDateTime = program.StartDateTime, _
-                                      .OfficialTag = program.OfficialTag, _
-                                      .IsFace = program.IsFace, _
-                                      .IsMemberOnly = program.IsMemberOnly, _
-                                      .CrawlingDateTime = program.CrawlingDateTime, _
-                                      .StationId = program.Station.Id}
-    Return ret
+    Return New LivePrograms With {.Id = program.Id, _
+                                  .Title = program.Title, _
+                                  .Content = program.Content, _
+                                  .Caster = If(program.CasterName, ""), _
+                                  .CommentCount = program.CommentCount, _
+                                  .VisitorCount = program.VisitorCount, _
+                                  .StartDateTime = program.StartDateTime, _
+                                  .OfficialTag = program.OfficialTag, _
+                                  .IsFace = program.IsFace, _
+                                  .IsMemberOnly = program.IsMemberOnly, _
+                                  .CrawlingDateTime = program.CrawlingDateTime, _
+                                  .StationId = program.Station.Id}
   End Function
 
 End Module

@@ -102,13 +102,13 @@ Public Class UserData
 #Region "書き込み"
   Public Sub SaveLiveProgram(program As Model.LiveProgram)
     ' Wraps the single item so it goes through the same replace logic as the list save.
-    Dim a As New List(Of Model.LiveProgram) : a.Add(program)
-    SaveLivePrograms(a)
+    Dim programs As New List(Of Model.LiveProgram) : programs.Add(program)
+    SaveLivePrograms(programs)
   End Sub
 
   Public Sub SaveStation(station As Model.Station)
-    Dim a As New List(Of Model.Station) : a.Add(station)
-    SaveStations(a)
+    Dim stations As New List(Of Model.Station) : stations.Add(station)
+    SaveStations(stations)
   End Sub
 
   Public Sub SaveLivePrograms(programs As IList(Of Model.LiveProgram))
