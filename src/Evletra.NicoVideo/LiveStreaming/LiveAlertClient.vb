@@ -28,7 +28,7 @@ Public Class LiveAlertClient
     Private Client As TcpClient
     Private NetworkStream As NetworkStream
     Private InitialReadCount As Integer
-    Private AlertInfo As AlertIfo
+    Private AlertInfo As AlertInfo
     Private _Connected As Boolean
 
 #End Region
@@ -114,7 +114,7 @@ Public Class LiveAlertClient
 
         ' Fill runs on the caller's thread, so if it fails the exception leaves Connect before any
         ' thread starts and Connected stays False.
-        Me.AlertInfo = New AlertIfo
+        Me.AlertInfo = New AlertInfo
         Me.AlertInfo.Fill()
         Dim communicationThread As New Threading.Thread(AddressOf Me.DoAlertProcedure)
         communicationThread.Name = "NicoLiveCommentServer thread"

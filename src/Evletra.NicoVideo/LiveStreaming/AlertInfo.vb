@@ -5,7 +5,7 @@ Namespace LiveStreaming
 ''' The alert server that <see cref="LiveAlertClient"/> reads: Fill asks api/getalertinfo for its
 ''' address, port and thread.
 ''' </summary>
-Friend Class AlertIfo
+Friend Class AlertInfo
 
     Private Const AlertInfoUrl As String = "http://live.nicovideo.jp/api/getalertinfo"
 
