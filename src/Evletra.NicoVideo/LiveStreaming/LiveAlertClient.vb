@@ -239,8 +239,7 @@ Public Class LiveAlertClient
                             ' dropped and reading continues.
                             If line.StartsWith("<chat") Then
 
-                                Dim xml As XDocument = XDocument.Parse(line)
-                                Me.ParseComment(xml)
+                                Me.ParseComment(XDocument.Parse(line))
 
                             End If
                         Catch ex As Exception
@@ -285,43 +284,41 @@ Public Class LiveAlertClient
 
         Dim ns As XNamespace = XNamespace.Get("")
 
-        Dim posteventargs As PreviewLiveProgramStartEventArgs
+        Dim previewArgs As PreviewLiveProgramStartEventArgs
         Dim program As LiveProgram = Nothing
-        Dim programId As Id = Nothing
+        Dim stationId As Id = Nothing
         Try
 
             Dim infoString As String = document.Elements(ns.GetName("chat")).Value
             Dim info() As String = infoString.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
             If info.Length < 3 Then Exit Sub
-            programId = New Id(info(1))
+            stationId = New Id(info(1))
             ' An all-digit id gets the "lv" prefix, so "12345" becomes "lv12345". Any other id is
             ' used as is.
             program = New LiveProgram(If(Text.RegularExpressions.Regex.IsMatch(info(0), "^\d+$"), New Id("lv" & info(0)), New Id(info(0))))
             program.Caster = New User(New Id(info(2)))
 
-            Select Case programId.Prefix
+            Select Case stationId.Prefix
                 Case "co"
-                    Dim c As New ChannelCommunity(programId)
-                    program.ChannelCommunity = c
+                    program.ChannelCommunity = New ChannelCommunity(stationId)
                 Case "ch"
-                    Dim c As New ChannelCommunity(programId)
-                    program.ChannelCommunity = c
+                    program.ChannelCommunity = New ChannelCommunity(stationId)
             End Select
-            posteventargs = New PreviewLiveProgramStartEventArgs(program)
+            previewArgs = New PreviewLiveProgramStartEventArgs(program)
             ' Preview handlers run before any network lookup, and setting Handled skips the
             ' StreamInfo request.
-            Me.OnLiveProgramPreviewStart(posteventargs)
+            Me.OnLiveProgramPreviewStart(previewArgs)
 
         Catch ex As Exception
 
             ' Parse failures still raise the preview event with the exception. Program may then be
             ' Nothing or only partly filled.
-            posteventargs = New PreviewLiveProgramStartEventArgs(program, ex)
-            Me.OnLiveProgramPreviewStart(posteventargs)
+            previewArgs = New PreviewLiveProgramStartEventArgs(program, ex)
+            Me.OnLiveProgramPreviewStart(previewArgs)
 
         End Try
 
-        If posteventargs.Handled Then
+        If previewArgs.Handled Then
 
             Exit Sub
 
@@ -329,9 +326,9 @@ Public Class LiveAlertClient
 
         Try
 
-            Dim p As StreamInfo = Nothing
+            Dim streamInfo As StreamInfo = Nothing
             Try
-                p = New StreamInfo(program.Id)
+                streamInfo = New StreamInfo(program.Id)
             Catch ex As NicoVideoException
                 ' A "not_permitted" reply marks the program member-only and reports it without
                 ' title or description. Other errors go to the outer handler.
@@ -345,20 +342,20 @@ Public Class LiveAlertClient
 
             End Try
 
-            program.Title = p.Title
-            program.Description = p.Description
+            program.Title = streamInfo.Title
+            program.Description = streamInfo.Description
 
             ' The station was created from the same prefix, so each cast matches. Any other prefix
             ' leaves the station unnamed.
-            Select Case programId.Prefix
+            Select Case stationId.Prefix
                 Case "co"
                     Dim c As ChannelCommunity = program.ChannelCommunity
-                    c.Name = p.StationName
-                    c.IconUri = p.StationIconUri
+                    c.Name = streamInfo.StationName
+                    c.IconUri = streamInfo.StationIconUri
                 Case "ch"
                     Dim c As ChannelCommunity = program.ChannelCommunity
-                    c.Name = p.StationName
-                    c.IconUri = p.StationIconUri
+                    c.Name = streamInfo.StationName
+                    c.IconUri = streamInfo.StationIconUri
 
             End Select
 
