@@ -136,8 +136,7 @@ Public Class SimpleSocketClient
         End Try
 
         If catched IsNot Nothing Then
-            Dim ev As New DownloadStringCompletedEventArgs(Nothing, catched, False, False)
-            OnDownloadStringCompleted(ev)
+            OnDownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, catched, False, False))
         End If
 
     End Sub
@@ -196,8 +195,7 @@ Public Class SimpleSocketClient
         End Try
 
         If catched IsNot Nothing Then
-            Dim ev As New UploadStringCompletedEventArgs(Nothing, catched, False, False)
-            OnUploadStringCompleted(ev)
+            OnUploadStringCompleted(New UploadStringCompletedEventArgs(Nothing, catched, False, False))
         End If
 
     End Sub
@@ -264,16 +262,14 @@ Public Class SimpleSocketClient
 
             ' Everything after the headers is decoded as UTF-8 exactly as received. Of the status
             ' line and headers, only the status code is examined.
-            Dim status As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
+            Dim body As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
 
             ' Zero means no header terminator was found. This, and a status other than 2xx, is
             ' reported as a WebException.
             If lastDataIndex > 0 AndAlso Encoding.ASCII.GetString(waitReceiveData.ToArray(), 0, lastDataIndex) Like "HTTP/#.# 2*" Then
-                Dim ev As New DownloadStringCompletedEventArgs(status, Nothing, False, Nothing)
-                OnDownloadStringCompleted(ev)
+                OnDownloadStringCompleted(New DownloadStringCompletedEventArgs(body, Nothing, False, Nothing))
             Else
-                Dim ev As New DownloadStringCompletedEventArgs(Nothing, New WebException, False, Nothing)
-                OnDownloadStringCompleted(ev)
+                OnDownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, New WebException, False, Nothing))
             End If
         End If
     End Sub
@@ -304,14 +300,12 @@ Public Class SimpleSocketClient
                 End If
             Next
 
-            Dim status As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
+            Dim body As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
 
             If lastDataIndex > 0 AndAlso Encoding.ASCII.GetString(waitReceiveData.ToArray(), 0, lastDataIndex) Like "HTTP/#.# 2*" Then
-                Dim ev As New UploadStringCompletedEventArgs(status, Nothing, False, Nothing)
-                OnUploadStringCompleted(ev)
+                OnUploadStringCompleted(New UploadStringCompletedEventArgs(body, Nothing, False, Nothing))
             Else
-                Dim ev As New UploadStringCompletedEventArgs(Nothing, New WebException, False, Nothing)
-                OnUploadStringCompleted(ev)
+                OnUploadStringCompleted(New UploadStringCompletedEventArgs(Nothing, New WebException, False, Nothing))
             End If
         End If
     End Sub
