@@ -68,8 +68,7 @@ Public Class StreamInfo
     Private Sub Fill()
         ' Formatting with the invariant culture keeps the URL independent of the current
         ' thread's culture.
-        Dim [text] As String = GetContent(New Uri(String.Format(CultureInfo.InvariantCulture, StreamInfoUrlFormat, Id)))
-        Fill([text])
+        Fill(GetContent(New Uri(String.Format(CultureInfo.InvariantCulture, StreamInfoUrlFormat, Id))))
     End Sub
 
     ''' <summary>
