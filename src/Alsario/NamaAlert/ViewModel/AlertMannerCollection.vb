@@ -1,7 +1,7 @@
 Imports System.Collections.ObjectModel
 
 Namespace NamaAlert.ViewModel
-Public Class FooCollection
+Public Class AlertMannerCollection
 
     Inherits ObservableCollection(Of AlertMannerViewModel)
     Implements IComparable
