@@ -54,7 +54,7 @@ Public Class ImportWindow
 
     End Sub
 
-    Private Sub Cansel_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+    Private Sub Cancel_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
         Me.DialogResult = False
         Me.Close()

@@ -271,7 +271,7 @@ Partial Public Class MainWindow
         m.IsOpen = True
     End Sub
 
-    Private Sub HelpButton_Clieck(sender As Object, e As RoutedEventArgs)
+    Private Sub HelpButton_Click(sender As Object, e As RoutedEventArgs)
         Dim m As ContextMenu = Me.Resources("HelpMenu")
         m.PlacementTarget = sender
         m.Placement = PlacementMode.Bottom

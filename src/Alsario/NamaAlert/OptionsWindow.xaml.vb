@@ -56,7 +56,7 @@ Public Class OptionsWindow
     Me.Close()
   End Sub
 
-  Private Sub Cansel_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+  Private Sub Cancel_Click(sender As Object, e As System.Windows.RoutedEventArgs)
     For Each page As Page In Pages
       page.BindingGroup.CancelEdit()
     Next
