@@ -105,7 +105,6 @@ Namespace NamaAlert.ViewModel
                 ' Clearing the flag after setup means only later edits count as changes and get
                 ' saved by the timer.
                 liveprogram_vm.Station.IsChanged = False
-                Dim id As String = program.Station.Id
 
                 Me.AddLiveProgram(liveprogram_vm)
             Next
@@ -148,7 +147,7 @@ Namespace NamaAlert.ViewModel
                 If changed_station_vm.Count > 0 Then
                     Dim changed_station As New List(Of Model.Station)()
                     For Each svm As StationViewModel In changed_station_vm
-                        changed_station.Add(DirectCast(svm.ToModel.Clone, Model.Station))
+                        changed_station.Add(svm.ToModel.Clone)
                         svm.IsChanged = False
                     Next
                     Me.UserData.SaveStations(changed_station)
@@ -175,15 +174,14 @@ Namespace NamaAlert.ViewModel
 #End Region
 
 #Region "Plugin"
-        Private WithEvents PluginManager As New Engine.PluginFinder
+        Private WithEvents PluginFinder As New Engine.PluginFinder
         Private Sub InitializePlugins()
             If Me.DispatcherUIThread.CheckAccess = False Then
                 Me.DispatcherUIThread.Invoke(New Action(AddressOf Me.InitializePlugins), Threading.DispatcherPriority.Background)
                 Exit Sub
             End If
 
-            Dim fileinfoList As IList(Of Engine.PluginFileInfo) = Me.PluginManager.FindPlugins(Me.Path.ApplicationFolder)
-            For Each fileinfo As Engine.PluginFileInfo In fileinfoList
+            For Each fileinfo As Engine.PluginFileInfo In Me.PluginFinder.FindPlugins(Me.Path.ApplicationFolder)
                 Dim pluginGuid As Guid = fileinfo.Guid
                 SyncLock Me.PluginsSyncObject
                     Dim pvm = From p In Me.Plugins
@@ -552,8 +550,7 @@ Namespace NamaAlert.ViewModel
         Public ReadOnly Property SearchCommand() As System.Windows.Input.ICommand
             Get
                 If Me._SearchCommand Is Nothing Then
-                    Dim command As New Action(Of Object)(AddressOf TriggerSearch)
-                    Me._SearchCommand = New RelayCommand(command)
+                    Me._SearchCommand = New RelayCommand(AddressOf TriggerSearch)
                 End If
                 Return Me._SearchCommand
             End Get
@@ -563,8 +560,7 @@ Namespace NamaAlert.ViewModel
         Public ReadOnly Property ClearSearchCommand() As System.Windows.Input.ICommand
             Get
                 If Me._ClearSearchCommand Is Nothing Then
-                    Dim command As New Action(Of Object)(AddressOf ClearSearch)
-                    Me._ClearSearchCommand = New RelayCommand(command)
+                    Me._ClearSearchCommand = New RelayCommand(AddressOf ClearSearch)
                 End If
                 Return Me._ClearSearchCommand
             End Get
@@ -812,8 +808,6 @@ Namespace NamaAlert.ViewModel
                 Exit Sub
             End If
 
-            Dim sw As New Stopwatch
-            sw.Start()
             e.Accepted = Me.Search(program)
         End Sub
 #End Region
@@ -854,7 +848,7 @@ Namespace NamaAlert.ViewModel
             Try
                 ' Clipboard access can fail while another process holds the clipboard; any failure
                 ' here is ignored.
-                Clipboard.SetText(uri.ToString)
+                Clipboard.SetText(uri)
             Catch ex As Exception
 
             End Try
@@ -878,8 +872,7 @@ Namespace NamaAlert.ViewModel
         Public ReadOnly Property ShutdownApplicationCommand() As System.Windows.Input.ICommand
             Get
                 If Me._ShutdownApplicationCommand Is Nothing Then
-                    Dim command As New Action(Of Object)(AddressOf ShutdownApplication)
-                    Me._ShutdownApplicationCommand = New RelayCommand(command)
+                    Me._ShutdownApplicationCommand = New RelayCommand(AddressOf ShutdownApplication)
                 End If
                 Return Me._ShutdownApplicationCommand
             End Get
@@ -947,8 +940,7 @@ Namespace NamaAlert.ViewModel
         Public ReadOnly Property ShowOptionsWindowCommand() As System.Windows.Input.ICommand
             Get
                 If Me._ShowOptionsWindowCommand Is Nothing Then
-                    Dim commadn As New Action(Of Object)(AddressOf ShowOptionsWindow)
-                    Me._ShowOptionsWindowCommand = New RelayCommand(commadn)
+                    Me._ShowOptionsWindowCommand = New RelayCommand(AddressOf ShowOptionsWindow)
                 End If
                 Return Me._ShowOptionsWindowCommand
             End Get
