@@ -36,22 +36,22 @@ Namespace NamaAlert
         ''' 文字列を正規化します。
         ''' </summary>
         ''' <param name="text">文字列</param>
-        ''' <param name="searchsOption">正規化オプション</param>
+        ''' <param name="searchOptions">正規化オプション</param>
         <System.Runtime.CompilerServices.Extension()>
-        Public Function ToNormalize(text As String, searchsOption As SearchOptionsViewModel) As String
+        Public Function ToNormalize(text As String, searchOptions As SearchOptionsViewModel) As String
             ' Regex patterns are returned unchanged so normalization cannot alter their meaning.
-            If (searchsOption.UseRegEx)
+            If (searchOptions.UseRegEx)
                 Return text
             End If
             ' IgnoreKana also triggers width folding, so halfwidth katakana are already widened
             ' when KatakanaToHiragana runs below.
-            If (searchsOption.IgnoreHalfwidth OrElse searchsOption.IgnoreKana)
+            If (searchOptions.IgnoreHalfwidth OrElse searchOptions.IgnoreKana)
                 text = KanaConverter.HalfwidthKatakanaToKatakana(ToAsciiAlphanumeric(text))
             End If
-            If (searchsOption.IgnoreCase)
+            If (searchOptions.IgnoreCase)
                 text = text.ToUpperInvariant()
             End If
-            If (searchsOption.IgnoreKana)
+            If (searchOptions.IgnoreKana)
                 text = KanaConverter.KatakanaToHiragana(text)
             End If
             Return text

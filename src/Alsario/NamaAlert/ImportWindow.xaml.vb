@@ -25,7 +25,7 @@ Public Class ImportWindow
     ''' Created with the window and set as DataContext in the constructor, so the grid's
     ''' ImportedStations binding resolves to it.
     ''' </summary>
-    Private ViewModel As New ImportedWindowViewModel
+    Private ViewModel As New ImportWindowViewModel
 
     Public Sub New()
 
@@ -108,7 +108,7 @@ Public Class ImportWindow
     ''' The collection instance never changes, so ImportedStations needs no change notification of
     ''' its own; only its items change.
     ''' </summary>
-    Private Class ImportedWindowViewModel
+    Private Class ImportWindowViewModel
         Inherits Global.Alsario.NamaAlert.ViewModel.ViewModelBase
 
         Private _ImportedStations As New System.Collections.ObjectModel.ObservableCollection(Of ImportedStation)

@@ -40,12 +40,12 @@ Public Class LiveProgramTitleSubsetViewModel
     ''' setting. Any object that is not this type compares equal.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-        Dim n As LiveProgramTitleSubsetViewModel = TryCast(obj, LiveProgramTitleSubsetViewModel)
-        If n Is Nothing Then
+        Dim other As LiveProgramTitleSubsetViewModel = TryCast(obj, LiveProgramTitleSubsetViewModel)
+        If other Is Nothing Then
             Return 0
-        ElseIf n.Title > Title Then
+        ElseIf other.Title > Title Then
             Return -1
-        ElseIf n.Title < Title Then
+        ElseIf other.Title < Title Then
             Return 1
         Else
             Return 0

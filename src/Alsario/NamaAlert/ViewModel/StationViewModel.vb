@@ -151,11 +151,11 @@ Namespace NamaAlert.ViewModel
                 AlertManners.Clear()
             End If
 
-            Dim alert_managers = From plugin As PluginViewModel In plugins Where plugin.HasAlertFunction AndAlso
+            Dim alertPlugins = From plugin As PluginViewModel In plugins Where plugin.HasAlertFunction AndAlso
                 plugin.IsEnabled
 
 
-            For Each plugin In alert_managers
+            For Each plugin In alertPlugins
                 Dim am As New AlertMannerViewModel With {
                     .Plugin = plugin
                 }
@@ -176,12 +176,12 @@ Namespace NamaAlert.ViewModel
 
 
         Public Sub EnablePlugin(ByVal pluginGuid As Guid)
-            Dim plugins = (From alertManner In AlertManners Where alertManner.Plugin.Guid = pluginGuid)
+            Dim manners = (From alertManner In AlertManners Where alertManner.Plugin.Guid = pluginGuid)
 
-            If plugins.Count > 0 Then
+            If manners.Count > 0 Then
                 ' If two alert manners share the guid, SingleOrDefault throws. An unknown guid is
                 ' ignored.
-                plugins.SingleOrDefault.IsEnabled = True
+                manners.SingleOrDefault.IsEnabled = True
             End If
         End Sub
 
