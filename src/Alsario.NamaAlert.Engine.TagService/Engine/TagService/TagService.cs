@@ -29,7 +29,7 @@ namespace Alsario.NamaAlert.Engine.TagService
         /// The one shared instance. It is created once by Initialize and handed out by
         /// GetTagService.
         /// </summary>
-        private static TagService SingltonObject;
+        private static TagService SingletonObject;
 
         private static bool IsInitialized=false;
 
@@ -55,7 +55,7 @@ namespace Alsario.NamaAlert.Engine.TagService
                 // The database file must exist before the controller is built, so the path is
                 // checked and prepared first.
                 string tmp = PathCheck(LocalDatabaseFilePath);
-                SingltonObject = new TagService(tmp, new TimeSpan(0, 5, 0), new TimeSpan(0, 30, 0), keySeed, applicationId);
+                SingletonObject = new TagService(tmp, new TimeSpan(0, 5, 0), new TimeSpan(0, 30, 0), keySeed, applicationId);
                 IsInitialized = true;
             }
 		}
@@ -132,14 +132,14 @@ namespace Alsario.NamaAlert.Engine.TagService
             {
                 throw new IOException();
             }
-            Trace.Assert(SingltonObject!=null);
+            Trace.Assert(SingletonObject!=null);
 
             // This only records the first request. It starts nothing.
             if(!IsStarted)
             {
                 IsStarted = true;
             }
-            return SingltonObject;
+            return SingletonObject;
         }
 
         private TagService(string localDatabaseFilePath, TimeSpan communicationInterval
