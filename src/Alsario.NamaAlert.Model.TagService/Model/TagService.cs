@@ -28,7 +28,7 @@ namespace Alsario.NamaAlert.Model{
 
 
         //セキュリティーによって実行前にコンストラクタが走る
-        private static TagService SingltonObject;
+        private static TagService SingletonObject;
         /// <summary>
         /// Plain static flags with no lock, so Initialize and GetTagService expect a single calling
         /// thread.
@@ -67,7 +67,7 @@ namespace Alsario.NamaAlert.Model{
                 // May throw IOException before anything is created, leaving the class
                 // uninitialized so Initialize can be called again.
                 string path = PathCheck(LocalDataBaseFilePath);
-                SingltonObject = new TagService(path,
+                SingletonObject = new TagService(path,
                     CommunicationInterval, ErrorInterval,
                     KeySeed, ApplicationId);
                 IsInitialized = true;
@@ -155,16 +155,16 @@ namespace Alsario.NamaAlert.Model{
             if (!IsInitialized) { throw new IOException(); }
 
             //Assertion Failed
-            Trace.Assert(SingltonObject != null);
+            Trace.Assert(SingletonObject != null);
 
             // The first GetTagService call starts syncing, so no timer runs until the service is
             // first fetched.
             if (!IsStarted)
             {
-                    SingltonObject.ServerController.Start();
+                    SingletonObject.ServerController.Start();
                     IsStarted = true;
             }
-            return SingltonObject;
+            return SingletonObject;
         }
 
 
