@@ -259,7 +259,7 @@ namespace Alsario.NamaAlert.Model
 			Bind(curtLiveInfoId, pairs);
 		}
 
-		public void Delete(string StationId, string Caseter, IList<TagModel> Tags)
+		public void Delete(string StationId, string Caster, IList<TagModel> Tags)
 		{
 			try
 			{
@@ -268,7 +268,7 @@ namespace Alsario.NamaAlert.Model
 					throw new ArgumentNullException("StationID");
 				}
 
-				if (Caseter == null)
+				if (Caster == null)
 				{
 					throw new ArgumentNullException("Caster");
 				}
@@ -278,7 +278,7 @@ namespace Alsario.NamaAlert.Model
 					throw new ArgumentNullException("Tags");
 				}
 
-				if (StationId == "" || Caseter == "")
+				if (StationId == "" || Caster == "")
 				{
 					throw new ArgumentException();
 				}
@@ -290,7 +290,7 @@ namespace Alsario.NamaAlert.Model
 
 			ConnectionConsistencyCheck(Con);
 
-			long Id = GetLiveInfoId(StationId, Caseter);
+			long Id = GetLiveInfoId(StationId, Caster);
 
 			var pairs = FilterTag(Tags);
 			GetTagList(pairs);
@@ -457,8 +457,8 @@ namespace Alsario.NamaAlert.Model
 			List<Pair<long?, string>> res = new List<Pair<long?, string>>();
 
 			// Only Self-kind tags are stored; other kinds are dropped.
-			var sameTag = from tmp in Tags where tmp.Kind == TagKind.Self select tmp.Value;   //番組名付きタグを便宜上「自局タグ」とする
-			foreach (var item in sameTag)
+			var selfTags = from tmp in Tags where tmp.Kind == TagKind.Self select tmp.Value;   //番組名付きタグを便宜上「自局タグ」とする
+			foreach (var item in selfTags)
 			{
 				//不正な入力を弾く
 				if (item != null && item.Length <= 20 && item.Trim() != "")
@@ -521,19 +521,17 @@ namespace Alsario.NamaAlert.Model
 
 			ConnectionConsistencyCheck(Con);
 			// Reading tags also touches RefTime, and creates a LiveInfo row for an unseen pair.
-			long LivinfoID = GetLiveInfoId(StationId, Caster);
-			return GetTag(LivinfoID);
+			long LiveInfoID = GetLiveInfoId(StationId, Caster);
+			return GetTag(LiveInfoID);
 		}
 
 		private IList<TagModel> GetTag(long LiveInfoID)
 		{
 			List<TagModel> res = new List<TagModel>();
 
-			lamdba1<TagModel,string> f_toTagModel = (TagValue) =>
+			lambda1<TagModel,string> f_toTagModel = (TagValue) =>
 				{
-					TagModel mod = new TagModel(TagValue, TagKind.Self);
-
-					return mod;
+					return new TagModel(TagValue, TagKind.Self);
 				};
 
 			using (var cmd = Con.CreateCommand())
@@ -666,7 +664,7 @@ namespace Alsario.NamaAlert.Model
 
 		delegate tRet lambda2<tRet,tArg0,tArg1>(tArg0 arg0, tArg1 arg1);
 		delegate tRet lambda3<tRet, tArg0, tArg1, tArg2>(tArg0 Arg0, tArg1 Arg1, tArg2 Arg2);
-		delegate tRet lamdba1<tRet, tArg>(tArg Arg);
+		delegate tRet lambda1<tRet, tArg>(tArg Arg);
 	}
 
 }
