@@ -259,14 +259,14 @@ namespace Alsario.NamaAlert.Model
             Bind( LiveInfoId , FilteredTagPairList );
         }
 
-        public void Delete( string StationId , string Caseter , IList<TagKind> Tags )
+        public void Delete( string StationId , string Caster , IList<TagKind> Tags )
         {
             try
             {
                 if ( StationId == null ) { throw new ArgumentNullException( "StationID" ); }
-                if ( Caseter == null ) { throw new ArgumentNullException( "Caster" ); }
+                if ( Caster == null ) { throw new ArgumentNullException( "Caster" ); }
                 if ( Tags == null ) { throw new ArgumentNullException( "Tags" ); }
-                if ( StationId == "" || Caseter == "" ) { throw new ArgumentException(); }
+                if ( StationId == "" || Caster == "" ) { throw new ArgumentException(); }
             }
             catch ( Exception )
             {
@@ -276,7 +276,7 @@ namespace Alsario.NamaAlert.Model
             ConnectionConsistencyCheck( Con );
 
             // Even a delete creates the LiveInfo row when it is missing and refreshes RefTime.
-            long LiveInfoId = GetLiveInfoId( StationId , Caseter );
+            long LiveInfoId = GetLiveInfoId( StationId , Caster );
 
             // 削除の前にフィルタを掛ける
             List<Pair<long? , string>> FilteredTag = FilterTag( Tags );
@@ -510,8 +510,8 @@ namespace Alsario.NamaAlert.Model
         {
             // Addの前にフィルタを掛ける
             List<Pair<long? , string>> tmpTags = new List<Pair<long? , string>>();
-            var UserTags = Tags.Where( tmp => tmp.Type == TagType.Self ).Select( tmp => tmp.Value );
-            foreach ( var i in UserTags ) 
+            var SelfTags = Tags.Where( tmp => tmp.Type == TagType.Self ).Select( tmp => tmp.Value );
+            foreach ( var i in SelfTags ) 
             {
                 // 文字が空か長すぎる場合は登録できない
                 if ( i != null && i.Length <= 20 && i.Trim() != "" )
@@ -576,12 +576,11 @@ namespace Alsario.NamaAlert.Model
         {
             List<TagKind> Result = new List<TagKind>();
 
-            lamdba1<TagKind , string> ConvertTagInfo = ( TagValue ) =>
+            lambda1<TagKind , string> ConvertTagInfo = ( TagValue ) =>
                 {
                     // All stored tags come back typed as Self, because only Self tags are ever
                     // stored.
-                    TagKind kind = new TagKind( TagValue , TagType.Self );
-                    return kind;
+                    return new TagKind( TagValue , TagType.Self );
                 };
 
             using ( SqlCeCommand cmd = Con.CreateCommand() )
@@ -613,7 +612,7 @@ namespace Alsario.NamaAlert.Model
 
         private delegate tRet lambda2<tRet , tArg0 , tArg1>( tArg0 arg0 , tArg1 arg1 );
         private delegate tRet lambda3<tRet , tArg0 , tArg1 , tArg2>( tArg0 Arg0 , tArg1 Arg1 , tArg2 Arg2 );
-        private delegate tRet lamdba1<tRet , tArg>( tArg Arg );
+        private delegate tRet lambda1<tRet , tArg>( tArg Arg );
     }
 
     public class TagKind
