@@ -104,10 +104,10 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
         /// </summary>
         private void RaiseEvent()
         {
-            foreach (TagInformation tm in QueryResult.TagInformations)
+            foreach (TagInformation info in QueryResult.TagInformations)
             {
-                var tl = tm.TagValues.Select(tmp => new TagModel(tmp, TagKind.User)).ToList();
-                OnTagChanged(this, new TagsChangedEventArgs(tm.StationId, tm.Caster, tl));
+                var tags = info.TagValues.Select(tmp => new TagModel(tmp, TagKind.User)).ToList();
+                OnTagChanged(this, new TagsChangedEventArgs(info.StationId, info.Caster, tags));
             }
         }
 
@@ -156,7 +156,7 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
         private void InteractiveWorker_DoWork(object sender, DoWorkEventArgs e)
         {
            
-            var tmPrams = this.InteractiveTransactor.GetEntry();
+            var entries = this.InteractiveTransactor.GetEntry();
 
             // The flag is reset on each run. Only the two caught exception types set it to false.
             this.IsInteractiveNormalComplete = true;
@@ -165,11 +165,9 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
             {
                 this.InteractiveClient.Open();
 
-                if (tmPrams != null)
+                if (entries != null)
                 {
-                    var token = new AuthorizationTokenParameter();
-                    var result = this.InteractiveClient.GetTags(this.GetToken(), tmPrams);
-                    QueryResult = result;
+                    QueryResult = this.InteractiveClient.GetTags(this.GetToken(), entries);
 
                 }
                 else
@@ -214,12 +212,12 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
 
         private void OneWayWorker_DoWork(object sender, DoWorkEventArgs e)
         {
-            var tmPrams = this.OneWayTransactor.GetParameters();
+            var parameters = this.OneWayTransactor.GetParameters();
             // Each part is sent only when it is not null. They go in a fixed order: add, then
             // delete, then modify.
-            var Add = tmPrams.GetAddParameters();
-            var Delete = tmPrams.GetDeleteParameters();
-            var Modify = tmPrams.GetModifyParameters();
+            var Add = parameters.GetAddParameters();
+            var Delete = parameters.GetDeleteParameters();
+            var Modify = parameters.GetModifyParameters();
 
             this.IsOneWayNormalComplete = true;
 
