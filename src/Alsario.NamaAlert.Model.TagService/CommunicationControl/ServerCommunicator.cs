@@ -259,7 +259,7 @@ namespace Alsario.NamaAlert.CommunicationControl
         private void InteractiveWorker_DoWork(object sender, DoWorkEventArgs e)
         {
             //Paramerter Get
-            GetParameter[] pr = InteractiveTransactor.GetEntry();
+            GetParameter[] entries = InteractiveTransactor.GetEntry();
 
             // Reset on every run; only the caught communication and timeout errors clear it.
             IsInteractiveNormalComplete = true;
@@ -270,15 +270,13 @@ namespace Alsario.NamaAlert.CommunicationControl
                 InteractiveClient.Open();
 
                 //has job
-                if (pr != null)
+                if (entries != null)
                 {
                     // The entries were already removed from the queue, so on failure they are not
                     // retried unless queued again.
-                    GetReturn ret = InteractiveClient.GetTags(
-                        TokenGenerator.GetToken(), pr);
-
                     // Stored in a field and read on completion, where the event is raised.
-                    QueryResult = ret;
+                    QueryResult = InteractiveClient.GetTags(
+                        TokenGenerator.GetToken(), entries);
                 }
                 else {
                     //jobがない
