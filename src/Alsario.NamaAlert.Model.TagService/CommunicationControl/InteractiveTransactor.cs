@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 
-using Header = Alsario.NamaAlert.Model.TagServer;
+using TagServer = Alsario.NamaAlert.Model.TagServer;
 
 namespace Alsario.NamaAlert.CommunicationControl
 {
@@ -54,7 +54,7 @@ namespace Alsario.NamaAlert.CommunicationControl
             }//lock
         }
 
-        public Header.GetParameter[] GetEntry()
+        public TagServer.GetParameter[] GetEntry()
         {
             // Reads and clears under one lock so an entry added meanwhile goes to the next batch,
             // not lost between copy and clear.
@@ -67,9 +67,9 @@ namespace Alsario.NamaAlert.CommunicationControl
                     return null;
                 }
                 //has entry
-                Header.GetParameter[] ret =
+                TagServer.GetParameter[] ret =
                     (from tmp in Dict
-                     select new Header.GetParameter()
+                     select new TagServer.GetParameter()
                      {
                          StationId = tmp.Key.StationId,
                          Caster = tmp.Key.Caster

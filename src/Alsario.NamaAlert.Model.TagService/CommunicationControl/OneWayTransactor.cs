@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 
 using Alsario.NamaAlert.Model;
-using Header = Alsario.NamaAlert.Model.TagServer;
+using TagServer = Alsario.NamaAlert.Model.TagServer;
 
 namespace Alsario.NamaAlert.CommunicationControl
 {
@@ -192,9 +192,9 @@ namespace Alsario.NamaAlert.CommunicationControl
 
 
             // At most one of each request per pair; a null one is not registered.
-            Header.AddDeleteParamerter add = null;
-            Header.AddDeleteParamerter delete = null;
-            Header.ModifyParameter modify = null;
+            TagServer.AddDeleteParamerter add = null;
+            TagServer.AddDeleteParamerter delete = null;
+            TagServer.ModifyParameter modify = null;
 
             //add側が総数0ならばdelete側だけの処理
             if (lists.Add.Count==0&&lists.Delete.Count != 0)
@@ -202,11 +202,11 @@ namespace Alsario.NamaAlert.CommunicationControl
                 /* delete only*/
 
                 //add delete
-                delete = new Header.AddDeleteParamerter();
+                delete = new TagServer.AddDeleteParamerter();
                 // Delete only: sends just the first queued delete, since DeleteMaxCount is 1.
                 delete.StationId = liveInfo.StationId;
                 delete.Caster = liveInfo.Caster;
-                delete.TagValue = new Header.ArrayOfString();
+                delete.TagValue = new TagServer.ArrayOfString();
                 //１件のみ
                 delete.TagValue.Add(lists.Delete[0]);
             }
@@ -215,12 +215,12 @@ namespace Alsario.NamaAlert.CommunicationControl
                 /* Add only*/
 
                 //add delete;
-                add = new Header.AddDeleteParamerter();
+                add = new TagServer.AddDeleteParamerter();
                 // Add only: sends at most AddModifyMaxCount values, e.g. 5 queued gives the first
                 // 3.
                 add.StationId = liveInfo.StationId;
                 add.Caster = liveInfo.Caster;
-                add.TagValue = new Header.ArrayOfString();
+                add.TagValue = new TagServer.ArrayOfString();
 
 
                 for (int i = 0; i < lists.Add.Count; i++)
@@ -239,11 +239,11 @@ namespace Alsario.NamaAlert.CommunicationControl
 
                 // Both kinds pending: deletes and adds are paired by index as from and to, at most
                 // AddModifyMaxCount pairs.
-                modify = new Header.ModifyParameter();
+                modify = new TagServer.ModifyParameter();
                 modify.StationId = liveInfo.StationId;
                 modify.Caster = liveInfo.Caster;
-                List<Header.ModifyPair> pairList = new List<Header.ModifyPair>();
-                Header.ModifyPair pair = null;
+                List<TagServer.ModifyPair> pairList = new List<TagServer.ModifyPair>();
+                TagServer.ModifyPair pair = null;
 
                 //一緒である
                 if (order == 0)
@@ -253,7 +253,7 @@ namespace Alsario.NamaAlert.CommunicationControl
                         //リミットチェック
                         if (i >= AddModifyMaxCount) { break; }
 
-                        pair = new Header.ModifyPair();
+                        pair = new TagServer.ModifyPair();
                         pair.ModifyFrom = lists.Delete[i];
                         pair.ModifyTo = lists.Add[i];
                         pairList.Add(pair);
@@ -277,7 +277,7 @@ namespace Alsario.NamaAlert.CommunicationControl
 
                         // More deletes than adds: every add, up to the cap, becomes a pair with
                         // the delete at the same index.
-                        pair = new Header.ModifyPair();
+                        pair = new TagServer.ModifyPair();
                         pair.ModifyFrom = lists.Delete[max];
                         pair.ModifyTo = lists.Add[max];
                         pairList.Add(pair);
@@ -295,12 +295,12 @@ namespace Alsario.NamaAlert.CommunicationControl
                     //classに変更分は移し替えた
 
                     //削除する分を作成
-                    delete = new Header.AddDeleteParamerter();
+                    delete = new TagServer.AddDeleteParamerter();
                     // The one extra delete is the first not used in a pair, e.g. 2 adds and 4
                     // deletes give 2 pairs and delete index 2.
                     delete.StationId = liveInfo.StationId;
                     delete.Caster = liveInfo.Caster;
-                    delete.TagValue = new Header.ArrayOfString();
+                    delete.TagValue = new TagServer.ArrayOfString();
                     delete.TagValue.Add(lists.Delete[loop]);
                 }
                 //追加する方が大きい
@@ -316,7 +316,7 @@ namespace Alsario.NamaAlert.CommunicationControl
                         //リミットチェック
                         if (max >= AddModifyMaxCount) { break; }
 
-                        pair = new Header.ModifyPair();
+                        pair = new TagServer.ModifyPair();
                         pair.ModifyFrom = lists.Delete[max];
                         pair.ModifyTo = lists.Add[max];
                         pairList.Add(pair);
@@ -331,13 +331,13 @@ namespace Alsario.NamaAlert.CommunicationControl
                     int end = current + AddModifyMaxCount;
 
                     //追加する分を作成
-                    add = new Header.AddDeleteParamerter();
+                    add = new TagServer.AddDeleteParamerter();
                     // Leftover adds start after the paired ones and are capped at
                     // AddModifyMaxCount more, e.g. 1 delete and 6 adds give 1 pair and adds 1 to
                     // 3.
                     add.StationId = liveInfo.StationId;
                     add.Caster = liveInfo.Caster;
-                    add.TagValue = new Header.ArrayOfString();
+                    add.TagValue = new TagServer.ArrayOfString();
 
                     //足し算する分を作成
                     for (int i = current; i < lists.Add.Count; i++)

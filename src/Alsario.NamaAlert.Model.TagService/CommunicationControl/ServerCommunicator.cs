@@ -9,7 +9,6 @@ using System.ServiceModel;
 
 using Alsario.NamaAlert.Model;
 using Alsario.NamaAlert.Model.TagServer;
-using Header = Alsario.NamaAlert.Model.TagServer;
 
 namespace Alsario.NamaAlert.CommunicationControl
 {

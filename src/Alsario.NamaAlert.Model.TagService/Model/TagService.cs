@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Diagnostics;
-using Header = Alsario.NamaAlert.CommunicationControl;
+using Alsario.NamaAlert.CommunicationControl;
 
 using System.Globalization; //Stringinfo
 using System.IO;                //IOException CreateDirectory File.Create
@@ -42,7 +42,7 @@ namespace Alsario.NamaAlert.Model{
 
         //field
         private LocalDatabaseController LocalController;
-        private Header.ServerCommunicator ServerController;
+        private ServerCommunicator ServerController;
 
 
 
@@ -190,7 +190,7 @@ namespace Alsario.NamaAlert.Model{
 
 
             //サーバとの通信
-            ServerController = new Header.ServerCommunicator(
+            ServerController = new ServerCommunicator(
                 ApplicationId, KeySeed, CommunicationInterval, ErrorInterval);
         }
 
