@@ -54,8 +54,8 @@ namespace Alsario.NamaAlert.Engine.TagService
             {
                 // The database file must exist before the controller is built, so the path is
                 // checked and prepared first.
-                string tmp = PathCheck(LocalDatabaseFilePath);
-                SingletonObject = new TagService(tmp, new TimeSpan(0, 5, 0), new TimeSpan(0, 30, 0), keySeed, applicationId);
+                string path = PathCheck(LocalDatabaseFilePath);
+                SingletonObject = new TagService(path, new TimeSpan(0, 5, 0), new TimeSpan(0, 30, 0), keySeed, applicationId);
                 IsInitialized = true;
             }
 		}
@@ -178,10 +178,10 @@ namespace Alsario.NamaAlert.Engine.TagService
         public void DeleteTags(string stationId, string caster, IList<TagModel> tags)
         {
             // Invalid tags are dropped first. If nothing is left, the database is never touched.
-            IList<TagModel> tmp = this.Filter(tags);
-            if (tmp.Count != 0)
+            IList<TagModel> filtered = this.Filter(tags);
+            if (filtered.Count != 0)
             {
-                this.LocalController.Delete(stationId, caster, tmp);
+                this.LocalController.Delete(stationId, caster, filtered);
             }
         }
 
@@ -193,10 +193,10 @@ namespace Alsario.NamaAlert.Engine.TagService
         /// <param name="tags">追加するタグのリストを指定します</param>
         public void AddTags(string stationId, string caster, IList<TagModel> tags)
         {
-            IList<TagModel> tmp = this.Filter(tags);
-            if (tmp.Count != 0)
+            IList<TagModel> filtered = this.Filter(tags);
+            if (filtered.Count != 0)
             {
-                this.LocalController.Add(stationId, caster, tmp);
+                this.LocalController.Add(stationId, caster, filtered);
             }
         }
 
