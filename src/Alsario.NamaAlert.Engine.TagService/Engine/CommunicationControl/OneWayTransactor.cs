@@ -12,7 +12,7 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
     class OneWayTransactor
     {
 
-        #region FiledsAndConstants
+        #region FieldsAndConstants
 
         /// <summary>
         /// Add,Modifyリストの1度に行う最大数です

@@ -17,7 +17,7 @@ namespace Alsario.NamaAlert.Engine.CommunicationControl
         
         #endregion
         
-        #region Constractor
+        #region Constructor
 
         public ParametersCollection()
         {
