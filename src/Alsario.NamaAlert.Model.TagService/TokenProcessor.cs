@@ -46,9 +46,9 @@ namespace Alsario.NamaAlert
 			var seedbytes = Encoding.Default.GetBytes(Prefix + KeySeed);
 			byte[] hashedBytes = null;
 
-			using (var cryproPrimitive = SHA256.Create())
+			using (var cryptoPrimitive = SHA256.Create())
 			{
-				hashedBytes = cryproPrimitive.ComputeHash(seedbytes);
+				hashedBytes = cryptoPrimitive.ComputeHash(seedbytes);
 			}
 
 			// The key is the first 16 of SHA-256's 32 bytes.
