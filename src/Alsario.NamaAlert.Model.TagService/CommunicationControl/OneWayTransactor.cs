@@ -234,7 +234,7 @@ namespace Alsario.NamaAlert.CommunicationControl
             else
             {
                 //引き算します
-                int order = lists.Delete.Count - lists.Add.Count;
+                int difference = lists.Delete.Count - lists.Add.Count;
 
 
                 // Both kinds pending: deletes and adds are paired by index as from and to, at most
@@ -246,7 +246,7 @@ namespace Alsario.NamaAlert.CommunicationControl
                 TagServer.ModifyPair pair = null;
 
                 //一緒である
-                if (order == 0)
+                if (difference == 0)
                 {
                     for (int i = 0; i < lists.Add.Count; i++)
                     {
@@ -263,23 +263,23 @@ namespace Alsario.NamaAlert.CommunicationControl
                     modify.Tags = pairList.ToArray();
                 }
                 //消す方が大きい
-                else if(order > 0)
+                else if(difference > 0)
                 {
                     //リストカウントで修正
-                    int max;
+                    int index;
                     
 
                     //変更する分を作成
-                    for (max = 0; max < lists.Add.Count; max++)
+                    for (index = 0; index < lists.Add.Count; index++)
                     {
                         //リミットチェック
-                        if (max >= AddModifyMaxCount) { break; }
+                        if (index >= AddModifyMaxCount) { break; }
 
                         // More deletes than adds: every add, up to the cap, becomes a pair with
                         // the delete at the same index.
                         pair = new TagServer.ModifyPair();
-                        pair.ModifyFrom = lists.Delete[max];
-                        pair.ModifyTo = lists.Add[max];
+                        pair.ModifyFrom = lists.Delete[index];
+                        pair.ModifyTo = lists.Add[index];
                         pairList.Add(pair);
 
                     }//for
@@ -289,7 +289,7 @@ namespace Alsario.NamaAlert.CommunicationControl
 
                     //取り出す方が多い場合のループ
                     
-                    int loop = lists.Add.Count > AddModifyMaxCount ? AddModifyMaxCount : lists.Add.Count;
+                    int pairCount = lists.Add.Count > AddModifyMaxCount ? AddModifyMaxCount : lists.Add.Count;
 
 
                     //classに変更分は移し替えた
@@ -301,24 +301,24 @@ namespace Alsario.NamaAlert.CommunicationControl
                     delete.StationId = liveInfo.StationId;
                     delete.Caster = liveInfo.Caster;
                     delete.TagValue = new TagServer.ArrayOfString();
-                    delete.TagValue.Add(lists.Delete[loop]);
+                    delete.TagValue.Add(lists.Delete[pairCount]);
                 }
                 //追加する方が大きい
                 else
                 {
                     // More adds than deletes: each delete, up to the cap, becomes a pair with the
                     // add at the same index.
-                    int max;
+                    int index;
                     
                     //変更する分を作成
-                    for (max = 0; max < lists.Delete.Count; max++)
+                    for (index = 0; index < lists.Delete.Count; index++)
                     {
                         //リミットチェック
-                        if (max >= AddModifyMaxCount) { break; }
+                        if (index >= AddModifyMaxCount) { break; }
 
                         pair = new TagServer.ModifyPair();
-                        pair.ModifyFrom = lists.Delete[max];
-                        pair.ModifyTo = lists.Add[max];
+                        pair.ModifyFrom = lists.Delete[index];
+                        pair.ModifyTo = lists.Add[index];
                         pairList.Add(pair);
 
                     }//for
