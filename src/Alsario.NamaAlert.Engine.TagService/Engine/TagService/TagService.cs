@@ -29,7 +29,7 @@ namespace Alsario.NamaAlert.Engine.TagService
         /// The one shared instance. It is created once by Initialize and handed out by
         /// GetTagService.
         /// </summary>
-        private static TagService SingltonObject;
+        private static TagService SingletonObject;
 
         private static bool IsInitialized=false;
 
@@ -54,8 +54,8 @@ namespace Alsario.NamaAlert.Engine.TagService
             {
                 // The database file must exist before the controller is built, so the path is
                 // checked and prepared first.
-                string tmp = PathCheck(LocalDatabaseFilePath);
-                SingltonObject = new TagService(tmp, new TimeSpan(0, 5, 0), new TimeSpan(0, 30, 0), keySeed, applicationId);
+                string path = PathCheck(LocalDatabaseFilePath);
+                SingletonObject = new TagService(path, new TimeSpan(0, 5, 0), new TimeSpan(0, 30, 0), keySeed, applicationId);
                 IsInitialized = true;
             }
 		}
@@ -132,14 +132,14 @@ namespace Alsario.NamaAlert.Engine.TagService
             {
                 throw new IOException();
             }
-            Trace.Assert(SingltonObject!=null);
+            Trace.Assert(SingletonObject!=null);
 
             // This only records the first request. It starts nothing.
             if(!IsStarted)
             {
                 IsStarted = true;
             }
-            return SingltonObject;
+            return SingletonObject;
         }
 
         private TagService(string localDatabaseFilePath, TimeSpan communicationInterval
@@ -178,10 +178,10 @@ namespace Alsario.NamaAlert.Engine.TagService
         public void DeleteTags(string stationId, string caster, IList<TagModel> tags)
         {
             // Invalid tags are dropped first. If nothing is left, the database is never touched.
-            IList<TagModel> tmp = this.Filter(tags);
-            if (tmp.Count != 0)
+            IList<TagModel> filtered = this.Filter(tags);
+            if (filtered.Count != 0)
             {
-                this.LocalController.Delete(stationId, caster, tmp);
+                this.LocalController.Delete(stationId, caster, filtered);
             }
         }
 
@@ -193,10 +193,10 @@ namespace Alsario.NamaAlert.Engine.TagService
         /// <param name="tags">追加するタグのリストを指定します</param>
         public void AddTags(string stationId, string caster, IList<TagModel> tags)
         {
-            IList<TagModel> tmp = this.Filter(tags);
-            if (tmp.Count != 0)
+            IList<TagModel> filtered = this.Filter(tags);
+            if (filtered.Count != 0)
             {
-                this.LocalController.Add(stationId, caster, tmp);
+                this.LocalController.Add(stationId, caster, filtered);
             }
         }
 
