@@ -194,7 +194,7 @@ Friend Class Application
 
         Catch ex As Exception
             ' The error is logged and startup continues with whatever was read.
-            lg.E(ex)
+            ErrorLog.Write(ex)
         End Try
 
         Return Settings

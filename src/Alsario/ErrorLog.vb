@@ -2,9 +2,9 @@
 ''' The program's error log. Entries go to My.Log, whose file log lies under the user's
 ''' application data folder.
 ''' </summary>
-Friend Module lg
+Friend Module ErrorLog
 
-    Public Sub E(ByVal ex As Exception)
+    Public Sub Write(ByVal ex As Exception)
         My.Log.WriteException(ex)
     End Sub
 
