@@ -88,7 +88,7 @@ Partial Public Class Crawler
     ''' e.Station is Nothing when the id has neither prefix, the page text does not match the
     ''' pattern or the lookup threw.
     ''' </summary>
-    Public Event StationGettingCompleted(ByVal sender As Object, ByVal e As StationCrawlingEventAges)
+    Public Event StationGettingCompleted(ByVal sender As Object, ByVal e As StationCrawlingEventArgs)
 
 #End Region
 
@@ -187,7 +187,7 @@ Partial Public Class Crawler
         End If
 
         ' Raise StationGettingCompleted event. A lookup that threw gives no station.
-        RaiseEvent StationGettingCompleted(Me, New StationCrawlingEventAges(If(e.Error Is Nothing, e.Result, Nothing)))
+        RaiseEvent StationGettingCompleted(Me, New StationCrawlingEventArgs(If(e.Error Is Nothing, e.Result, Nothing)))
     End Sub
 
 #End Region
@@ -203,7 +203,7 @@ Partial Public Class Crawler
 
 #Region " Public Event "
 
-    Public Event ProgramGettingCompleted(ByVal sender As Object, ByVal e As ProgramCrawlingEventAges)
+    Public Event ProgramGettingCompleted(ByVal sender As Object, ByVal e As ProgramCrawlingEventArgs)
 
 #End Region
 
@@ -286,7 +286,7 @@ Partial Public Class Crawler
             End If
 
             ' Raise ProgramGettingCompleted event.
-            RaiseEvent ProgramGettingCompleted(Me, New ProgramCrawlingEventAges(If(e.Error Is Nothing, e.Result, Nothing)))
+            RaiseEvent ProgramGettingCompleted(Me, New ProgramCrawlingEventArgs(If(e.Error Is Nothing, e.Result, Nothing)))
         Catch ex As Exception
 
         End Try
@@ -305,7 +305,7 @@ Partial Public Class Crawler
 
 #Region " Public Events "
 
-    Public Event CrawlingProgressChanged(ByVal sender As Object, ByVal e As LiveProgramsCrawlingEventAges)
+    Public Event CrawlingProgressChanged(ByVal sender As Object, ByVal e As LiveProgramsCrawlingEventArgs)
 
     Public Event CrawlingCompleted(ByVal sender As Object, ByVal e As EventArgs)
 
@@ -524,7 +524,7 @@ Partial Public Class Crawler
 
         ' Raise CrawlingProgressChanged event.
         RaiseEvent CrawlingProgressChanged(Me, _
-            New LiveProgramsCrawlingEventAges(result.LivePrograms))
+            New LiveProgramsCrawlingEventArgs(result.LivePrograms))
     End Sub
 
     Private Sub CrawlWorker_Completed(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) _
@@ -593,7 +593,7 @@ End Class
 ''' <summary>
 ''' Event data for StationGettingCompleted. Station may be Nothing.
 ''' </summary>
-Public Class StationCrawlingEventAges
+Public Class StationCrawlingEventArgs
     Inherits EventArgs
 
 
@@ -622,7 +622,7 @@ End Class
 ''' Event data for ProgramGettingCompleted. Program is Nothing when the programme page yielded
 ''' neither title nor description, or the lookup threw.
 ''' </summary>
-Public Class ProgramCrawlingEventAges
+Public Class ProgramCrawlingEventArgs
     Inherits EventArgs
 
 
@@ -647,7 +647,7 @@ Public Class ProgramCrawlingEventAges
 
 End Class
 
-Public Class LiveProgramsCrawlingEventAges
+Public Class LiveProgramsCrawlingEventArgs
     Inherits EventArgs
 
 

@@ -712,7 +712,7 @@ Partial Public Class MainWindow
         StationTimer.Start()
     End Sub
 
-    Private Sub StationGettingCompleted(sender As Object, e As StationCrawlingEventAges) Handles Crawler.StationGettingCompleted
+    Private Sub StationGettingCompleted(sender As Object, e As StationCrawlingEventArgs) Handles Crawler.StationGettingCompleted
         If e.Station Is Nothing Then Exit Sub
         AddTarget = e.Station
         AddTarget.AlertByWindow = True
