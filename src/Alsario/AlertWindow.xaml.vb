@@ -119,7 +119,7 @@ Partial Public Class AlertWindow
     ''' <summary>
     ''' Free this alert's slot so the next alert can take its position.
     ''' </summary>
-    Private Sub DesktopAlertBase_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
+    Private Sub AlertWindow_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
         SyncLock LockObject
             WindowPosition(WindowPositionIndex) = False
         End SyncLock

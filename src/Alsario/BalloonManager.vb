@@ -5,7 +5,7 @@ Imports System.Windows.Threading
 ''' </summary>
 Public Class BalloonManager
     Private Shared WithEvents BalloonTimer As New DispatcherTimer
-    Private Shared BalloonPlograms As New Queue(Of LiveProgram)
+    Private Shared BalloonPrograms As New Queue(Of LiveProgram)
     Private Shared WithEvents TrayNotifyIcon As System.Windows.Forms.NotifyIcon
     Private Shared LockObject As New Object
 
@@ -21,11 +21,11 @@ Public Class BalloonManager
         SyncLock LockObject
             ' The interval is reset only when the queue is empty. The first balloon appears almost
             ' at once (one tick, 100 ns), and a pending 5 s gap is not shortened.
-            If BalloonPlograms.Count = 0 Then
+            If BalloonPrograms.Count = 0 Then
                 BalloonTimer.Interval = New TimeSpan(1)
             End If
 
-            BalloonPlograms.Enqueue(program)
+            BalloonPrograms.Enqueue(program)
         End SyncLock
 
         BalloonTimer.Start()
@@ -37,7 +37,7 @@ Public Class BalloonManager
         Dim remainTime As Integer
         Dim remainMinites As String
         ' The queue is non-empty here because every Start follows an Enqueue or a Count check.
-        Dim LiveProgram As LiveProgram = BalloonPlograms.Dequeue
+        Dim LiveProgram As LiveProgram = BalloonPrograms.Dequeue
 
         remainTime = (LiveProgram.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes
         If remainTime < 0 Then
@@ -62,7 +62,7 @@ Public Class BalloonManager
             TrayNotifyIcon.ShowBalloonTip(5000)
         End If
 
-        If BalloonPlograms.Count > 0 Then
+        If BalloonPrograms.Count > 0 Then
             ' Matches the 5000 ms display time so balloons do not replace each other early.
             BalloonTimer.Interval = New TimeSpan(0, 0, 5)
             BalloonTimer.Start()

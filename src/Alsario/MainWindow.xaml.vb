@@ -763,7 +763,7 @@ Partial Public Class MainWindow
 
 #Region "DataGrid PreviewMouseDoubleClick"
 
-    Private Sub ProgramDataGird_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
+    Private Sub ProgramDataGrid_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
 
         Dim o = DirectCast(e.OriginalSource, DependencyObject)
 
@@ -791,7 +791,7 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub StationDataGird_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
+    Private Sub StationDataGrid_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
 
         Dim o = TryCast(e.OriginalSource, DependencyObject)
         While Not o Is Nothing AndAlso Not (TypeOf o Is System.Windows.Controls.DataGridCell) AndAlso Not (TypeOf o Is System.Windows.Controls.Primitives.DataGridColumnHeader)

@@ -223,14 +223,14 @@ Public Class Station
         Get
             ' Shared lazy placeholder from the NamaAlert assembly resources; every station without
             ' an icon gets the same instance.
-            If _noImageIcoon Is Nothing Then
+            If _noImageIcon Is Nothing Then
                 Dim noImageUri As New Uri("pack://application:,,,/NamaAlert;component/noimage.jpg")
-                _noImageIcoon = New BitmapImage(noImageUri)
+                _noImageIcon = New BitmapImage(noImageUri)
             End If
-            Return _noImageIcoon
+            Return _noImageIcon
         End Get
     End Property
-    Private Shared _noImageIcoon As BitmapImage
+    Private Shared _noImageIcon As BitmapImage
 
     ' 非同期アイコン取得終了イベント
     Private Sub WebClient_DownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs) Handles WebClient.DownloadFileCompleted
