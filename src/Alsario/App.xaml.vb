@@ -73,11 +73,10 @@ Friend Class Application
                 ' The current process is skipped. Only the first other match is brought forward.
                 If MyId <> TargetProcess.Id Then
                     ' 現在のプロセスでない場合 
-                    Dim Target As Process = TargetProcess
                     ' 2重起動を禁止するアプリケーションウィンドウをアクティベートする
-                    NativeMethods.ShowWindow(Target.MainWindowHandle, SHOW_WINDOW.SW_SHOWNORMAL)
+                    NativeMethods.ShowWindow(TargetProcess.MainWindowHandle, SHOW_WINDOW.SW_SHOWNORMAL)
                     ' 2重起動を禁止するアプリケーションのウィンドウを最前面にする
-                    NativeMethods.SetForegroundWindow(Target.MainWindowHandle)
+                    NativeMethods.SetForegroundWindow(TargetProcess.MainWindowHandle)
                     Exit For
                 End If
             Next

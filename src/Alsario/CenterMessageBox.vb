@@ -69,7 +69,7 @@ Public NotInheritable Class CenterMessageBox
             End If
 
             ' Only move the box. Its size, z-order and activation are left unchanged.
-            NativeMethods.SetWindowPos(wParam, CInt((0)), centerX, centerY, 0, 0, NativeMethods.SWP_NOSIZE Or NativeMethods.SWP_NOZORDER Or NativeMethods.SWP_NOACTIVATE)
+            NativeMethods.SetWindowPos(wParam, IntPtr.Zero, centerX, centerY, 0, 0, NativeMethods.SWP_NOSIZE Or NativeMethods.SWP_NOZORDER Or NativeMethods.SWP_NOACTIVATE)
 
             Try
                 result = NativeMethods.CallNextHookEx(_hookHandle, nCode, wParam, lParam)

@@ -484,8 +484,8 @@ Partial Public Class Crawler
                 ' Station data comes from the item itself, and RecentAirdate is the item's
                 ' pubDate.
                 Dim liveStation = New Station() With { _
-                            .Id = CStr(el.<nicolive:community_id>.Value), _
-                            .Name = CStr(el.<nicolive:community_name>.Value), _
+                            .Id = el.<nicolive:community_id>.Value, _
+                            .Name = el.<nicolive:community_name>.Value, _
                             .RecentAirdate = CDate(el.<pubDate>.Value), _
                             .RecentTitle = title}
 
@@ -493,7 +493,7 @@ Partial Public Class Crawler
                 ' CDate, CInt and CBool throw on missing or malformed values, which stops
                 ' parsing for the rest of the page.
                 Dim program As New LiveProgram() With { _
-                    .Id = CStr(el.<guid>.Value), _
+                    .Id = el.<guid>.Value, _
                     .Title = title, _
                     .Content = description, _
                     .StartDateTime = CDate(el.<pubDate>.Value), _

@@ -1284,8 +1284,7 @@ Partial Public Class MainWindow
             Dim s As New Station()
             s.Id = stationId
             s.Name = recent.First().Name
-            Dim registering As Station = s
-            Context.Stations.Add(registering)
+            Context.Stations.Add(s)
 
             Exit Sub
         End If

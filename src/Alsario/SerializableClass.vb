@@ -40,7 +40,7 @@ Public Class SerializableClass
 						' without notice.
 						If isSerializable Then
 ''serialize を呼び出しているはずの場所で その派生クラスへとキャスト
-							sValue = CType(tp, Type).InvokeMember("Serialize", _
+							sValue = tp.InvokeMember("Serialize", _
 								 BindingFlags.InvokeMethod, _
 								 Nothing, obj, New Object() {""})
 							cxKids.Add(sValue)
@@ -79,7 +79,7 @@ Public Class SerializableClass
 ''serialize を呼び出しているはずの場所で その派生クラスへとキャスト
 					If isSerializable Then
 						' The nested object is written under the property name, not its type name.
-						cxKids = CType(tp, Type).InvokeMember("Serialize", _
+						cxKids = tp.InvokeMember("Serialize", _
 							 BindingFlags.InvokeMethod, _
 							 Nothing, pi.GetValue(Me, Nothing), New Object() {pi.Name})
 						root.Add(cxKids)
