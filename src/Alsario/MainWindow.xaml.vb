@@ -84,8 +84,8 @@ Partial Public Class MainWindow
         AlertManager = New AlertManager(Settings)
         AddStatusBarText(My.Resources.ApplicationName & " Ver. " & My.Resources.Version)
 
-        Dim statusTextCollectionView = DirectCast(ProgramDataGrid.ItemsSource, ListCollectionView)
-        statusTextCollectionView.Filter = AddressOf FilterProgram
+        Dim programsView = DirectCast(ProgramDataGrid.ItemsSource, ListCollectionView)
+        programsView.Filter = AddressOf FilterProgram
 
         Try
             If My.Settings.ReadConfig Then
@@ -181,12 +181,12 @@ Partial Public Class MainWindow
 
     Private Sub StartedLiveProgramProcedure(program As model.LiveProgram)
 
-        Dim finded As IEnumerable(Of LiveProgram)
+        Dim found As IEnumerable(Of LiveProgram)
         Dim programId As String = "lv" & program.Id.ToString()
         Try
-            finded = Context.LivePrograms.Where(Function(p) p.Id = programId)
-            If finded.Count > 0 Then
-                Dim existing = finded.First()
+            found = Context.LivePrograms.Where(Function(p) p.Id = programId)
+            If found.Count > 0 Then
+                Dim existing = found.First()
                 existing.VisitorCount = If(program.VisitorCount > existing.VisitorCount, program.VisitorCount, existing.VisitorCount)
                 existing.CommentCount = If(program.CommentCount > existing.CommentCount, program.CommentCount, existing.CommentCount)
                 existing.Title = If(program.Title.Length < existing.Title.Length, program.Title, existing.Title)
@@ -195,7 +195,7 @@ Partial Public Class MainWindow
                 existing.IsMemberOnly = program.IsMemberOnly
                 existing.IsFace = program.IsFace
                 existing.Category = program.OfficialTag
-                Resort(finded.First())
+                Resort(found.First())
                 Exit Sub
             End If
         Catch ex As Exception
@@ -203,8 +203,8 @@ Partial Public Class MainWindow
 
         If NgStationIds.Contains(program.Station.Id) Then Exit Sub
 
-        Dim added_cand As New LiveProgram
-        With added_cand
+        Dim newProgram As New LiveProgram
+        With newProgram
             .Id = programId
             .Title = If(program.Title <> "", program.Title, .Title)
             .Content = If(program.Content <> "", program.Content, If(program.ShortContent <> "", program.ShortContent, .Content))
@@ -227,10 +227,10 @@ Partial Public Class MainWindow
 
         Dim added As Boolean = False
         If AlertManager.AlertedIds.Contains(programId) Then
-            added_cand.IsAlerted = True
+            newProgram.IsAlerted = True
             added = True
         End If
-        Context.LivePrograms.Add(added_cand)
+        Context.LivePrograms.Add(newProgram)
 
         Dim setStationOnAir As Boolean = False
         Dim stationId As String = program.Station.Id
@@ -341,31 +341,31 @@ Partial Public Class MainWindow
             Exit Sub
         End If
 
-        Dim obj As model.LiveProgram = e.LiveProgram
-        Dim programId As String = "lv" & obj.Id.ToString()
+        Dim program As model.LiveProgram = e.LiveProgram
+        Dim programId As String = "lv" & program.Id.ToString()
         Dim update = Context.LivePrograms.Where(Function(p) p.Id = programId)
         If update.Count = 0 Then Exit Sub
 
         With update.First()
-            .VisitorCount = If(obj.VisitorCount > .VisitorCount, obj.VisitorCount, .VisitorCount)
-            .CommentCount = If(obj.CommentCount > .CommentCount, obj.CommentCount, .CommentCount)
-            .Caster = If(obj.CasterName <> "", obj.CasterName, .Caster)
-            .CrawlDateTime = obj.CrawlingDateTime
-            .IsMemberOnly = obj.IsMemberOnly OrElse .IsMemberOnly
-            .IsFace = obj.IsFace OrElse .IsFace
-            .Category = If(obj.OfficialTag <> "", obj.OfficialTag, .Category)
-            .StartDateTime = obj.StartDateTime
+            .VisitorCount = If(program.VisitorCount > .VisitorCount, program.VisitorCount, .VisitorCount)
+            .CommentCount = If(program.CommentCount > .CommentCount, program.CommentCount, .CommentCount)
+            .Caster = If(program.CasterName <> "", program.CasterName, .Caster)
+            .CrawlDateTime = program.CrawlingDateTime
+            .IsMemberOnly = program.IsMemberOnly OrElse .IsMemberOnly
+            .IsFace = program.IsFace OrElse .IsFace
+            .Category = If(program.OfficialTag <> "", program.OfficialTag, .Category)
+            .StartDateTime = program.StartDateTime
         End With
 
         Dim setStationOnAir As Boolean = False
-        Dim stationId As String = obj.Station.Id
+        Dim stationId As String = program.Station.Id
         Dim stations = Context.Stations.Where(Function(c) c.Id = stationId)
         If stations.Count > 0 Then
-            If stations.First().RecentAirdate <= obj.StartDateTime.AddMinutes(5) Then
+            If stations.First().RecentAirdate <= program.StartDateTime.AddMinutes(5) Then
                 With stations.First()
-                    .Name = obj.Station.Name
-                    .RecentAirdate = obj.StartDateTime
-                    .RecentTitle = obj.Title
+                    .Name = program.Station.Name
+                    .RecentAirdate = program.StartDateTime
+                    .RecentTitle = program.Title
                     .IsOnAir = True
                 End With
                 setStationOnAir = True
@@ -392,7 +392,7 @@ Partial Public Class MainWindow
            Not propertyNames.Contains("IsAlerted") Then Exit Sub
 
 
-        Dim newObj = New LiveProgram With {
+        Dim newProgram = New LiveProgram With {
                                 .Id = program.Id,
                                 .Title = program.Title,
                                 .Content = program.Content,
@@ -411,15 +411,15 @@ Partial Public Class MainWindow
 
         Dim selected = DirectCast(ProgramDataGrid.SelectedItem, LiveProgram)
         Dim selectedAgain As Boolean = False
-        If selected IsNot Nothing AndAlso selected.Id = newObj.Id Then selectedAgain = True
+        If selected IsNot Nothing AndAlso selected.Id = newProgram.Id Then selectedAgain = True
 
         Context.LivePrograms.Remove(program)
-        Context.LivePrograms.Add(newObj)
+        Context.LivePrograms.Add(newProgram)
         If Context.LivePrograms.Contains(selected) Then
             ProgramDataGrid.SelectedItem = selected
         Else
             If selectedAgain Then
-                ProgramDataGrid.SelectedItem = newObj
+                ProgramDataGrid.SelectedItem = newProgram
             ElseIf currentIndex >= 0 Then
                 ProgramDataGrid.SelectedIndex = currentIndex
             End If
@@ -486,10 +486,10 @@ Partial Public Class MainWindow
                 For Each selectedStation As Station In StationDataGrid.SelectedItems
                     If selectedStation.IsOnAir Then
                         Dim stationId As String = selectedStation.Id
-                        Dim finded As IEnumerable(Of LiveProgram)
-                        finded = Context.LivePrograms.Where(Function(p) p.Station.Id = stationId)
-                        If finded.Count > 0 Then
-                            programs.Add(finded.First())
+                        Dim found As IEnumerable(Of LiveProgram)
+                        found = Context.LivePrograms.Where(Function(p) p.Station.Id = stationId)
+                        If found.Count > 0 Then
+                            programs.Add(found.First())
                         End If
                     End If
                 Next
@@ -525,10 +525,10 @@ Partial Public Class MainWindow
                 For Each selectedStation As Station In StationDataGrid.SelectedItems
                     If selectedStation.IsOnAir Then
                         Dim stationId As String = selectedStation.Id
-                        Dim finded As IEnumerable(Of LiveProgram)
-                        finded = Context.LivePrograms.Where(Function(p) p.Station.Id = stationId)
-                        If finded.Count > 0 Then
-                            uri = finded.First().Uri
+                        Dim found As IEnumerable(Of LiveProgram)
+                        found = Context.LivePrograms.Where(Function(p) p.Station.Id = stationId)
+                        If found.Count > 0 Then
+                            uri = found.First().Uri
                             Exit For
                         End If
                     End If
@@ -810,10 +810,10 @@ Partial Public Class MainWindow
                 BrowserManager.OpenUri(selectedStation.Uri)
             Else
                 Dim stationId As String = selectedStation.Id
-                Dim finded As IEnumerable(Of LiveProgram)
-                finded = Context.LivePrograms.Where(Function(p) p.Station.Id = stationId)
-                If finded.Count > 0 Then
-                    BrowserManager.OpenUri(finded.First())
+                Dim found As IEnumerable(Of LiveProgram)
+                found = Context.LivePrograms.Where(Function(p) p.Station.Id = stationId)
+                If found.Count > 0 Then
+                    BrowserManager.OpenUri(found.First())
                 Else
                     BrowserManager.OpenUri(selectedStation.Uri)
                 End If
