@@ -56,16 +56,16 @@ Public Class AlertManager
 
             program.Station.NeedDisplay = True
 
-            Dim contexts As New AlertWindowDataContext
-            contexts.Title = program.Title
-            contexts.IconUri = program.Station.IconUri
-            contexts.Content = program.Content & vbCrLf & program.Station.Name
-            contexts.FooterLeft = If(program.IsMemberOnly, "限定", "")
-            contexts.FooterRight = remainMinites
-            contexts.Uri = New Uri(program.Uri.ToString)
-            Dim balloonTip2 As New AlertWindow(contexts)
+            Dim context As New AlertWindowDataContext
+            context.Title = program.Title
+            context.IconUri = program.Station.IconUri
+            context.Content = program.Content & vbCrLf & program.Station.Name
+            context.FooterLeft = If(program.IsMemberOnly, "限定", "")
+            context.FooterRight = remainMinites
+            context.Uri = New Uri(program.Uri.ToString)
+            Dim alertWindow As New AlertWindow(context)
 
-            balloonTip2.Show()
+            alertWindow.Show()
 
         End If
 

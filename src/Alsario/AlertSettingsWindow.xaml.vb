@@ -181,9 +181,9 @@ Public Class AlertSettingsWindow
                     If BindingGroup.TryGetValue(mail, "Port", portObj) Then
                         ' The port is numeric, so it is converted to text before the blank check.
                         If CStr(portObj).Trim = "" Then Return
-                        Dim userObj As Object = Nothing
-                        If BindingGroup.TryGetValue(mail, "Encoding", userObj) Then
-                            If DirectCast(userObj, String) = "" Then Return
+                        Dim encodingObj As Object = Nothing
+                        If BindingGroup.TryGetValue(mail, "Encoding", encodingObj) Then
+                            If DirectCast(encodingObj, String) = "" Then Return
                             e.CanExecute = True
                         End If
                     End If
@@ -232,45 +232,45 @@ Public Class AlertSettingsWindow
                 ' Assumes the grid's first bound item is the context set in the constructor for
                 ' multiple targets.
                 Dim alertContext = CType(.Items(0), SelectAlertDataContext)
-                Dim obj As Object = Nothing
-                If .TryGetValue(alertContext, "AlertByWindow", obj) Then
+                Dim windowObj As Object = Nothing
+                If .TryGetValue(alertContext, "AlertByWindow", windowObj) Then
                     ' Nothing means the mixed state was left alone, so each target keeps its own
                     ' value. Only a definite True or False overwrites every target.
-                    If CType(obj, Boolean?).HasValue Then
+                    If CType(windowObj, Boolean?).HasValue Then
                         For Each t In _targets
-                            t.AlertByWindow = CBool(obj)
+                            t.AlertByWindow = CBool(windowObj)
                         Next
                     End If
                 End If
-                Dim obj2 As Object = Nothing
-                If .TryGetValue(alertContext, "AlertByBalloon", obj2) Then
-                    If CType(obj2, Boolean?).HasValue Then
+                Dim balloonObj As Object = Nothing
+                If .TryGetValue(alertContext, "AlertByBalloon", balloonObj) Then
+                    If CType(balloonObj, Boolean?).HasValue Then
                         For Each t In _targets
-                            t.AlertByBalloon = CBool(obj2)
+                            t.AlertByBalloon = CBool(balloonObj)
                         Next
                     End If
                 End If
-                Dim obj3 As Object = Nothing
-                If .TryGetValue(alertContext, "AlertByBrowser", obj3) Then
-                    If CType(obj3, Boolean?).HasValue Then
+                Dim browserObj As Object = Nothing
+                If .TryGetValue(alertContext, "AlertByBrowser", browserObj) Then
+                    If CType(browserObj, Boolean?).HasValue Then
                         For Each t In _targets
-                            t.AlertByBrowser = CBool(obj3)
+                            t.AlertByBrowser = CBool(browserObj)
                         Next
                     End If
                 End If
-                Dim obj4 As Object = Nothing
-                If .TryGetValue(alertContext, "AlertByMail", obj4) Then
-                    If CType(obj4, Boolean?).HasValue Then
+                Dim mailObj As Object = Nothing
+                If .TryGetValue(alertContext, "AlertByMail", mailObj) Then
+                    If CType(mailObj, Boolean?).HasValue Then
                         For Each t In _targets
-                            t.AlertByMail = CBool(obj4)
+                            t.AlertByMail = CBool(mailObj)
                         Next
                     End If
                 End If
-                Dim obj5 As Object = Nothing
-                If .TryGetValue(alertContext, "AlertBySound", obj5) Then
-                    If CType(obj5, Boolean?).HasValue Then
+                Dim soundObj As Object = Nothing
+                If .TryGetValue(alertContext, "AlertBySound", soundObj) Then
+                    If CType(soundObj, Boolean?).HasValue Then
                         For Each t In _targets
-                            t.AlertBySound = CBool(obj5)
+                            t.AlertBySound = CBool(soundObj)
                         Next
                     End If
                 End If

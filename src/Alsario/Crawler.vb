@@ -429,11 +429,11 @@ Partial Public Class Crawler
                 ' Check recent id by saved programs data.
 
                 ' Contains recent crawled program?
-                Dim _r = From p In programs
+                Dim recentPrograms = From p In programs
                          Where p.Id = recentId
 
                 ' Count runs the query over this page only.
-                If _r.Count > 0 Then reachedRecentId = True
+                If recentPrograms.Count > 0 Then reachedRecentId = True
 
                 ' Reach recent id, 3rd page or limit?
                 If reachedRecentId OrElse currentPageNumber >= 3 Then

@@ -14,7 +14,7 @@ Public Class SerializableClass
 	Public Function Serialize(Optional ByVal name As String = "") As XElement
 		If name = "" Then name = Me.GetType.Name
 		Dim root As New XElement(name)
-		Dim cxKids As XElement, sValue As XElement, cyTemp As XElement, cxTemp As XElement
+		Dim cxKids As XElement, serializedItem As XElement, valueElement As XElement, propertyElement As XElement
 		Dim pi As PropertyInfo, obj
 		For Each pi In Me.GetType.GetProperties
 			' The collection branch needs the property to have no setter. A writable collection
@@ -40,32 +40,32 @@ Public Class SerializableClass
 						' without notice.
 						If isSerializable Then
 ''serialize を呼び出しているはずの場所で その派生クラスへとキャスト
-							sValue = tp.InvokeMember("Serialize", _
+							serializedItem = tp.InvokeMember("Serialize", _
 								 BindingFlags.InvokeMethod, _
 								 Nothing, obj, New Object() {""})
-							cxKids.Add(sValue)
+							cxKids.Add(serializedItem)
 						End If
 					Else
 						' Value and string items get an element named after their type, e.g.
 						' <String>text</String>.
-						cyTemp = New XElement(obj.GetType().Name)
-						cyTemp.Add(obj)
-						cxKids.Add(cyTemp)
+						valueElement = New XElement(obj.GetType().Name)
+						valueElement.Add(obj)
+						cxKids.Add(valueElement)
 					End If
 				Next
 				root.Add(cxKids)
 				'serializable である（depth は 1）プロパティの処理
 			ElseIf pi.CanWrite Then
 				If (Not pi.PropertyType.IsClass OrElse pi.PropertyType Is GetType(String)) Then
-					cxTemp = New XElement(pi.Name)
+					propertyElement = New XElement(pi.Name)
 					' A Nothing value adds no content, so the element is empty. A Nothing string
 					' therefore comes back as "".
-					cxTemp.Add(pi.GetValue(Me, Nothing))
-					root.Add(cxTemp)
+					propertyElement.Add(pi.GetValue(Me, Nothing))
+					root.Add(propertyElement)
 				ElseIf pi.PropertyType Is GetType(Uri) Then
-					cxTemp = New XElement(pi.Name)
-					cxTemp.Add(pi.GetValue(Me, Nothing))
-					root.Add(cxTemp)
+					propertyElement = New XElement(pi.Name)
+					propertyElement.Add(pi.GetValue(Me, Nothing))
+					root.Add(propertyElement)
 				Else
 					Dim isSerializable As Boolean = False, tp As Type = pi.PropertyType
 					Do Until (tp.BaseType Is GetType(Object))
@@ -102,11 +102,11 @@ Public Class SerializableClass
 				AndAlso pi.PropertyType.FullName.StartsWith("System.Collections.ObjectModel.ObservableCollection")) Then
 				Dim myList As IList = CType(pi.GetValue(Me, Nothing), IList)
 				Dim elementType As Type = pi.PropertyType.GetGenericArguments().First
-				Dim created As Boolean = False
+				Dim isSerializable As Boolean = False
 				Dim tp As Type = elementType
 				Do Until tp.BaseType Is GetType(Object)
 					If tp.BaseType Is GetType(SerializableClass) Then
-						created = True
+						isSerializable = True
 						Exit Do
 					End If
 					tp = tp.BaseType
@@ -121,7 +121,7 @@ Public Class SerializableClass
 				Dim valueName As String = elementType.Name
 
 				cxElements = From el As XElement In colElements.First.Elements Where el.Name = valueName
-				If (created) Then
+				If (isSerializable) Then
 					Dim itemDeserializable As XElement
 					For Each itemDeserializable In cxElements
 						' Item types need a public parameterless constructor.
