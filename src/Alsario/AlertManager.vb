@@ -33,7 +33,7 @@ Public Class AlertManager
 
         If target.AlertByWindow Then
             Dim remainTime As Integer
-            Dim remainMinites As String
+            Dim remainMinutes As String
 
             ' The span's whole minutes, rounded toward zero. Past the end, whole AirMinutes blocks
             ' are added; with 30, ended 10 minutes ago gives -10+30=20.
@@ -46,12 +46,12 @@ Public Class AlertManager
 
                 ' Above 28 the label carries a question mark.
                 If (remainTime > 28) Then
-                    remainMinites = "(延長？ 残り" + remainTime.ToString + "分)"
+                    remainMinutes = "(延長？ 残り" + remainTime.ToString + "分)"
                 Else
-                    remainMinites = "(延長 残り" + remainTime.ToString + "分)"
+                    remainMinutes = "(延長 残り" + remainTime.ToString + "分)"
                 End If
             Else
-                remainMinites = "(残り" + remainTime.ToString + "分)"
+                remainMinutes = "(残り" + remainTime.ToString + "分)"
             End If
 
             program.Station.NeedDisplay = True
@@ -61,7 +61,7 @@ Public Class AlertManager
             context.IconUri = program.Station.IconUri
             context.Content = program.Content & vbCrLf & program.Station.Name
             context.FooterLeft = If(program.IsMemberOnly, "限定", "")
-            context.FooterRight = remainMinites
+            context.FooterRight = remainMinutes
             context.Uri = New Uri(program.Uri.ToString)
             Dim alertWindow As New AlertWindow(context)
 

@@ -35,7 +35,7 @@ Public Class BalloonManager
         BalloonTimer.Stop()
 
         Dim remainTime As Integer
-        Dim remainMinites As String
+        Dim remainMinutes As String
         ' The queue is non-empty here because every Start follows an Enqueue or a Count check.
         Dim LiveProgram As LiveProgram = BalloonPrograms.Dequeue
 
@@ -46,17 +46,17 @@ Public Class BalloonManager
             End While
 
             If (remainTime > 28) Then
-                remainMinites = "(延長？ 残り" + remainTime.ToString + "分)"
+                remainMinutes = "(延長？ 残り" + remainTime.ToString + "分)"
             Else
-                remainMinites = "(延長 残り" + remainTime.ToString + "分)"
+                remainMinutes = "(延長 残り" + remainTime.ToString + "分)"
             End If
         Else
-            remainMinites = "(残り" + (LiveProgram.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes.ToString + "分)"
+            remainMinutes = "(残り" + (LiveProgram.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes.ToString + "分)"
         End If
 
         If TrayNotifyIcon IsNot Nothing Then
             TrayNotifyIcon.BalloonTipTitle = LiveProgram.Title
-            TrayNotifyIcon.BalloonTipText = LiveProgram.Content & vbCrLf & LiveProgram.Station.Name & " " & LiveProgram.StartDateTime.ToString("HH:mm") & remainMinites
+            TrayNotifyIcon.BalloonTipText = LiveProgram.Content & vbCrLf & LiveProgram.Station.Name & " " & LiveProgram.StartDateTime.ToString("HH:mm") & remainMinutes
             ' Keeps the URI for the click handler, so a click opens the balloon shown last.
             TrayNotifyIcon.Tag = LiveProgram.Uri
             TrayNotifyIcon.ShowBalloonTip(5000)
