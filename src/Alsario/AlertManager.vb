@@ -33,7 +33,7 @@ Public Class AlertManager
 
         If target.AlertByWindow Then
             Dim remainTime As Integer
-            Dim remainMinites As String
+            Dim remainMinutes As String
 
             ' The span's whole minutes, rounded toward zero. Past the end, whole AirMinutes blocks
             ' are added; with 30, ended 10 minutes ago gives -10+30=20.
@@ -46,26 +46,26 @@ Public Class AlertManager
 
                 ' Above 28 the label carries a question mark.
                 If (remainTime > 28) Then
-                    remainMinites = "(延長？ 残り" + remainTime.ToString + "分)"
+                    remainMinutes = "(延長？ 残り" + remainTime.ToString + "分)"
                 Else
-                    remainMinites = "(延長 残り" + remainTime.ToString + "分)"
+                    remainMinutes = "(延長 残り" + remainTime.ToString + "分)"
                 End If
             Else
-                remainMinites = "(残り" + remainTime.ToString + "分)"
+                remainMinutes = "(残り" + remainTime.ToString + "分)"
             End If
 
             program.Station.NeedDisplay = True
 
-            Dim contexts As New AlertWindowDataContext
-            contexts.Title = program.Title
-            contexts.IconUri = program.Station.IconUri
-            contexts.Content = program.Content & vbCrLf & program.Station.Name
-            contexts.FooterLeft = If(program.IsMemberOnly, "限定", "")
-            contexts.FooterRight = remainMinites
-            contexts.Uri = New Uri(program.Uri.ToString)
-            Dim balloonTip2 As New AlertWindow(contexts)
+            Dim context As New AlertWindowDataContext
+            context.Title = program.Title
+            context.IconUri = program.Station.IconUri
+            context.Content = program.Content & vbCrLf & program.Station.Name
+            context.FooterLeft = If(program.IsMemberOnly, "限定", "")
+            context.FooterRight = remainMinutes
+            context.Uri = New Uri(program.Uri.ToString)
+            Dim alertWindow As New AlertWindow(context)
 
-            balloonTip2.Show()
+            alertWindow.Show()
 
         End If
 
