@@ -264,8 +264,8 @@ namespace Alsario.NamaAlert.Engine
         {
             // Handlers are attached directly to the crawler's event, so they are raised with the
             // crawler as the sender.
-            add { this.LiveProgram_.FirstCrawlingComplted += value; }
-            remove { this.LiveProgram_.FirstCrawlingComplted -= value; }
+            add { this.LiveProgram_.FirstCrawlingCompleted += value; }
+            remove { this.LiveProgram_.FirstCrawlingCompleted -= value; }
         }
         #endregion
     }

@@ -46,17 +46,17 @@ namespace Alsario.NamaAlert.Engine
         private volatile bool IsDisposed_;
         private string BaseUriFormat_;
 
-        public event EventHandler FirstCrawlingComplted
+        public event EventHandler FirstCrawlingCompleted
         {
             add
             {
                 // Forwards to the on-air builder, so handlers must be attached after construction,
                 // which the constructor guarantees.
-                OnAirDetector_.FirstCrawlingComplted += value;
+                OnAirDetector_.FirstCrawlingCompleted += value;
             }
             remove
             {
-                OnAirDetector_.FirstCrawlingComplted -= value;
+                OnAirDetector_.FirstCrawlingCompleted -= value;
             }
         }
 

@@ -46,7 +46,7 @@ namespace Alsario.NamaAlert.Engine.Inspector {
                 }
                 // Raised before the flag is cleared, so handlers still see the reinitialising
                 // state.
-                this.OnFirstCrawlingComplted(this, EventArgs.Empty);
+                this.OnFirstCrawlingCompleted(this, EventArgs.Empty);
                 ReInitialyze_ = false;
             } else {
                 //　通常運用時は、一定量を検査して、しきい値を超えた場合に限り、LookAhead分の深さまで検査する。
@@ -98,11 +98,11 @@ namespace Alsario.NamaAlert.Engine.Inspector {
             return Overlaped;
         }
 
-        public event EventHandler FirstCrawlingComplted;
+        public event EventHandler FirstCrawlingCompleted;
 
-        private void OnFirstCrawlingComplted(object sender, EventArgs e) {
-            if(FirstCrawlingComplted != null) {
-                FirstCrawlingComplted(sender, e);
+        private void OnFirstCrawlingCompleted(object sender, EventArgs e) {
+            if(FirstCrawlingCompleted != null) {
+                FirstCrawlingCompleted(sender, e);
             }
         }
 
