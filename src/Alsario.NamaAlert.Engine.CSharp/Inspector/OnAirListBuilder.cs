@@ -8,18 +8,18 @@ using Alsario.NamaAlert.Model;
 namespace Alsario.NamaAlert.Engine.Inspector {
     class OnAirListBuilder {
 
-        public OnAirListBuilder(int LookAhead, double Threashold, InternalLiveList List, NicoLiveLiveInfoFeeder feeder) {
+        public OnAirListBuilder(int LookAhead, double Threshold, InternalLiveList List, NicoLiveLiveInfoFeeder feeder) {
             this.Feeder_ = feeder;
 
-            this.Threashold = Threashold;
+            this.Threshold = Threshold;
             this.LookAhead = LookAhead;
             this.PresetList_ = List;
-            this.ReInitialyze_ = true;
+            this.ReInitialize_ = true;
         }
 
         public int LookAhead { get; private set; }
 
-        public double Threashold { get; private set; }
+        public double Threshold { get; private set; }
 
         public int RoutineWork() {
             return RoutineWork(PresetList_);
@@ -32,7 +32,7 @@ namespace Alsario.NamaAlert.Engine.Inspector {
             Feeder_.ResetPage();
 
             // 初期化中なら全量検査
-            if(ReInitialyze_) {
+            if(ReInitialize_) {
                 // 検査
                 while(true) {
                     // During reinitialisation every page is inspected until an empty page comes
@@ -47,7 +47,7 @@ namespace Alsario.NamaAlert.Engine.Inspector {
                 // Raised before the flag is cleared, so handlers still see the reinitialising
                 // state.
                 this.OnFirstCrawlingCompleted(this, EventArgs.Empty);
-                ReInitialyze_ = false;
+                ReInitialize_ = false;
             } else {
                 //　通常運用時は、一定量を検査して、しきい値を超えた場合に限り、LookAhead分の深さまで検査する。
                 NormalRoutine(List);
@@ -65,7 +65,7 @@ namespace Alsario.NamaAlert.Engine.Inspector {
                 var Rate = List.Inspect(OnAirPrograms);
                 // A page whose rate is above the threshold ends the scan, unless it is the first
                 // page or a look-ahead finds a page at or under the threshold.
-                if(Rate > Threashold) {
+                if(Rate > Threshold) {
                     // レシオに引っかかりうる場合
                     if(Count != 0 && !Overlap(List)) {
                         break;
@@ -90,7 +90,7 @@ namespace Alsario.NamaAlert.Engine.Inspector {
                 }
 
                 var Rate = List.Inspect(OnAirPrograms);
-                if(!(Rate > Threashold)) {
+                if(!(Rate > Threshold)) {
                     Overlaped = true;
                     break;
                 }
@@ -107,16 +107,16 @@ namespace Alsario.NamaAlert.Engine.Inspector {
         }
 
         public void RequestReInitialize() {
-            this.ReInitialyze_ = true;
+            this.ReInitialize_ = true;
         }
 
         public void RepressionReInitialize() {
-            this.ReInitialyze_ = false;
+            this.ReInitialize_ = false;
         }
 
         private NicoLiveLiveInfoFeeder Feeder_;
         private InternalLiveList PresetList_;
 
-        private bool ReInitialyze_;
+        private bool ReInitialize_;
     }
 }
