@@ -144,7 +144,7 @@ namespace Alsario.NamaAlert.Engine
             {
                 // This returns -1 only when there is no crawler. The constructor always creates
                 // one.
-                if (LiveProgram_ == null) return -1;
+                if (LiveProgram_ == null) return Define.InvalidValue;
                 return LiveProgram_.CurrentProgramCount;
             }
         }

@@ -167,7 +167,7 @@ namespace Alsario.NamaAlert.Engine
             CrawlingMode_ = CrawlingMode.Normal;
             Interval_ = DefaultInterval;
             IsStarted_ = false;
-            CurrentProgramCount = -1;
+            CurrentProgramCount = Define.InvalidValue;
         }
 
         

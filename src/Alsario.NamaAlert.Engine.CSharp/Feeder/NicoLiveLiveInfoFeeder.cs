@@ -17,10 +17,10 @@ namespace Alsario.NamaAlert.Engine.Feeder
         public NicoLiveLiveInfoFeeder(string baseUri, string userAgent)
         {
             // -1 means not known yet. Each stays -1 if the probe read below fails.
-            this.SizePerPage = -1;
-            this.RecentLastPage = -1;
+            this.SizePerPage = Define.InvalidValue;
+            this.RecentLastPage = Define.InvalidValue;
             this.IsResetFirstFeeding_ = true;
-            this.CurrentProgramCount = -1;
+            this.CurrentProgramCount = Define.InvalidValue;
             this.BaseUri_ = baseUri;
             UserAgent = userAgent;
             // Probe read to learn how many items one page holds. Any failure is swallowed, so
@@ -58,9 +58,9 @@ namespace Alsario.NamaAlert.Engine.Feeder
         {
             if (newUriFormat == null || newUriFormat.Trim().Length == 0)
                 return;
-            this.RecentLastPage = -1;
+            this.RecentLastPage = Define.InvalidValue;
             this.IsResetFirstFeeding_ = true;
-            this.SizePerPage = -1;
+            this.SizePerPage = Define.InvalidValue;
             this.BaseUri_ = newUriFormat;
             ResetPage();
             try
@@ -104,7 +104,7 @@ namespace Alsario.NamaAlert.Engine.Feeder
                 catch (XmlException e)
                 {
                     // Up to 3 retries, 3 seconds apart, so at most 4 attempts in all.
-                    if (Counter < 3)
+                    if (Counter < Define.ExternalRetryLimit)
                     {
                         Thread.Sleep(Define.InternalRetryDelay);
                         Counter++;
@@ -114,7 +114,7 @@ namespace Alsario.NamaAlert.Engine.Feeder
                 }
                 catch (Exception e)
                 {
-                    if (Counter < 3)
+                    if (Counter < Define.ExternalRetryLimit)
                     {
                         Thread.Sleep(Define.InternalRetryDelay);
                         Counter++;
@@ -189,7 +189,7 @@ namespace Alsario.NamaAlert.Engine.Feeder
                 }
                 catch
                 {
-                    if (Counter < 3)
+                    if (Counter < Define.ExternalRetryLimit)
                     {
                         Thread.Sleep(Define.InternalRetryDelay);
                         Counter++;
@@ -255,7 +255,7 @@ namespace Alsario.NamaAlert.Engine.Feeder
                 }
                 catch (XmlException e)
                 {
-                    if (i > 10)
+                    if (i > Define.InternalRetryLimit)
                         throw e;
                     TempStr.Position = 0;
                     var stream = new MemoryStream();
@@ -304,7 +304,7 @@ namespace Alsario.NamaAlert.Engine.Feeder
             }
             catch (FormatException)
             {
-                CurrentProgramCount = -1;
+                CurrentProgramCount = Define.InvalidValue;
                 Result = new FeedingLivePrograms(CurrentProgramCount);
             }
             NodeList = doc.SelectNodes("/rss/channel/item");

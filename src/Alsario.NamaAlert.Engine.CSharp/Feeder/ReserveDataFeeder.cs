@@ -31,7 +31,7 @@ namespace Alsario.NamaAlert.Engine.Feeder {
                     }
                     break;
                 } catch(Exception) {
-                    if(i < 3) {
+                    if(i < Define.ExternalRetryLimit) {
                         Thread.Sleep(Define.InternalRetryDelay);
                         continue;
                     }

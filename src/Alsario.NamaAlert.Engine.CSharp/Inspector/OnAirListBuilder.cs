@@ -42,7 +42,7 @@ namespace Alsario.NamaAlert.Engine.Inspector {
                         break;
                     }
                     List.Inspect(OnAirPrograms);
-                    Thread.Sleep(10);
+                    Thread.Sleep(Define.RoutineDelay);
                 }
                 // Raised before the flag is cleared, so handlers still see the reinitialising
                 // state.
