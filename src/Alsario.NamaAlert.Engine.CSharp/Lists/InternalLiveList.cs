@@ -23,7 +23,7 @@ namespace Alsario.NamaAlert.Engine.Lists
         private class ValuePair
         {
             /// <summary>
-            /// Set by Incliment and cleared by the next Reset, so one Reset after a miss keeps the
+            /// Set by Increment and cleared by the next Reset, so one Reset after a miss keeps the
             /// count instead of zeroing it.
             /// </summary>
             private bool OpFlag_;
@@ -47,7 +47,7 @@ namespace Alsario.NamaAlert.Engine.Lists
             public LiveProgram Program { get; private set; }
             public int Count { get; private set; }
 
-            public void Incliment()
+            public void Increment()
             {
                 Count++;
                 OpFlag_ = true;
@@ -62,8 +62,8 @@ namespace Alsario.NamaAlert.Engine.Lists
                     OpFlag_ = false;
                     return;
                 }
-                // Reached only when no Incliment happened since the last Reset, so a program seen
-                // again starts its miss count from zero. A single Reset after an Incliment only
+                // Reached only when no Increment happened since the last Reset, so a program seen
+                // again starts its miss count from zero. A single Reset after an Increment only
                 // clears the flag and keeps the count.
                 Count = 0;
             }
@@ -98,7 +98,7 @@ namespace Alsario.NamaAlert.Engine.Lists
         public double Inspect(FeedingLivePrograms InspectionTarget)
         {
             var IncomeEvent = new List<StateChangedEventArgs>();
-            var ReFInspected = new List<StateChangedEventArgs>();
+            var ReInspected = new List<StateChangedEventArgs>();
             int count_all = 0, count_flag = 0, i;
             ValuePair value;
             lock (SyncRoot_)
@@ -118,7 +118,7 @@ namespace Alsario.NamaAlert.Engine.Lists
                         }
                         // These Exists events are sent only when at least one new program arrived
                         // in this pass. With no newcomers, nothing is sent.
-                        ReFInspected.Add(new StateChangedEventArgs(InspectionResult.Exists, InspectionTarget[i]));
+                        ReInspected.Add(new StateChangedEventArgs(InspectionResult.Exists, InspectionTarget[i]));
                         Dict_[InspectionTarget[i].Id].Reset();
                     }
                     else
@@ -141,7 +141,7 @@ namespace Alsario.NamaAlert.Engine.Lists
             if (IncomeEvent.Count != 0)
             {
                 Parent.SendStateChanged(IncomeEvent);
-                Parent.SendStateChanged(ReFInspected);
+                Parent.SendStateChanged(ReInspected);
             }
 
             // Returns the share of already-known, non-injected programs in this feed page. For
@@ -175,7 +175,7 @@ namespace Alsario.NamaAlert.Engine.Lists
                         }
                         else
                         {
-                            data.Value.Incliment();
+                            data.Value.Increment();
                         }
                     }
                 }
@@ -283,7 +283,7 @@ namespace Alsario.NamaAlert.Engine.Lists
                         }
                         else
                         {
-                            pair.Value.Incliment();
+                            pair.Value.Increment();
                         }
                     }
                 }
