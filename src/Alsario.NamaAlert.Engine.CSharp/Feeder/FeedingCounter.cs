@@ -25,8 +25,8 @@ namespace Alsario.NamaAlert.Engine.Feeder {
         /// <summary>
         /// 今回の解析で登録された企画放送の数を１増やします。
         /// </summary>
-        public void InclimentCount() {
-            Lock_.AcquireWriterLock(-1);
+        public void IncrementCount() {
+            Lock_.AcquireWriterLock(System.Threading.Timeout.Infinite);
             try {
                 // The first call only starts the clock.
                 if(Pivot_ == DateTime.MinValue) {
@@ -61,7 +61,7 @@ namespace Alsario.NamaAlert.Engine.Feeder {
         /// included. Valid values are 1 to 60.
         /// </summary>
         public int GetCount(int Minutes) {
-            Lock_.AcquireReaderLock(-1);
+            Lock_.AcquireReaderLock(System.Threading.Timeout.Infinite);
             try {
                 if(Minutes < 1 || Minutes > MaxCount) {
                     throw new ArgumentOutOfRangeException("Minutes");
