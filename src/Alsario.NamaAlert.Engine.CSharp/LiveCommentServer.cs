@@ -118,7 +118,7 @@ namespace Alsario.NamaAlert.Engine
         /// </summary>
         /// <param name="Ticket"></param>
         /// <returns></returns>
-        private static ServDatas GetServerData(string Ticket, string UserAgent)
+        private static ServerData GetServerData(string Ticket, string UserAgent)
         {
             if (Ticket == null) return null;
             HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create("http://live.nicovideo.jp/api/getalertstatus");
@@ -144,7 +144,7 @@ namespace Alsario.NamaAlert.Engine
             node = navigator.SelectSingleNode("/getalertstatus");
             string status = node.GetAttribute("status", string.Empty);
             if (status.ToLower() != "ok") return null;
-            ServDatas serverData = new ServDatas();
+            ServerData serverData = new ServerData();
 
             node = navigator.SelectSingleNode("/getalertstatus/ms/addr");
             serverData.Address = node.InnerXml;
@@ -168,7 +168,7 @@ namespace Alsario.NamaAlert.Engine
         /// 全放送サーバーのゲートウェイを返す
         /// </summary>
         /// <returns></returns>
-        private static ServDatas GetServerData(string userAgent)
+        private static ServerData GetServerData(string userAgent)
         {
             HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create("http://live.nicovideo.jp/api/getalertinfo");
             request.UserAgent = userAgent;
@@ -186,7 +186,7 @@ namespace Alsario.NamaAlert.Engine
             node = navigator.SelectSingleNode("/getalertstatus");
             string status = node.GetAttribute("status", string.Empty);
             if (status.ToLower() != "ok") return null;
-            ServDatas serverData = new ServDatas();
+            ServerData serverData = new ServerData();
 
             node = navigator.SelectSingleNode("/getalertstatus/ms/addr");
             serverData.Address = node.InnerXml;
@@ -204,18 +204,18 @@ namespace Alsario.NamaAlert.Engine
         /// コミュニティを再取得する
         /// </summary>
         /// <returns></returns>
-        private static System.Collections.Generic.List<string> RefreshCommunities(string mailAddress,string password, string UserAgent1, string UserAgent2)
+        private static System.Collections.Generic.List<string> RefreshCommunities(string mailAddress,string password, string userAgent, string userAgentForGettingAlertStatus)
         {
             System.Collections.Generic.List<string> communities = new System.Collections.Generic.List<string>();
             // Both a failed login and a failed status request produce an empty list, never null.
             try
             {
-                string ticket = GetTicket(mailAddress, password, UserAgent1);
+                string ticket = GetTicket(mailAddress, password, userAgent);
                 if (ticket == null)
                 {
                     return communities;
                 }
-                ServDatas servDataAuth = GetServerData(ticket, UserAgent2);
+                ServerData servDataAuth = GetServerData(ticket, userAgentForGettingAlertStatus);
                 return servDataAuth.Communities;
             }
             catch
@@ -238,7 +238,7 @@ namespace Alsario.NamaAlert.Engine
         private Semaphore QueryGate_;
         private Semaphore ThreadPoolSemaphore;
 
-        private LiveCommentServer(string UserAgent1, string UserAgent2)
+        private LiveCommentServer(string userAgent, string userAgentForGettingAlertStatus)
         {
             // The gate admits two concurrent stream-info queries, and the pool semaphore admits 20
             // dispatched messages.
@@ -251,7 +251,7 @@ namespace Alsario.NamaAlert.Engine
 
             CallBack_ = new WaitCallback(EventSend);
 
-            MailAdddress = null;
+            MailAddress = null;
             Password = null;
             IsStarted = false;
             client_ = null;
@@ -259,8 +259,8 @@ namespace Alsario.NamaAlert.Engine
             Inspector_ = new System.Collections.Generic.HashSet<string>();
             RegisteredStationIds_ = new System.Collections.ObjectModel.ReadOnlyCollection<string>(new System.Collections.Generic.List<string>());
 
-            UserAgent = UserAgent1;
-            UserAgentForGettingAlertStatus = UserAgent2;
+            UserAgent = userAgent;
+            UserAgentForGettingAlertStatus = userAgentForGettingAlertStatus;
 
             EnableFiltering = true;
 
@@ -269,17 +269,17 @@ namespace Alsario.NamaAlert.Engine
         /// This chains to the anonymous constructor first, then replaces the credentials and loads
         /// the followed stations synchronously. Network calls therefore happen during construction.
         /// </summary>
-        private LiveCommentServer(string mailAddress, string password, string UserAgent1, string UserAgent2)
-            : this(UserAgent1, UserAgent2)
+        private LiveCommentServer(string mailAddress, string password, string userAgent, string userAgentForGettingAlertStatus)
+            : this(userAgent, userAgentForGettingAlertStatus)
         {
-            MailAdddress = mailAddress;
+            MailAddress = mailAddress;
             Password = password;
 
             Inspector_ = new System.Collections.Generic.HashSet<string>();
-            RegisteredStationIds_ = new System.Collections.ObjectModel.ReadOnlyCollection<string>( LiveCommentServer.RefreshCommunities(mailAddress, password,UserAgent1, UserAgent2));
+            RegisteredStationIds_ = new System.Collections.ObjectModel.ReadOnlyCollection<string>( LiveCommentServer.RefreshCommunities(mailAddress, password,userAgent, userAgentForGettingAlertStatus));
 
-            UserAgent = UserAgent1;
-            UserAgentForGettingAlertStatus = UserAgent2;
+            UserAgent = userAgent;
+            UserAgentForGettingAlertStatus = userAgentForGettingAlertStatus;
 
             EnableFiltering = true;
 
@@ -304,7 +304,7 @@ namespace Alsario.NamaAlert.Engine
             {
                 // A session counts as anonymous when either credential is null. Credentials passed
                 // in as empty strings count as a signed-in session.
-                if (this.MailAdddress == null || this.Password == null) return true;
+                if (this.MailAddress == null || this.Password == null) return true;
                 else return false;
             }
         }
@@ -315,7 +315,7 @@ namespace Alsario.NamaAlert.Engine
         /// <summary>
         /// メールアドレス
         /// </summary>
-        public string MailAdddress { get; private set; }
+        public string MailAddress { get; private set; }
         /// <summary>
         /// パスワード
         /// </summary>
@@ -337,7 +337,7 @@ namespace Alsario.NamaAlert.Engine
                 RegisteredStationIds_ =
                     new System.Collections.ObjectModel.ReadOnlyCollection<string>(
                         LiveCommentServer.RefreshCommunities(
-                            this.MailAdddress,
+                            this.MailAddress,
                             this.Password,
                             this.UserAgent,
                             this.UserAgentForGettingAlertStatus));
@@ -374,7 +374,7 @@ namespace Alsario.NamaAlert.Engine
 
                 while (true)
                 {
-                    ServDatas remoteParams = null;
+                    ServerData remoteParams = null;
                     try
                     {
                         #region リモートパラメータを取得する
@@ -384,7 +384,7 @@ namespace Alsario.NamaAlert.Engine
                         }
                         else
                         {
-                            string ticket = LiveCommentServer.GetTicket(MailAdddress, Password, this.UserAgent);
+                            string ticket = LiveCommentServer.GetTicket(MailAddress, Password, this.UserAgent);
                             if (ticket != null) remoteParams = GetServerData(ticket, this.UserAgentForGettingAlertStatus);
                         }
 
@@ -650,9 +650,9 @@ namespace Alsario.NamaAlert.Engine
             WorkingThread_.Abort();
         }
 
-        private class ServDatas
+        private class ServerData
         {
-            public ServDatas()
+            public ServerData()
             {
                 Address = null;
                 Port = 0;
