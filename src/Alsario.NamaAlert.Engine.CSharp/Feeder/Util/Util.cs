@@ -8,7 +8,7 @@ namespace Alsario.NamaAlert.Engine.Feeder.Util
         /// Seconds, not ticks: the Unix epoch on the local clock (09:00 in Japan) divided by
         /// 10,000,000 ticks per second.
         /// </summary>
-        static readonly long TheEpoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToLocalTime().Ticks / 10000000L;
+        static readonly long TheEpoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToLocalTime().Ticks / ConversionParameter;
         private const long ConversionParameter = 10000000L;
         /// <summary>
         /// 18,000,000,000 ticks is 30 minutes at 100 ns per tick.
@@ -21,8 +21,7 @@ namespace Alsario.NamaAlert.Engine.Feeder.Util
         /// </summary>
         public static DateTime ToDateTime(this long UnixTime)
         {
-            long TargetTick = 0;
-            TargetTick = TheEpoch + UnixTime;
+            long TargetTick = TheEpoch + UnixTime;
             TargetTick *= ConversionParameter;
             return new DateTime(TargetTick, DateTimeKind.Local);
         }
