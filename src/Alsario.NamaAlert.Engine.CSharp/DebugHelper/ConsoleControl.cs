@@ -30,7 +30,7 @@ namespace Alsario.NamaAlert.Engine.DebugHelper
             string Buffer,
             int Size,
             out int WrittenSize,
-            IntPtr lpResrved);
+            IntPtr lpReserved);
 
         const int STD_INPUT_HANDLE = -10;
         const int STD_OUTPUT_HANDLE = -11;
@@ -46,8 +46,7 @@ namespace Alsario.NamaAlert.Engine.DebugHelper
         static ConsoleControl()
         {
             AllocConsole();
-            IntPtr Std_Output = GetStdHandle(STD_OUTPUT_HANDLE);
-            OutputHandle = Std_Output;
+            OutputHandle = GetStdHandle(STD_OUTPUT_HANDLE);
         }
 
         public static void WriteLine(string Value)
