@@ -118,7 +118,7 @@ namespace Alsario.NamaAlert.Engine.Feeder {
                     ReadStart_ = 1;
                     return;
                 }
-                ReadStart_ += BatchReableCount + 1;
+                ReadStart_ += BatchReadableCount + 1;
             }
 
             /// <summary>
@@ -130,7 +130,7 @@ namespace Alsario.NamaAlert.Engine.Feeder {
                     return null;
                 }
                 // For example, start=S, end=S+1800, left=1, right=6.
-                return string.Format(BaseUri, UnixStart_, UnixStart_ + Interval, ReadStart_, ReadStart_ + BatchReableCount);
+                return string.Format(BaseUri, UnixStart_, UnixStart_ + Interval, ReadStart_, ReadStart_ + BatchReadableCount);
             }
 
             /// <summary>
@@ -147,7 +147,7 @@ namespace Alsario.NamaAlert.Engine.Feeder {
             private const long RoundParameter = 18000000000L;
 
             private const int Interval = 1800;
-            private const int BatchReableCount = 5;
+            private const int BatchReadableCount = 5;
 
             private readonly TimeSpan Span = new TimeSpan(
                 0, 30, 0
@@ -189,7 +189,7 @@ namespace Alsario.NamaAlert.Engine.Feeder {
             private const int TotsuIndex = 18;
 
             public static List<LiveProgramSet> Parse(XmlDocument Source, DateTime GetTime) {
-                List<LiveProgramSet> ReserveUriIntList = new List<LiveProgramSet>();
+                List<LiveProgramSet> Result = new List<LiveProgramSet>();
 
                 // Throws when the document has no top-level tsv node.
                 string Tsv = Source.SelectSingleNode(XPath).InnerText;
@@ -197,10 +197,10 @@ namespace Alsario.NamaAlert.Engine.Feeder {
                 foreach(string strItem in Tsv.Split(RowSplitter)) {
                     LiveProgramSet Program = BuildProgram(strItem, GetTime);
                     if(Program != null) {
-                        ReserveUriIntList.Add(Program);
+                        Result.Add(Program);
                     }
                 }
-                return ReserveUriIntList;
+                return Result;
             }
 
             private static LiveProgramSet BuildProgram(string Source, DateTime GetTime) {
