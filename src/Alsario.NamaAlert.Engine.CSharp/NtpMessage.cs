@@ -40,7 +40,7 @@ namespace Alsario.NamaAlert.Engine {
             SetMode(FirstTerm);
 
             //2byte目（Stratum）
-            Statum = Datas[1];
+            Stratum = Datas[1];
 
             //3byte目（Poll）
             SetPoll(Datas[2]);
@@ -94,12 +94,12 @@ namespace Alsario.NamaAlert.Engine {
             long Result = Datas[StartIndex];
             Result <<= 8;
             Result |= Datas[StartIndex + 1];
-            long IntegerParts = Result * TickToSecondMedia;
+            long IntegerParts = Result * TicksPerSecond;
 
             Result = Datas[StartIndex + 2];
             Result <<= 8;
             Result |= Datas[StartIndex + 3];
-            Result = Result * TickToSecondMedia / 0x10000;
+            Result = Result * TicksPerSecond / 0x10000;
             IntegerParts += Result;
             return IntegerParts;
         }
@@ -110,18 +110,17 @@ namespace Alsario.NamaAlert.Engine {
         /// </summary>
         private void SetPoll(byte p) {
             double Sec = Math.Pow(2, p);
-            Sec *= TickToSecondMedia;
+            Sec *= TicksPerSecond;
             // Large exponents exceed the range of long, so the value is clamped to long.MaxValue.
             if(Sec > long.MaxValue) {
-                Pool = new TimeSpan(long.MaxValue);
+                Poll = new TimeSpan(long.MaxValue);
                 return;
             }
-            Pool = new TimeSpan((long)Sec);
+            Poll = new TimeSpan((long)Sec);
         }
 
         private void SetMode(byte Data) {
-            byte Mode = (byte)(Data & 0x07);
-            this.Mode = (ModeKind)Mode;
+            this.Mode = (ModeKind)(Data & 0x07);
         }
 
         private void SetVN(byte Data) {
@@ -131,8 +130,7 @@ namespace Alsario.NamaAlert.Engine {
         }
 
         private void SetLi(byte Data) {
-            byte TmpLi = (byte)(Data >> 6);
-            LI = (LeapIndicator)TmpLi;
+            LI = (LeapIndicator)(Data >> 6);
         }
 
         private NtpMessage() {
@@ -141,8 +139,8 @@ namespace Alsario.NamaAlert.Engine {
         public LeapIndicator LI { get; private set; }
         public byte Version { get; private set; }
         public ModeKind Mode { get; private set; }
-        public byte Statum { get; private set; }
-        public TimeSpan Pool { get; private set; }
+        public byte Stratum { get; private set; }
+        public TimeSpan Poll { get; private set; }
         public sbyte Precision { get; private set; }
         public TimeSpan RootDelay { get; private set; }
         public TimeSpan RootDispersion { get; private set; }
@@ -155,6 +153,6 @@ namespace Alsario.NamaAlert.Engine {
         /// <summary>
         /// One second is 10,000,000 TimeSpan ticks.
         /// </summary>
-        private static long TickToSecondMedia = (long)1e7;
+        private static long TicksPerSecond = (long)1e7;
     }
 }
