@@ -5,9 +5,9 @@ namespace RssFeedTest
     /// <summary>
     /// Carries the inspection list produced by one snapshot pass.
     /// </summary>
-    public class GeatherCompletedEventArgs : EventArgs
+    public class GatherCompletedEventArgs : EventArgs
     {
-        public GeatherCompletedEventArgs(ExistsInspectorList list)
+        public GatherCompletedEventArgs(ExistsInspectorList list)
         {
             InspectionList = list;
         }
