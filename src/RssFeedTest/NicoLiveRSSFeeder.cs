@@ -56,7 +56,7 @@ namespace RssFeedTest
                 catch (XmlException)
                 {
                     // On a parse failure the page is downloaded again and repaired line by line.
-                    doc = AlternatieRead(string.Format(BaseUri, CurrentPage));
+                    doc = AlternativeRead(string.Format(BaseUri, CurrentPage));
                     Console.WriteLine("****RssFeeder**** Error occured then Alternative read.");
                 }
 
@@ -186,10 +186,10 @@ namespace RssFeedTest
         /// </summary>
         /// <param name="Uri"></param>
         /// <returns></returns>
-        static XmlDocument AlternatieRead(string Uri)
+        static XmlDocument AlternativeRead(string Uri)
         {
-            WebRequest quest = WebRequest.Create(Uri);
-            WebResponse response = quest.GetResponse();
+            WebRequest request = WebRequest.Create(Uri);
+            WebResponse response = request.GetResponse();
             Stream strm = response.GetResponseStream();
             StreamReader sr = new StreamReader(strm);
 
