@@ -42,7 +42,7 @@ namespace RssFeedTest
             OnAir_ = new OnAirDetector(OnAirOverlapRatio, OnAirLookAhead);
             Inspector_ = new ExistsInspector(OffAirLookBehind);
 
-            Runner_ = new Thread(ThredMain);
+            Runner_ = new Thread(ThreadMain);
             Runner_.Name = "NotificatorRunner";
             IntervalSyncRoot_ = new object();
 
@@ -63,7 +63,7 @@ namespace RssFeedTest
         /// Runs on the background thread until Dispose sets IsDisposed_ and the gate, which ends
         /// the loop after the current wait or pass.
         /// </summary>
-        void ThredMain()
+        void ThreadMain()
         {
 
             while (!IsDisposed_)
@@ -244,12 +244,12 @@ namespace RssFeedTest
                     Mode_ = value;
                     // Runs inside the lock, so the thread never sees a new mode without its
                     // matching delete mode and initialize flag.
-                    EvaluteMode(RecentMode);
+                    EvaluateMode(RecentMode);
                 }
             }
         }
 
-        void EvaluteMode(ProcessMode Recent)
+        void EvaluateMode(ProcessMode Recent)
         {
 
             switch (Recent)
