@@ -144,7 +144,7 @@ namespace Alsario.NamaAlert.Engine
             {
                 // This returns -1 only when there is no crawler. The constructor always creates
                 // one.
-                if (LiveProgram_ == null) return -1;
+                if (LiveProgram_ == null) return Define.InvalidValue;
                 return LiveProgram_.CurrentProgramCount;
             }
         }
@@ -264,8 +264,8 @@ namespace Alsario.NamaAlert.Engine
         {
             // Handlers are attached directly to the crawler's event, so they are raised with the
             // crawler as the sender.
-            add { this.LiveProgram_.FirstCrawlingComplted += value; }
-            remove { this.LiveProgram_.FirstCrawlingComplted -= value; }
+            add { this.LiveProgram_.FirstCrawlingCompleted += value; }
+            remove { this.LiveProgram_.FirstCrawlingCompleted -= value; }
         }
         #endregion
     }
