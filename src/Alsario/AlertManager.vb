@@ -23,6 +23,32 @@ Public Class AlertManager
         BrowserManager.OpenUri(p)
     End Sub
 
+    ''' <summary>
+    ''' The label of the minutes left of a program that started at startDateTime, for the alert
+    ''' window and the balloon.
+    ''' </summary>
+    Friend Shared Function RemainingMinutesText(ByVal startDateTime As DateTime) As String
+        Dim remainTime As Integer
+
+        ' The span's whole minutes, rounded toward zero. Past the end, whole AirMinutes blocks
+        ' are added; with 30, ended 10 minutes ago gives -10+30=20.
+        ' AirMinutes must be positive or the loop never ends.
+        remainTime = CInt(Fix((startDateTime.AddMinutes(My.Settings.AirMinutes) - Now).TotalMinutes))
+        If remainTime < 0 Then
+            While remainTime < 0
+                remainTime += My.Settings.AirMinutes
+            End While
+
+            ' Above 28 the label carries a question mark.
+            If (remainTime > 28) Then
+                Return "(延長？ 残り" + remainTime.ToString + "分)"
+            Else
+                Return "(延長 残り" + remainTime.ToString + "分)"
+            End If
+        End If
+        Return "(残り" + remainTime.ToString + "分)"
+    End Function
+
     Private Sub Alert(ByVal program As LiveProgram, ByVal target As AlertTarget)
         program.IsAlerted = True
 
@@ -32,27 +58,7 @@ Public Class AlertManager
         End If
 
         If target.AlertByWindow Then
-            Dim remainTime As Integer
-            Dim remainMinutes As String
-
-            ' The span's whole minutes, rounded toward zero. Past the end, whole AirMinutes blocks
-            ' are added; with 30, ended 10 minutes ago gives -10+30=20.
-            ' AirMinutes must be positive or the loop never ends.
-            remainTime = CInt(Fix((program.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).TotalMinutes))
-            If remainTime < 0 Then
-                While remainTime < 0
-                    remainTime += My.Settings.AirMinutes
-                End While
-
-                ' Above 28 the label carries a question mark.
-                If (remainTime > 28) Then
-                    remainMinutes = "(延長？ 残り" + remainTime.ToString + "分)"
-                Else
-                    remainMinutes = "(延長 残り" + remainTime.ToString + "分)"
-                End If
-            Else
-                remainMinutes = "(残り" + remainTime.ToString + "分)"
-            End If
+            Dim remainMinutes As String = RemainingMinutesText(program.StartDateTime)
 
             program.Station.NeedDisplay = True
 

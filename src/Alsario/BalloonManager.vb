@@ -34,25 +34,9 @@ Public Class BalloonManager
     Private Shared Sub ShowBalloon(ByVal sender As Object, ByVal e As EventArgs) Handles BalloonTimer.Tick
         BalloonTimer.Stop()
 
-        Dim remainTime As Integer
-        Dim remainMinutes As String
         ' The queue is non-empty here because every Start follows an Enqueue or a Count check.
         Dim LiveProgram As LiveProgram = BalloonPrograms.Dequeue
-
-        remainTime = (LiveProgram.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes
-        If remainTime < 0 Then
-            While remainTime < 0
-                remainTime += My.Settings.AirMinutes
-            End While
-
-            If (remainTime > 28) Then
-                remainMinutes = "(延長？ 残り" + remainTime.ToString + "分)"
-            Else
-                remainMinutes = "(延長 残り" + remainTime.ToString + "分)"
-            End If
-        Else
-            remainMinutes = "(残り" + (LiveProgram.StartDateTime.AddMinutes(My.Settings.AirMinutes) - Now).Minutes.ToString + "分)"
-        End If
+        Dim remainMinutes As String = AlertManager.RemainingMinutesText(LiveProgram.StartDateTime)
 
         If TrayNotifyIcon IsNot Nothing Then
             TrayNotifyIcon.BalloonTipTitle = LiveProgram.Title
