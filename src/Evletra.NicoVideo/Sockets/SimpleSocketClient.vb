@@ -266,7 +266,7 @@ Public Class SimpleSocketClient
 
             ' Zero means no header terminator was found. This, and a status other than 2xx, is
             ' reported as a WebException.
-            If lastDataIndex > 0 AndAlso Encoding.ASCII.GetString(waitReceiveData.ToArray(), 0, lastDataIndex) Like "HTTP/#.# 2*" Then
+            If IsSuccessResponse(waitReceiveData, lastDataIndex) Then
                 OnDownloadStringCompleted(New DownloadStringCompletedEventArgs(body, Nothing, False, Nothing))
             Else
                 OnDownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, New WebException, False, Nothing))
@@ -302,13 +302,21 @@ Public Class SimpleSocketClient
 
             Dim body As String = Encoding.UTF8.GetString(waitReceiveData.ToArray(), lastDataIndex, waitReceiveData.Count() - lastDataIndex)
 
-            If lastDataIndex > 0 AndAlso Encoding.ASCII.GetString(waitReceiveData.ToArray(), 0, lastDataIndex) Like "HTTP/#.# 2*" Then
+            If IsSuccessResponse(waitReceiveData, lastDataIndex) Then
                 OnUploadStringCompleted(New UploadStringCompletedEventArgs(body, Nothing, False, Nothing))
             Else
                 OnUploadStringCompleted(New UploadStringCompletedEventArgs(Nothing, New WebException, False, Nothing))
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' True when the headers, the first headerLength bytes, were found (headerLength above zero) and
+    ''' their status line has a 2xx code.
+    ''' </summary>
+    Private Shared Function IsSuccessResponse(ByVal received As List(Of Byte), ByVal headerLength As Integer) As Boolean
+        Return headerLength > 0 AndAlso Encoding.ASCII.GetString(received.ToArray(), 0, headerLength) Like "HTTP/#.# 2*"
+    End Function
 
     ''' <summary>
     ''' ReceiveAsync returns False when data was already available. Completed is not raised in that
