@@ -559,10 +559,7 @@ Partial Public Class Crawler
         Dim req = CType(WebRequest.Create(uri), HttpWebRequest)
 
         ' Apply proxy information (if available)
-        If req.Proxy IsNot Nothing AndAlso (My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "") Then
-            req.Proxy.Credentials = New NetworkCredential( _
-            My.Settings.ProxyUserName, My.Settings.ProxyPassword)
-        End If
+        req.SetProxyCredentials()
         Try
             ' Get content and return.
             Dim resp = req.GetResponse()

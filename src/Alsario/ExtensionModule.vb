@@ -15,6 +15,17 @@ Public Module ExtensionModule
         Return items
     End Function
 
+    ''' <summary>
+    ''' Gives the request's proxy, when it has one, the proxy user name and password of the
+    ''' settings, where either is set.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()> _
+    Public Sub SetProxyCredentials(ByVal request As Net.WebRequest)
+        If request.Proxy IsNot Nothing AndAlso (My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "") Then
+            request.Proxy.Credentials = New Net.NetworkCredential(My.Settings.ProxyUserName, My.Settings.ProxyPassword)
+        End If
+    End Sub
+
     ''' -----------------------------------------------------------------------------
     ''' <summary>
     ''' 検索しやすい文字列へ変換します.

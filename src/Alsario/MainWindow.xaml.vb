@@ -1326,9 +1326,7 @@ Partial Public Class MainWindow
 
     Private Function GetContent(uri As Uri) As String
         Dim htmlRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(uri), HttpWebRequest)
-        If htmlRequest.Proxy IsNot Nothing AndAlso (My.Settings.ProxyUserName <> "" OrElse My.Settings.ProxyPassword <> "") Then
-            htmlRequest.Proxy.Credentials = New NetworkCredential(My.Settings.ProxyUserName, My.Settings.ProxyPassword)
-        End If
+        htmlRequest.SetProxyCredentials()
 
         Dim html As String = ""
         Try
